@@ -6,8 +6,8 @@ Namespace Graphics
         ''' <summary>
         ''' Only quarter-turn steps exist; there is no member for zero rotation.
         ''' </summary>
-        Rotate_90
-        Rotate_180
-        Rotate_270
+        Rotate90Flip
+        Rotate180Flip
+        Rotate270Flip
     End Enum
 End Namespace
