@@ -83,14 +83,11 @@ Namespace Xceed.Ftp
             End Using
         End Sub
 
+        ''' <summary>AllBytesTotal is the size that the server announces, or -1 (Mono's FtpWebRequest reads none).</summary>
         Public Sub ReceiveFile(ByVal remoteFilename As String, ByVal localFilename As String)
-            Dim total As Long
-            Using size = Request(RemotePath(remoteFilename), WebRequestMethods.Ftp.GetFileSize).GetResponse()
-                total = size.ContentLength
-            End Using
             Using response = Request(RemotePath(remoteFilename), WebRequestMethods.Ftp.DownloadFile).GetResponse(),
                   input As Stream = response.GetResponseStream(), output As Stream = System.IO.File.Create(localFilename)
-                Transfer(remoteFilename, input, output, total)
+                Transfer(remoteFilename, input, output, response.ContentLength)
             End Using
         End Sub
 
