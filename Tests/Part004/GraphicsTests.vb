@@ -14,4 +14,19 @@ Public Class GraphicsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LoadReadsAnImageFileAndResizeStretchesIt()
+        Dim name = Path.Combine(NewDir(), "pic.PNG")
+        Using bmp As New Bitmap(4, 2)
+            bmp.Save(name, Imaging.ImageFormat.Png)
+        End Using
+        Dim img = Utilities.Load(name)
+        Assert.Equal(4, img.Width)
+        Assert.Null(Utilities.Load(name & ".gif"))
+
+        Dim resized = Utilities.Resize(img, 10, 30)
+        Assert.Equal(30, resized.Width)
+        Assert.Equal(10, resized.Height)
+    End Sub
+
 End Class

@@ -39,7 +39,7 @@ Namespace Graphics
 
         Public Shared Function Resize(ByVal Img As Image, ByVal Height As Integer, ByVal Width As Integer) As Image
             Dim bmp1 As Bitmap = New Bitmap(Img)
-            Dim bmp2 As Bitmap = New Bitmap(Height, Width)
+            Dim bmp2 As Bitmap = New Bitmap(Width, Height)
             Dim oGraphic As Drawing.Graphics = Drawing.Graphics.FromImage(bmp2)
 
             ' Drawing one pixel past the right and bottom edges keeps the last row and column from

@@ -287,7 +287,7 @@ Namespace Web.Client
 
             Dim Loop1 As Integer
 
-            For Loop1 = offset To Math.Min(offset + count + 1, Bytes.Length - 1)
+            For Loop1 = offset To Math.Min(offset + count - 1, Bytes.Length - 1)
 
                 ' A zero byte ends a message and delivers it to Recieve; the bytes after it start
                 ' the next message.

@@ -43,12 +43,14 @@ Namespace Web.Client
         ''' <param name="LocalPort">Local Connection PORT</param>
         Sub New(ByVal Address As String, ByVal RemotePort As Integer, ByVal LocalPort As Integer)
 
-            m_clientSocket = New Socket(Sockets.AddressFamily.Unspecified, SocketType.Dgram, ProtocolType.Udp)
-            m_clientStream = New NetworkStream(m_clientSocket)
+            m_clientSocket = New Socket(Sockets.AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            m_clientSocket.Bind(New IPEndPoint(IPAddress.Any, LocalPort))
+            m_clientSocket.Connect(Address, RemotePort)
+            m_remoteEndPoint = m_clientSocket.RemoteEndPoint
 
             ' The constructor itself starts the receive loop; DoStreamReceive queues every later
             ' read.
-            m_clientStream.BeginRead(m_recievedData, 0, 4096, New AsyncCallback(AddressOf DoStreamReceive), Nothing)
+            m_clientSocket.BeginReceive(m_recievedData, 0, 1024, SocketFlags.None, New AsyncCallback(AddressOf DoStreamReceive), Nothing)
 
         End Sub
 
@@ -97,8 +99,8 @@ Namespace Web.Client
             Try
 
                 ' dont break our stream because other clients are using it!
-                SyncLock m_clientStream
-                    asyncCount = m_clientStream.EndRead(ar)
+                SyncLock m_clientSocket
+                    asyncCount = m_clientSocket.EndReceive(ar)
 
                 End SyncLock
 
@@ -124,12 +126,11 @@ Namespace Web.Client
                 ' Queue the next read while no disconnect has been flagged.
                 If Not m_disconnect Then
 
-                    SyncLock m_clientStream
+                    SyncLock m_clientSocket
 
                         Try
 
-                            m_clientStream = New NetworkStream(m_clientSocket)
-                            m_clientStream.BeginRead(m_recievedData, 0, 4096, New AsyncCallback(AddressOf DoStreamReceive), Nothing)
+                            m_clientSocket.BeginReceive(m_recievedData, 0, 1024, SocketFlags.None, New AsyncCallback(AddressOf DoStreamReceive), Nothing)
 
                         Catch ex As Exception
 
@@ -210,7 +211,7 @@ Namespace Web.Client
 
             Dim Loop1 As Integer
 
-            For Loop1 = offset To offset + count + 1
+            For Loop1 = offset To offset + count - 1
 
                 ' A zero byte ends a message and delivers it; the following bytes start the next
                 ' one.

@@ -52,7 +52,7 @@ Namespace Web.Server
         ''' <summary>
         ''' Starts The TCP Server
         ''' </summary>
-        Private Sub Listen()
+        Public Sub Listen()
 
             m_serverThread = New Thread(AddressOf TCPListening)
             m_serverThread.Start()
@@ -62,7 +62,7 @@ Namespace Web.Server
         ''' <summary>
         ''' Ends the listening methods.
         ''' </summary>
-        Private Sub EndListen()
+        Public Sub EndListen()
 
             m_serverListener.Stop()
             m_serverThread.Abort()
@@ -166,6 +166,7 @@ Namespace Web.Server
 
             ' Add throws on a duplicate key; the probe above found this key free.
             m_Clients.Add(CStr(TCPC.Index), TCPC)
+            TCPC.Initialize()
 
         End Sub
 

@@ -61,7 +61,7 @@ Namespace Web.Server
                 Try
 
                     'if there is an error, we assume the tcp port is unavailable.
-                    m_serverListener = New Socket(Sockets.AddressFamily.Unspecified, SocketType.Dgram, ProtocolType.Udp)
+                    m_serverListener = New Socket(Sockets.AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     ' ReuseAddress lets a rebuilt socket bind the same port again after an error.
                     m_serverListener.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, 1)
                     ' ReceiveFrom waits until a datagram arrives.
@@ -81,9 +81,8 @@ Namespace Web.Server
                         ' sender's address.
                         remoteEP = New IPEndPoint(IPAddress.Any, 0)
                         msgLength = m_serverListener.ReceiveFrom(m_buff, remoteEP)
-                        ' Keeps msgLength + 1 bytes. A 5-byte datagram yields 6 bytes with a zero
-                        ' last byte, so the string ends in a NUL character.
-                        ReDim Preserve m_buff(msgLength)
+                        ' Keeps the msgLength bytes received.
+                        ReDim Preserve m_buff(msgLength - 1)
                         ' Recieve runs on the listener thread; the next datagram is read only
                         ' after it returns.
                         Recieve(remoteEP, System.Text.Encoding.Default.GetString(m_buff))
