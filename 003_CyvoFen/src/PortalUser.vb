@@ -284,7 +284,7 @@ Partial Public Class PortalUser
 	End Property
 
 	' Access a user Specific setting.
-	Public ReadOnly Property UserSetting(ByVal SettingName As String) As String
+	Public Property UserSetting(ByVal SettingName As String) As String
 		Get
 			' Names are trimmed and lower-cased, so lookups ignore case and surrounding spaces.
 			SettingName = LCase(Trim(SettingName))
@@ -294,5 +294,11 @@ Partial Public Class PortalUser
 			If IsNothing(nd) Then Return ""
 			Return X(nd, "Value")
 		End Get
+		Set(ByVal Value As String)
+			SettingName = LCase(Trim(SettingName))
+			Dim X As XMLDocumentEx = Me.GetUserSettings(False)
+			X(X.GetNodeOrCreate(X.GetRootNode, "UserSetting", "Name", SettingName), "Value") = Value
+			Me.SaveUserSettings(X)
+		End Set
 	End Property
 End Class
