@@ -1,0 +1,1 @@
+<%@ Application Inherits="ASPNET.StarterKit.Portal.Global" %>
