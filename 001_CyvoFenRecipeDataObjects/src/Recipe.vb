@@ -275,7 +275,7 @@ Public Class Recipe
                     'Supported Image Types
                     Ri.Image = RecipeSystem.Images.Add(New Image(IO.Path.GetFileNameWithoutExtension(FileName)))
                     ' Bitmap.FromFile keeps the source file open for as long as the bitmap lives.
-                    Ri.Image.l = Global.System.Drawing.Bitmap.FromFile(FileName)
+                    Ri.Image.Image = Global.System.Drawing.Bitmap.FromFile(FileName)
                     ' Pictures keep only the bare file name because their content is read here.
                     ' Videos and Flash keep the full path because only the file is referenced.
                     Ri.Image.FileName = IO.Path.GetFileName(FileName)
@@ -380,11 +380,11 @@ Public Class Recipe
                 Try
                     ' Reads the image again by ID when its data is not in memory, so that picture
                     ' content also takes part in the comparison.
-                    If v.Image.l Is Nothing Then v.Image = New Image(v.Image.ID)
-                    If v.Image.ImageType = Image.ImageTypes.DataImage AndAlso Not v.Image.l Is Nothing Then
+                    If v.Image.Image Is Nothing Then v.Image = New Image(v.Image.ID)
+                    If v.Image.ImageType = Image.ImageTypes.DataImage AndAlso Not v.Image.Image Is Nothing Then
                         'Write the Image file too.
                         Using ms As New IO.MemoryStream
-                            v.Image.l.Save(ms, v.Image.l.RawFormat)
+                            v.Image.Image.Save(ms, v.Image.Image.RawFormat)
                             x.WriteString(Convert.ToBase64String(ms.ToArray))
                             ms.Close()
                         End Using
@@ -418,7 +418,7 @@ Public Class Recipe
             If img.Image.ImageType = Image.ImageTypes.DataImage Then
                 Using ms As New IO.MemoryStream
                     Try
-                        img.Image.l.Save(ms, img.Image.l.RawFormat)
+                        img.Image.Image.Save(ms, img.Image.Image.RawFormat)
                         x.WriteElementString("ImageData", Convert.ToBase64String(ms.ToArray))
                     Catch
                         'Pass the exception

@@ -448,7 +448,7 @@ Public Class RecipeGroup
 
 
         ' Append Module properties
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         sb.AppendLine(MyBase.DumpObject(Indent))
         ' Reading Recipes here loads the links if they are not loaded yet.

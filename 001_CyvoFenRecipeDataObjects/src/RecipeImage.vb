@@ -281,7 +281,7 @@ Public Class RecipeImage
                     foundImage = RecipeSystem.Images.Add(New Image(System.IO.Path.GetFileNameWithoutExtension(FileName)))
                     ' Local pictures are loaded into memory and keep only the file name. Local
                     ' video and Flash keep the full path.
-                    foundImage.m_img = Drawing.Image.FromFile(FileName)
+                    foundImage.Image = Drawing.Image.FromFile(FileName)
                     foundImage.FileName = System.IO.Path.GetFileName(FileName)
                 Case ".wmv", ".mov", ".mpeg", ".avi"
                     foundImage = RecipeSystem.Images.Add(New Image(System.IO.Path.GetFileNameWithoutExtension(FileName)))
