@@ -19,7 +19,7 @@ Partial Public Class EditRecipeModule
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SiteHeader As Global.CyvoFen.Portal.DesktopPortalBanner
+    Protected WithEvents SiteHeader As Global.ASPNET.StarterKit.Portal.DesktopPortalBanner
 
     '''<summary>
     '''cmbRecipeSystems control.

@@ -1,5 +1,5 @@
 Imports System.Web.UI.WebControls
-Imports CyvoFen.Portal
+Imports ASPNET.StarterKit.Portal
 Imports CyvoFen.Recipe.DataObjects
 
 Public Class EditRecipeModule
@@ -30,7 +30,7 @@ Public Class EditRecipeModule
 
       ' Check to see if existing setting(s) exist
       If moduleId > 0 Then
-        settings = PortalSettings.GetModuleSettings(moduleId)
+        settings = ASPNET.StarterKit.Portal.Configuration.GetModuleSettings(moduleId)
 
         ' Check to see if setting for the selected recipe system exists
         If Not settings("RecipeSystem") Is Nothing Then
@@ -50,7 +50,7 @@ Public Class EditRecipeModule
   End Sub
 
   Protected Sub updateButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles updateButton.Click
-    Dim adminDB As New AdminDB()
+    Dim adminDB As New ASPNET.StarterKit.Portal.Configuration()
 
     ' Update settings
     adminDB.UpdateModuleSetting(moduleId, "RecipeSystem", Me.cmbRecipeSystems.SelectedValue)
@@ -78,7 +78,7 @@ Public Class EditRecipeModule
   Protected Sub cmbRecipeSystems_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbRecipeSystems.SelectedIndexChanged
     ' Load all the viewer group list boxes with the group objects of the recipe system selected
     ' Get the module settings
-    settings = PortalSettings.GetModuleSettings(moduleId)
+    settings = ASPNET.StarterKit.Portal.Configuration.GetModuleSettings(moduleId)
 
     'For each viewer group drop down list
     For i As Integer = 1 To 10

@@ -14,7 +14,7 @@ Imports CyvoFen.Recipe.DataObjects
 Imports CyvoFen.Recipe.DataObjects.Language
 
 Partial Public Class RecipeModule
-	Inherits PortalModuleControl
+	Inherits ASPNET.StarterKit.Portal.PortalModuleControl
 
 #Region " Private Members "
     Dim m_RecipeSystemID As Guid = New Guid()

@@ -83,7 +83,7 @@ Namespace CyvoFen.Portal
         '''Auto-generated field.
         '''To modify move field declaration from designer file to code-behind file.
         '''</remarks>
-        Protected WithEvents rdRecipe As Global.CyvoFen.Portal.RecipeDisplayControl
+        Protected WithEvents rdRecipe As Global.RecipeDisplayControl
 
         '''<summary>
         '''pnlHistoryView control.

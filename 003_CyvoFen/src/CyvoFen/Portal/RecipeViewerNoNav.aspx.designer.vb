@@ -21,6 +21,6 @@ Partial Public Class RecipeViewerNoNav
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents rdRecipe As Global.CyvoFen.Portal.RecipeDisplayControl
+    Protected WithEvents rdRecipe As Global.RecipeDisplayControl
 End Class
 End Namespace
