@@ -1,0 +1,128 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' The portal started by 003_CyvoFen/start.sh on free ports, from a copy of the site and with its
+''' own data folder; stopped by stop.sh.
+''' </summary>
+Public Class PortalSite
+    Implements IDisposable
+
+    Public ReadOnly Url As String
+    Private ReadOnly _work As String = Path.Combine(Path.GetTempPath(), "portal-test-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _part As String
+
+    Public Sub New()
+        Dim root As String = AppContext.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "BackEnd.sln"))
+            root = Path.GetDirectoryName(root)
+        Loop
+        _part = Path.Combine(root, "003_CyvoFen")
+        Directory.CreateDirectory(_work)
+        Run("cp", "-r '" & Path.Combine(_part, "site") & "' '" & _work & "/site'")
+        Url = Run("bash", "'" & Path.Combine(_part, "start.sh") & "'").Trim()
+    End Sub
+
+    Private Function Run(ByVal program As String, ByVal arguments As String) As String
+        Dim info As New ProcessStartInfo(program, arguments)
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        info.EnvironmentVariables("PORTAL_HTTP_PORT") = FreePort(0)
+        info.EnvironmentVariables("PORTAL_FASTCGI_PORT") = FreePort(1)
+        info.EnvironmentVariables("PORTAL_SQL_PORT") = FreePort(2)
+        info.EnvironmentVariables("PORTAL_DATA") = _work & "/run"
+        info.EnvironmentVariables("PORTAL_SITE") = _work & "/site"
+        Using p As Process = Process.Start(info)
+            Dim output As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception(program & " " & arguments & " failed: " & output)
+            Return output
+        End Using
+    End Function
+
+    Private ReadOnly _ports As New List(Of String)
+    Private Function FreePort(ByVal i As Integer) As String
+        Do While _ports.Count <= i
+            Dim l As New TcpListener(IPAddress.Loopback, 0)
+            l.Start()
+            _ports.Add(CStr(CType(l.LocalEndpoint, IPEndPoint).Port))
+            l.Stop()
+        Loop
+        Return _ports(i)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Run("bash", "'" & Path.Combine(_part, "stop.sh") & "'")
+        Directory.Delete(_work, True)
+    End Sub
+
+End Class
+
+''' <summary>
+''' A browser session: keeps cookies, posts forms back with their hidden fields.
+''' </summary>
+Public Class Browser
+    Private ReadOnly _site As String
+    Private ReadOnly _cookies As New CookieContainer
+    Public Page As String = ""
+    Public Location As String = ""
+
+    Public Sub New(ByVal site As PortalSite)
+        _site = site.Url
+    End Sub
+
+    ''' <summary>
+    ''' Requests the page (no redirects followed); the answer is in Page, a redirect in Location.
+    ''' </summary>
+    Public Function [Get](ByVal path As String) As String
+        Return Send(path, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Posts the last page's form back with its hidden fields and the given fields; an event
+    ''' target is a control whose postback link is named by its text.
+    ''' </summary>
+    Public Function PostBack(ByVal path As String, ByVal linkText As String, ParamArray fields() As String) As String
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""")
+            form(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Next
+        If linkText <> "" Then form("__EVENTTARGET") = Regex.Match(Page, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)"">" & linkText & "<").Groups(1).Value
+        For i As Integer = 0 To fields.Length - 2 Step 2
+            form(Regex.Match(Page, "name=""([^""]*\$" & fields(i) & ")""").Groups(1).Value) = fields(i + 1)
+        Next
+        Return Send(path, String.Join("&", form.Select(Function(f) WebUtility.UrlEncode(f.Key) & "=" & WebUtility.UrlEncode(f.Value))))
+    End Function
+
+    Private Function Send(ByVal path As String, ByVal body As String) As String
+        Dim request As HttpWebRequest = CType(WebRequest.Create(_site & path.TrimStart("/"c)), HttpWebRequest)
+        request.CookieContainer = _cookies
+        request.AllowAutoRedirect = False
+        If body IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = "application/x-www-form-urlencoded"
+            Using w As New StreamWriter(request.GetRequestStream())
+                w.Write(body)
+            End Using
+        End If
+        Dim response As HttpWebResponse
+        Try
+            response = CType(request.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            response = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using response, r As New StreamReader(response.GetResponseStream())
+            Location = If(response.Headers("Location"), "")
+            Page = r.ReadToEnd()
+        End Using
+        Return Page
+    End Function
+
+    ''' <summary>
+    ''' The names of the tabs in the banner, in order.
+    ''' </summary>
+    Public Function Tabs() As String()
+        Return Regex.Matches(Page, "class=""Tab[^""]*""[^>]*>([^<]*)</a>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+End Class
