@@ -13,8 +13,8 @@ FASTCGI_PORT="${PORTAL_FASTCGI_PORT:-9000}"
 SQL_PORT="${PORTAL_SQL_PORT:-14330}"
 DATA="$(mkdir -p "${PORTAL_DATA:-$HERE/run}" && cd "${PORTAL_DATA:-$HERE/run}" && pwd)"
 SITE="$(cd "${PORTAL_SITE:-$HERE/site}" && pwd)"
-STANDIN="$ROOT/stubs/SqlServer/bin/SqlServer.exe"
-RUNSQL="$ROOT/stubs/SqlServer/bin/SqlServer.exe"
+STANDIN="$ROOT/stubs/SqlServer/bin/Debug/SqlServer.exe"
+RUNSQL="$HERE/tools/RunSql/bin/Debug/RunSql.exe"
 
 wait_port() { # port, name: waits until something listens on 127.0.0.1:port
     for _ in $(seq 1 150); do
@@ -25,12 +25,11 @@ wait_port() { # port, name: waits until something listens on 127.0.0.1:port
     exit 1
 }
 
-# Build when needed.
-if [ ! -f "$SITE/bin/App.dll" ] || [ ! -f "$STANDIN" ] ||
-   [ -n "$(find "$ROOT/003_CyvoFen/src" "$ROOT/001_CyvoFenRecipeDataObjects/src" "$ROOT/004_TorreToTorreTo/src" "$ROOT/stubs" -name '*.vb' -newer "$SITE/bin/App.dll" -print -quit)" ]; then
+# Build when needed: no build yet, or sources newer than the stamp the build leaves in the site's bin.
+if [ ! -f "$HERE/site/bin/.built" ] || [ -n "$(find "$ROOT" \( -name obj -o -name bin -o -path "$ROOT/Tests" \) -prune -o \( -name '*.vb' -o -name '*.vbproj' \) -newer "$HERE/site/bin/.built" -print -quit)" ]; then
     (cd "$ROOT" && dotnet build BackEnd.sln -nologo -v q) >&2
-    [ "$SITE" = "$HERE/site" ] || cp "$HERE"/site/bin/* "$SITE/bin/"
 fi
+[ "$SITE" = "$HERE/site" ] || cp "$HERE"/site/bin/*.dll "$SITE/bin/"
 
 # The SQL Server stand-in, then the databases.
 mkdir -p "$DATA/databases" "$DATA/nginx"
@@ -40,7 +39,7 @@ wait_port "$SQL_PORT" "The SQL Server stand-in"
 create_db() { # database, scripts...
     local db="$1"; shift
     [ -f "$DATA/databases/$db.created" ] && return 0
-    mono "$RUNSQL" --run "server=127.0.0.1,$SQL_PORT;uid=sa;pwd=portal;" "$db" "$@" >>"$DATA/sqlserver.log" 2>&1
+    mono "$RUNSQL" "server=127.0.0.1,$SQL_PORT;uid=sa;pwd=portal;" "$db" "$@" >&2
     touch "$DATA/databases/$db.created"
 }
 create_db recipe.portal "$HERE/sql/RecipePortalSchema.sql" "$HERE/sql/RecipePortalData.sql"

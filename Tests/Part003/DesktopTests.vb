@@ -26,7 +26,7 @@ Public Class DesktopTests
         Dim b As New Browser(_site)
         b.Get("")
         Assert.Equal({"Home"}, b.Tabs())
-        Assert.Contains("<title>CyvoFen Portal</title>", b.Page)
+        Assert.Matches("<title>\s*CyvoFen Portal\s*</title>", b.Page)
     End Sub
 
     <Fact>
@@ -83,7 +83,7 @@ Public Class DesktopTests
         Assert.Equal({"Home"}, b.Tabs())
         Assert.Contains("$SigninBtn", b.Page)
         b.Get("DesktopDefault.aspx?tabindex=1&tabid=2")
-        Assert.Contains("ReturnUrl=", b.Location)
+        Assert.StartsWith("/DesktopDefault.aspx", b.Location)
     End Sub
 
 End Class

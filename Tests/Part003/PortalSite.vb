@@ -112,9 +112,11 @@ Public Class Browser
         Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
-        Using response, r As New StreamReader(response.GetResponseStream())
+        Using response
             Location = If(response.Headers("Location"), "")
-            Page = r.ReadToEnd()
+            Using r As New StreamReader(response.GetResponseStream())
+                Page = r.ReadToEnd()
+            End Using
         End Using
         Return Page
     End Function

@@ -173,9 +173,9 @@ Namespace ASPNET.StarterKit.Portal
     End Class
 
     Public Class ModuleDefinitionItem
-        Public ModuleDefId As Integer
-        Public FriendlyName As String = ""
-        Public DesktopSrc As String = ""
+        Public Property ModuleDefId As Integer
+        Public Property FriendlyName As String = ""
+        Public Property DesktopSrc As String = ""
     End Class
 
     ''' <summary>
@@ -184,9 +184,9 @@ Namespace ASPNET.StarterKit.Portal
     Public Class TabItem
         Implements IComparable
 
-        Public TabId As Integer
-        Public TabName As String = ""
-        Public TabOrder As Integer
+        Public Property TabId As Integer
+        Public Property TabName As String = ""
+        Public Property TabOrder As Integer
 
         Public Function CompareTo(ByVal value As Object) As Integer Implements IComparable.CompareTo
             Return TabOrder.CompareTo(CType(value, TabItem).TabOrder)
@@ -197,10 +197,10 @@ Namespace ASPNET.StarterKit.Portal
     ''' A module in the pane editor's list.
     ''' </summary>
     Public Class ModuleItem
-        Public ModuleTitle As String = ""
-        Public ModuleId As Integer
-        Public ModuleDefId As Integer
-        Public ModuleOrder As Integer
+        Public Property ModuleTitle As String = ""
+        Public Property ModuleId As Integer
+        Public Property ModuleDefId As Integer
+        Public Property ModuleOrder As Integer
     End Class
 
     ''' <summary>

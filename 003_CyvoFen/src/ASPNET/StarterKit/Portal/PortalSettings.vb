@@ -74,57 +74,57 @@ Namespace ASPNET.StarterKit.Portal
     ''' One tab of the tab strip.
     ''' </summary>
     Public Class TabStripDetails
-        Public TabId As Integer
-        Public TabName As String = ""
-        Public TabOrder As Integer
+        Public Property TabId As Integer
+        Public Property TabName As String = ""
+        Public Property TabOrder As Integer
         ''' <summary>
         ''' Roles that see the tab, each followed by ";"; "All Users" is everyone.
         ''' </summary>
-        Public AuthorizedRoles As String = ""
+        Public Property AuthorizedRoles As String = ""
         ''' <summary>
         ''' Organisation rights that also show the tab ("type:org:right;...").
         ''' </summary>
-        Public AccessRights As String = ""
+        Public Property AccessRights As String = ""
     End Class
 
     ''' <summary>
     ''' The active tab with its modules (ModuleSettings) in module order.
     ''' </summary>
     Public Class TabSettings
-        Public TabIndex As Integer
-        Public TabId As Integer
-        Public TabName As String = ""
-        Public TabOrder As Integer
-        Public AuthorizedRoles As String = ""
-        Public AccessRights As String = ""
-        Public Modules As New ArrayList
+        Public Property TabIndex As Integer
+        Public Property TabId As Integer
+        Public Property TabName As String = ""
+        Public Property TabOrder As Integer
+        Public Property AuthorizedRoles As String = ""
+        Public Property AccessRights As String = ""
+        Public Property Modules As New ArrayList
     End Class
 
     ''' <summary>
     ''' One module placed on a tab.
     ''' </summary>
     Public Class ModuleSettings
-        Public ModuleId As Integer
-        Public ModuleDefID As Integer
-        Public ModuleOrder As Integer
-        Public PaneName As String = ""
-        Public ModuleTitle As String = ""
-        Public CacheTime As Integer
+        Public Property ModuleId As Integer
+        Public Property ModuleDefID As Integer
+        Public Property ModuleOrder As Integer
+        Public Property PaneName As String = ""
+        Public Property ModuleTitle As String = ""
+        Public Property CacheTime As Integer
         ''' <summary>
         ''' Roles that may edit the module, each followed by ";".
         ''' </summary>
-        Public AuthorizedEditRoles As String = ""
-        Public ShowMobile As Boolean
+        Public Property AuthorizedEditRoles As String = ""
+        Public Property ShowMobile As Boolean
         ''' <summary>
         ''' Organisation rights that see the module ("type:org:right;..."); empty for everyone who
         ''' sees the tab.
         ''' </summary>
-        Public AuthorizedAccessRights As String = ""
-        Public IsFrame As Boolean
+        Public Property AuthorizedAccessRights As String = ""
+        Public Property IsFrame As Boolean
         ''' <summary>
         ''' The module's control, relative to the application root, e.g. "DesktopModules/Signin.ascx".
         ''' </summary>
-        Public DesktopSrc As String = ""
+        Public Property DesktopSrc As String = ""
     End Class
 
 End Namespace

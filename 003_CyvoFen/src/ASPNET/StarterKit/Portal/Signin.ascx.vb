@@ -31,7 +31,9 @@ Namespace ASPNET.StarterKit.Portal
                 cn.Open()
                 cmd.ExecuteNonQuery()
             End Using
-            FormsAuthentication.RedirectFromLoginPage(userName, False)
+            ' Back to the same page, now signed in.
+            FormsAuthentication.SetAuthCookie(userName, False)
+            Response.Redirect(Request.RawUrl)
         End Sub
 
     End Class
