@@ -33,7 +33,7 @@ Public Class RecipeLoader
         qb.AppendJoin("INNER JOIN [Recipe.Recipes.Details] ON [Recipe.Recipes.Details].RecipeId = [Recipe.Recipes].RecipeId AND [Recipe.Recipes.Details].LanguageId = [Recipe.Languages].LanguageId")
         qb.AppendWhere("[Recipe.Groups].GroupId=@GroupId")
         qb.AppendOrderBy("[Recipe.Groups.Recipes].RecipeGroupSequenceNumber")
-        Using dt As DataTable = CyvoFen.Portal.Global.RecipeConnection.ExecuteDataTable(qb.GetSelectQuery, New System.Data.SqlClient.SqlParameter("@GroupId", ID))
+        Using dt As DataTable = ASPNET.StarterKit.Portal.Global.RecipeConnection.ExecuteDataTable(qb.GetSelectQuery, New System.Data.SqlClient.SqlParameter("@GroupId", ID))
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 For Each row As DataRow In dt.Rows
                     toReturn.Add(New VariationGroupRecipe(row))
@@ -50,7 +50,7 @@ Public Class RecipeLoader
         Dim toReturn As New Dictionary(Of Guid, VariationGroup)
         Dim qb As New TorreTo.Data.QueryBuilder(New CyvoFen.Recipe.DataObjects.RecipeGroup().QueryBuilder)
         qb.AppendWhere("SystemId=@SystemId")
-        Using dt As DataTable = CyvoFen.Portal.Global.RecipeConnection.ExecuteDataTable(qb.GetSelectQuery, New System.Data.SqlClient.SqlParameter("@SystemId", ID))
+        Using dt As DataTable = ASPNET.StarterKit.Portal.Global.RecipeConnection.ExecuteDataTable(qb.GetSelectQuery, New System.Data.SqlClient.SqlParameter("@SystemId", ID))
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 For Each row As DataRow In dt.Rows
                     toReturn.Add(CType(row("GroupId"), Guid), New VariationGroup(row))

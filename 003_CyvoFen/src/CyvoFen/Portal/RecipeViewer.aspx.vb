@@ -98,7 +98,7 @@ Public Partial Class RecipeViewer
 
     Public ReadOnly Property PortalVersion() As String
         Get
-            Return [Global].PortalVersion
+            Return ASPNET.StarterKit.Portal.Global.PortalVersion
         End Get
 
     End Property

@@ -133,7 +133,7 @@ Partial Public Class RecipeViewerNoNav
     Public ReadOnly Property PortalVersion() As String
         Get
 
-            Return CyvoFen.Portal.Global.PortalVersion
+            Return ASPNET.StarterKit.Portal.Global.PortalVersion
 
         End Get
     End Property
