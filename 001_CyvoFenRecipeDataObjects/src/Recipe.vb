@@ -822,7 +822,7 @@ Public Class Recipe
                             Next
                             .NoteTitle = d.NoteTitle
                             For Each p As RecipeUtensil In d.Utensils
-                                .AppendNote(p.Text)
+                                .AppendUtensil(p.Text)
                             Next
                             .UtensilTitle = d.UtensilTitle
                         End With

@@ -349,7 +349,7 @@ Partial Public MustInherit Class XMLIntegration
             detail.Utensils.Clear(True)
             For Each utensilNode As XmlNode In recipeNode.SelectNodes("utensils/utensil")
                 If utensilNode.InnerText.Length > 0 Then
-                    detail.AppendNote(utensilNode.InnerText)
+                    detail.AppendUtensil(utensilNode.InnerText)
                 End If
             Next
 
