@@ -72,11 +72,8 @@ Namespace ASPNET.StarterKit.Portal
         End Sub
 
         Public Function GetSingleModuleDefinition(ByVal moduleDefId As Integer) As ModuleDefinitionItem
-            Dim row As DataRow = PortalData.GetTable("select ModuleDefID, FriendlyName, DesktopSrc from ModuleDefinitions where ModuleDefID = @ModuleDefID", "@ModuleDefID", moduleDefId).Rows(0)
             Dim definition As New ModuleDefinitionItem
-            definition.ModuleDefId = DBInt(row("ModuleDefID"))
-            definition.FriendlyName = DBStr(row("FriendlyName"))
-            definition.DesktopSrc = DBStr(row("DesktopSrc"))
+            definition.FriendlyName = DBStr(PortalData.GetTable("select FriendlyName from ModuleDefinitions where ModuleDefID = @ModuleDefID", "@ModuleDefID", moduleDefId).Rows(0)("FriendlyName"))
             Return definition
         End Function
 
@@ -173,9 +170,7 @@ Namespace ASPNET.StarterKit.Portal
     End Class
 
     Public Class ModuleDefinitionItem
-        Public Property ModuleDefId As Integer
         Public Property FriendlyName As String = ""
-        Public Property DesktopSrc As String = ""
     End Class
 
     ''' <summary>

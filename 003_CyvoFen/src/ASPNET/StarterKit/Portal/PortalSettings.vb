@@ -45,8 +45,6 @@ Namespace ASPNET.StarterKit.Portal
             Dim current As TabStripDetails = CType(DesktopTabs(active), TabStripDetails)
             ActiveTab.TabIndex = active
             ActiveTab.TabId = current.TabId
-            ActiveTab.TabName = current.TabName
-            ActiveTab.TabOrder = current.TabOrder
             ActiveTab.AuthorizedRoles = current.AuthorizedRoles
             ActiveTab.AccessRights = current.AccessRights
 
@@ -93,8 +91,6 @@ Namespace ASPNET.StarterKit.Portal
     Public Class TabSettings
         Public Property TabIndex As Integer
         Public Property TabId As Integer
-        Public Property TabName As String = ""
-        Public Property TabOrder As Integer
         Public Property AuthorizedRoles As String = ""
         Public Property AccessRights As String = ""
         Public Property Modules As New ArrayList
