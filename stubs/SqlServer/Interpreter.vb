@@ -274,6 +274,12 @@ Public Class Session
         Dim targets = AssignmentTargets(t)
         Dim sql = tr.Translate(t)
         Dim rs = Fetch(sql, tr, SelectItemTypes(t))
+        Dim unnamed = UnnamedItems(t)
+        If unnamed IsNot Nothing AndAlso unnamed.Count = rs.Columns.Count Then
+            For c = 0 To unnamed.Count - 1
+                If unnamed(c) Then rs.Columns(c).Name = ""     ' SQL Server names no expression without an alias
+            Next
+        End If
         RowCount = rs.Rows.Count
         If targets IsNot Nothing Then
             If rs.Rows.Count > 0 Then
@@ -509,6 +515,33 @@ Public Class Session
             Else
                 r.Add(Nothing)
             End If
+        Next
+        Return r
+    End Function
+
+    ''' <summary>For each outer select item: True if it is an expression without alias; Nothing with a *.</summary>
+    Private Shared Function UnnamedItems(ByVal t As List(Of Token)) As List(Of Boolean)
+        If Not t(0).IsWord("SELECT") Then Return Nothing
+        Dim i = 1
+        If i < t.Count AndAlso (t(i).IsWord("DISTINCT") OrElse t(i).IsWord("ALL")) Then i += 1
+        If i < t.Count AndAlso t(i).IsWord("TOP") Then
+            i += If(i + 1 < t.Count AndAlso t(i + 1).IsOp("("), Translator.Closing(t, i + 1) - i + 1, 2)
+            If i < t.Count AndAlso t(i).IsWord("PERCENT") Then i += 1
+        End If
+        Dim r As New List(Of Boolean)
+        For Each item In SplitCommas(t, i, t.Count, True)
+            Dim a = item.Item1, b = item.Item2
+            If b <= a Then Return Nothing
+            If t(b - 1).IsOp("*") Then Return Nothing
+            Dim dotted = True
+            For j = a To b - 1
+                If Not (If((j - a) Mod 2 = 0, t(j).IsName, t(j).IsOp("."))) Then dotted = False
+            Next
+            Dim last = t(b - 1), prev = If(b - 2 >= a, t(b - 2), Nothing)
+            Dim aliased = (last.IsName OrElse last.Kind = TokenKind.Str) AndAlso prev IsNot Nothing AndAlso
+                (prev.IsWord("AS") OrElse prev.IsOp(")") OrElse prev.Kind = TokenKind.Number OrElse prev.Kind = TokenKind.Str OrElse prev.IsName)
+            Dim assigned = b - a > 2 AndAlso t(a).IsName AndAlso t(a + 1).IsOp("=")
+            r.Add(Not (dotted OrElse aliased OrElse assigned))
         Next
         Return r
     End Function
@@ -938,6 +971,7 @@ Public Class Session
 
     ''' <summary>A procedure by name, system procedures included; returns the RETURN value.</summary>
     Public Function ExecuteProcedure(ByVal name As String, ByVal args As List(Of Argument)) As Integer
+        If name.StartsWith("sys.", StringComparison.OrdinalIgnoreCase) Then name = name.Substring(4)
         Select Case name.ToLowerInvariant()
             Case "sp_executesql"
                 If args.Count = 0 Then Throw New SqlError(201, "Procedure or function 'sp_executesql' expects parameter '@statement', which was not supplied.")

@@ -134,7 +134,9 @@ Public Class Translator
                 If i + 3 < b AndAlso t(i + 2).IsOp(".") AndAlso t(i + 3).IsName AndAlso Not (r.Count > 0 AndAlso r(r.Count - 1).IsOp(".")) Then
                     i += 3 : Continue While  ' db..x -> x
                 End If
-                If k.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso t(i + 2).IsName AndAlso Not (r.Count > 0 AndAlso r(r.Count - 1).IsOp(".")) Then
+                If k.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso t(i + 2).IsName AndAlso Not (r.Count > 0 AndAlso r(r.Count - 1).IsOp(".")) AndAlso
+                   Not (i + 3 < b AndAlso t(i + 3).IsOp("(") AndAlso Not (r.Count > 0 AndAlso (r(r.Count - 1).IsWord("INTO") OrElse r(r.Count - 1).IsWord("REFERENCES")))) Then
+                    ' dbo.f( stays: a user function (not INSERT INTO dbo.t (columns))
                     i += 2 : Continue While
                 End If
                 If (k.Text.Equals("sys", StringComparison.OrdinalIgnoreCase) OrElse k.Text.Equals("INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase)) AndAlso t(i + 2).IsName Then
