@@ -123,7 +123,9 @@ Public Class SqlType
             Case SqlKind.Float, SqlKind.Real
                 Return ToDouble(v)
             Case SqlKind.Money, SqlKind.Decimal
-                Return Math.Round(ToDouble(v), Scale)
+                Dim d = ToDouble(v)
+                If Math.Abs(d) >= 7.9E+27 Then Return d
+                Return CDbl(Math.Round(CDec(d), Scale, MidpointRounding.AwayFromZero))
             Case SqlKind.DateTime
                 Return ToDateTime(v).ToString(DateFormat, CultureInfo.InvariantCulture)
             Case SqlKind.Guid
