@@ -117,3 +117,130 @@ GO
 CREATE VIEW Portal_Users AS
 SELECT UserID, Name, Email FROM Users
 GO
+-- A user's own user name and password for each password category (ManageUsers, TaskListDB).
+CREATE PROCEDURE Portal_GetUserPasswordCats
+AS
+SELECT PasswordCatID, PasswordCatTitle FROM Portal_UserPasswordCats ORDER BY PasswordCatTitle, PasswordCatID
+GO
+CREATE PROCEDURE Portal_GetUserPasswordDataByUserID
+    @UserID int,
+    @PasswordCatID int
+AS
+SELECT UserName, Password FROM Portal_UserCatPasswords WHERE UserID = @UserID AND PasswordCatID = @PasswordCatID
+GO
+CREATE PROCEDURE Portal_AddUserPasswordData
+    @UserID int,
+    @PasswordCatID int,
+    @UserName varchar(50),
+    @Password varchar(50)
+AS
+INSERT INTO Portal_UserCatPasswords (UserID, PasswordCatID, UserName, Password) VALUES (@UserID, @PasswordCatID, @UserName, @Password)
+GO
+CREATE PROCEDURE Portal_UpdateUserPasswordData
+    @UserID int,
+    @PasswordCatID int,
+    @UserName varchar(50),
+    @Password varchar(50)
+AS
+UPDATE Portal_UserCatPasswords SET UserName = @UserName, Password = @Password WHERE UserID = @UserID AND PasswordCatID = @PasswordCatID
+GO
+-- Organisations: types, organisations (and the organisations they contain), roles, rights, the
+-- rights a role grants or lets infer, and users' roles in organisations; read through the views
+-- below (PortalGlobals.RolesAndRights).
+CREATE TABLE OrgTypes (
+    OrgTypeID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Name nvarchar(50) NOT NULL,
+    Description nvarchar(256) NULL,
+    OrgTypeCode nvarchar(50) NULL,
+    OrgMembersType int NULL,
+    Deleted bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE Orgs (
+    OrgID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OrgTypeID int NOT NULL,
+    Name nvarchar(100) NOT NULL,
+    Description nvarchar(256) NULL,
+    OrgCode nvarchar(50) NULL,
+    Deleted bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE OrgMemberOrgs (
+    OrgID int NOT NULL,
+    MemberOrgID int NOT NULL
+)
+GO
+CREATE TABLE OrgRoles (
+    OrgRoleID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OrgTypeID int NOT NULL,
+    Name nvarchar(50) NOT NULL,
+    Description nvarchar(256) NULL,
+    RoleCode nvarchar(50) NULL,
+    IsInferrable bit NOT NULL DEFAULT 0,
+    Deleted bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE OrgRights (
+    OrgRightID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OrgTypeID int NOT NULL,
+    Name nvarchar(50) NOT NULL,
+    Description nvarchar(256) NULL,
+    RightsCode nvarchar(50) NULL,
+    IsInferrable bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE OrgRoleRights (
+    OrgRoleID int NOT NULL,
+    OrgRightID int NOT NULL
+)
+GO
+CREATE TABLE OrgRoleInferredRights (
+    OrgRoleID int NOT NULL,
+    OrgRightID int NOT NULL
+)
+GO
+CREATE TABLE UserOrgRoles (
+    UserID int NOT NULL,
+    OrgID int NOT NULL,
+    OrgRoleID int NOT NULL
+)
+GO
+CREATE VIEW OrgTypesView AS
+SELECT OrgTypeID, Name, Description, OrgTypeCode, OrgMembersType, Deleted FROM OrgTypes
+GO
+CREATE VIEW OrgsView AS
+SELECT OrgID, OrgTypeID, Name, Description, OrgCode, Deleted FROM Orgs
+GO
+CREATE VIEW OrgRolesView AS
+SELECT r.OrgRoleID, r.OrgTypeID, t.Name AS OrgTypeName, r.Name, r.Description, r.RoleCode, r.IsInferrable, r.Deleted
+FROM OrgRoles r INNER JOIN OrgTypes t ON t.OrgTypeID = r.OrgTypeID
+GO
+CREATE VIEW OrgRightsView AS
+SELECT OrgRightID, OrgTypeID, Name, Description, RightsCode, IsInferrable FROM OrgRights
+GO
+CREATE VIEW OrgRoleRightsView AS
+SELECT OrgRoleID, OrgRightID FROM OrgRoleRights
+GO
+CREATE VIEW OrgRoleInferredRightsView AS
+SELECT OrgRoleID, OrgRightID FROM OrgRoleInferredRights
+GO
+CREATE VIEW UserOrgRolesView AS
+SELECT UserID, OrgID, OrgRoleID FROM UserOrgRoles
+GO
+CREATE VIEW OrgMemberOrgsView AS
+SELECT m.OrgID, m.MemberOrgID, p.OrgCode AS ParentOrgCode, c.OrgCode AS ChildOrgCode
+FROM OrgMemberOrgs m INNER JOIN Orgs p ON p.OrgID = m.OrgID INNER JOIN Orgs c ON c.OrgID = m.MemberOrgID
+GO
+-- Every organisation with the ones it contains at any depth.
+CREATE VIEW OrgAllMemberOrgsView AS
+WITH AllMembers (ParentOrgID, MemberOrgID) AS (
+    SELECT OrgID, MemberOrgID FROM OrgMemberOrgs
+    UNION ALL
+    SELECT a.ParentOrgID, m.MemberOrgID FROM AllMembers a INNER JOIN OrgMemberOrgs m ON m.OrgID = a.MemberOrgID
+)
+SELECT a.ParentOrgID, p.OrgCode AS ParentOrgCode, pt.OrgTypeCode AS ParentOrgTypeCode,
+    a.MemberOrgID, c.OrgCode AS MemberOrgCode, ct.OrgTypeCode AS MemberOrgTypeCode
+FROM AllMembers a
+INNER JOIN Orgs p ON p.OrgID = a.ParentOrgID INNER JOIN OrgTypes pt ON pt.OrgTypeID = p.OrgTypeID
+INNER JOIN Orgs c ON c.OrgID = a.MemberOrgID INNER JOIN OrgTypes ct ON ct.OrgTypeID = c.OrgTypeID
+GO

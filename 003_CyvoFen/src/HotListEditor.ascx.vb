@@ -211,7 +211,7 @@ Public Class HotListEditor
         ' Blank or whitespace-only names are ignored.
         If HotListName.Text = "" Then Exit Sub
         Dim x As XMLDocumentEx = modCyvoFen.HotListConfig(ModuleID)
-        Dim n As Xml.XmlNode = HotListNode(x, HotListName.Text, True)
+        Dim n As System.Xml.XmlNode = HotListNode(x, HotListName.Text, True)
         ' The document is assigned back before BindLists rereads it.
         HotListConfig(ModuleID) = x
         BindLists()
@@ -223,7 +223,7 @@ Public Class HotListEditor
         ' The delete button is only visible while a list is selected; see BindHotList.
         Dim strHotListName As String = HotListNames.SelectedItem.Text
         Dim x As XMLDocumentEx = modCyvoFen.HotListConfig(ModuleID)
-        Dim n As Xml.XmlNode = HotListNode(x, strHotListName, False)
+        Dim n As System.Xml.XmlNode = HotListNode(x, strHotListName, False)
         If Not IsNothing(n) Then
             x.RemoveElement(n)
         End If
@@ -274,7 +274,7 @@ Public Class HotListEditor
 
     Private Sub AddHotList(ByVal HotListName As String, ByVal SortExpression As String)
         Dim x As XMLDocumentEx = modCyvoFen.HotListConfig(ModuleID)
-        Dim n As Xml.XmlNode = HotListNode(x, HotListName, True)
+        Dim n As System.Xml.XmlNode = HotListNode(x, HotListName, True)
         HotListConfig(ModuleID) = x
         modCyvoFen.HotListSortExpression(ModuleID, HotListName) = SortExpression
     End Sub

@@ -26,7 +26,7 @@ Public Class Permissions_editor
 #End Region
 
     Public Event PermissionsChanged(ByVal sender As Object, ByVal PermissionsString As String)
-    Protected WithEvents RightsSelector As RightsSelector
+    Protected WithEvents RightsSelector As OrgSelector
     Private bAllowEdit As Boolean = False
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -91,7 +91,7 @@ Public Module Tracing
 
 
     End Sub
-    Public Sub Trace(ByVal Subject As String, ByVal Message As String, Optional ByVal TraceLevel As TraceLevel = TraceLevel.Normal)
+    Public Sub Trace(ByVal Subject As String, Optional ByVal Message As String = "", Optional ByVal TraceLevel As TraceLevel = TraceLevel.Normal)
         ' The check comes before Initialize. Before initialization the level is Normal, so High,
         ' Debug and Verbose calls never trigger Initialize.
         If TraceLevel > CurrentTraceLevel Then Exit Sub

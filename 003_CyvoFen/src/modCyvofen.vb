@@ -1316,7 +1316,7 @@ Partial Public Module modCyvoFen
         End Set
     End Property
 
-    Public ReadOnly Property HotListCategoriesFilter(ByVal ModuleID As Integer, ByVal HotListName As String) As String
+    Public Property HotListCategoriesFilter(ByVal ModuleID As Integer, ByVal HotListName As String) As String
         Get
             Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
             Dim node As XmlNode = HotListNode(doc, HotListName, False)
@@ -1326,9 +1326,14 @@ Partial Public Module modCyvoFen
                 Return CStr(doc(node, "Categories"))
             End If
         End Get
+        Set(ByVal Value As String)
+            Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
+            doc(HotListNode(doc, HotListName, True), "Categories") = Value
+            HotListConfig(ModuleID) = doc
+        End Set
     End Property
 
-    Public ReadOnly Property HotListItemsFilter(ByVal ModuleID As Integer, ByVal HotListName As String) As String
+    Public Property HotListItemsFilter(ByVal ModuleID As Integer, ByVal HotListName As String) As String
         Get
             Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
             Dim node As XmlNode = HotListNode(doc, HotListName, False)
@@ -1338,9 +1343,14 @@ Partial Public Module modCyvoFen
                 Return CStr(doc(node, "Items"))
             End If
         End Get
+        Set(ByVal Value As String)
+            Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
+            doc(HotListNode(doc, HotListName, True), "Items") = Value
+            HotListConfig(ModuleID) = doc
+        End Set
     End Property
 
-    Public ReadOnly Property HotListSortExpression(ByVal ModuleID As Integer, ByVal HotListName As String) As String
+    Public Property HotListSortExpression(ByVal ModuleID As Integer, ByVal HotListName As String) As String
         Get
             Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
             Dim node As XmlNode = HotListNode(doc, HotListName, False)
@@ -1350,6 +1360,11 @@ Partial Public Module modCyvoFen
                 Return CStr(doc(node, "SortExpression"))
             End If
         End Get
+        Set(ByVal Value As String)
+            Dim doc As XMLDocumentEx = HotListConfig(ModuleID)
+            doc(HotListNode(doc, HotListName, True), "SortExpression") = Value
+            HotListConfig(ModuleID) = doc
+        End Set
     End Property
 
     '======================================

@@ -51,12 +51,12 @@ Namespace Telerik.WebControls
 
         Protected Overrides Sub RenderContents(ByVal writer As HtmlTextWriter)
             Dim tabs As TabCollection = TabCollection
-            writer.AddAttribute(HtmlTextWriterAttribute.Class, "TabStrip")
+            writer.AddAttribute(HtmlTextWriterAttribute.Class, "RadTabs")
             writer.RenderBeginTag(HtmlTextWriterTag.Div)
             For i As Integer = 0 To tabs.Count - 1
                 Dim tab As Tab = tabs(i)
                 If Not tab.Visible Then Continue For
-                writer.AddAttribute(HtmlTextWriterAttribute.Class, If(i = SelectedIndex, "Tab SelectedTab", If(tab.Enabled, "Tab", "Tab DisabledTab")))
+                writer.AddAttribute(HtmlTextWriterAttribute.Class, If(i = SelectedIndex, "RadTab RadTabSelected", If(tab.Enabled, "RadTab", "RadTab RadTabDisabled")))
                 If tab.Enabled Then
                     writer.AddAttribute(HtmlTextWriterAttribute.Href, Page.ClientScript.GetPostBackClientHyperlink(Me, CStr(i), True))
                     writer.RenderBeginTag(HtmlTextWriterTag.A)
@@ -70,7 +70,7 @@ Namespace Telerik.WebControls
             For Each child As Control In Controls
                 If TypeOf child Is Tab Then
                     If Not child.Visible Then Continue For
-                    writer.AddAttribute(HtmlTextWriterAttribute.Class, "TabPage")
+                    writer.AddAttribute(HtmlTextWriterAttribute.Class, "RadTabPage")
                     If CType(child, Tab).TabIndex <> SelectedIndex Then writer.AddStyleAttribute(HtmlTextWriterStyle.Display, "none")
                     writer.RenderBeginTag(HtmlTextWriterTag.Div)
                     child.RenderControl(writer)
@@ -92,7 +92,7 @@ Namespace Telerik.WebControls
 
         Public Property Text As String
             Get
-                Return If(CStr(ViewState("Text")), ID)
+                Return If(CStr(ViewState("Text")), "")
             End Get
             Set(ByVal value As String)
                 ViewState("Text") = value

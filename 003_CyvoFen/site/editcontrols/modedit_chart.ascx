@@ -1,0 +1,1 @@
+<%@ Control AutoEventWireup="false" Inherits="modedit_chart" %>
