@@ -52,6 +52,16 @@ Public Class PortalSite
         Return _ports(i)
     End Function
 
+    ''' <summary>
+    ''' Runs a command on the portal database and returns its first value.
+    ''' </summary>
+    Public Function Sql(ByVal command As String) As Object
+        Using cn As New SqlClient.SqlConnection("server=127.0.0.1," & FreePort(2) & ";database=recipe.portal;uid=sa;pwd=portal;"), cmd As New SqlClient.SqlCommand(command, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Run("bash", "'" & Path.Combine(_part, "stop.sh") & "'")
         Directory.Delete(_work, True)
@@ -67,6 +77,7 @@ Public Class Browser
     Private ReadOnly _cookies As New CookieContainer
     Public Page As String = ""
     Public Location As String = ""
+    Public UserAgent As String = ""
 
     Public Sub New(ByVal site As PortalSite)
         _site = site.Url
@@ -90,7 +101,8 @@ Public Class Browser
         Next
         If linkText <> "" Then form("__EVENTTARGET") = Regex.Match(Page, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)"">" & linkText & "<").Groups(1).Value
         For i As Integer = 0 To fields.Length - 2 Step 2
-            form(Regex.Match(Page, "name=""([^""]*\$" & fields(i) & ")""").Groups(1).Value) = fields(i + 1)
+            Dim named As Match = Regex.Match(Page, "name=""((?:[^""]*\$)?" & fields(i) & ")""")
+            form(If(named.Success, named.Groups(1).Value, fields(i))) = fields(i + 1)
         Next
         Return Send(path, String.Join("&", form.Select(Function(f) WebUtility.UrlEncode(f.Key) & "=" & WebUtility.UrlEncode(f.Value))))
     End Function
@@ -99,6 +111,7 @@ Public Class Browser
         Dim request As HttpWebRequest = CType(WebRequest.Create(_site & path.TrimStart("/"c)), HttpWebRequest)
         request.CookieContainer = _cookies
         request.AllowAutoRedirect = False
+        If UserAgent <> "" Then request.UserAgent = UserAgent
         If body IsNot Nothing Then
             request.Method = "POST"
             request.ContentType = "application/x-www-form-urlencoded"

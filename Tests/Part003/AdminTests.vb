@@ -1,0 +1,212 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' The portal's administration in a browser session against the started site: users and their
+''' roles, passwords and password categories; the tab layout; a module's settings and its editors.
+''' </summary>
+Public Class AdminTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly _site As PortalSite
+
+    Public Sub New(ByVal site As PortalSite)
+        _site = site
+    End Sub
+
+    Private Function SignIn(ByVal email As String, ByVal password As String) As Browser
+        Dim b As New Browser(_site)
+        b.Get("DesktopDefault.aspx")
+        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", password, "SigninBtn", "Sign In")
+        If b.Location <> "" Then b.Get(b.Location)
+        Return b
+    End Function
+
+    ''' <summary>
+    ''' The admin creates a user with this e-mail and password; returns the user's page.
+    ''' </summary>
+    Private Function CreateUser(ByVal admin As Browser, ByVal email As String, ByVal password As String) As String
+        admin.Get("Admin/ManageUsers.aspx")
+        Dim created As String = admin.Location
+        admin.Get(created)
+        admin.PostBack(created, "Apply Changes", "Email", email, "FullName", "Cook", "Password", password, "ConfirmPassword", password)
+        Dim page As String = admin.Location
+        admin.Get(page)
+        Return page
+    End Function
+
+    ''' <summary>
+    ''' A module of the message center (whose editor is modedit_messagecenter) on a tab of its own.
+    ''' </summary>
+    Private Function AddMessageModule(ByVal tabId As Object, ByVal title As String) As Integer
+        Return CInt(_site.Sql("INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame) " &
+            "SELECT " & tabId & ", ModuleDefID, 9, 'ContentPane', '" & title & "', 'Admins;', 0, 0, '', 0 FROM ModuleDefinitions WHERE FriendlyName = 'Message Center'; SELECT SCOPE_IDENTITY()"))
+    End Function
+
+    Private Function AddTab() As Object
+        Return _site.Sql("INSERT INTO Tabs (PortalID, TabOrder, TabName, AuthorizedRoles, MobileTabName, ShowMobile, AccessRights) VALUES (1, 9, 'Spare', '', '', 0, ''); SELECT SCOPE_IDENTITY()")
+    End Function
+
+    ''' <summary>
+    ''' The desktop page from the pane's cell to the next column's (or the form's end).
+    ''' </summary>
+    Private Shared Function Pane(ByVal page As String, ByVal name As String, ByVal nextColumn As String) As String
+        Return Regex.Match(page, "<td id=""" & name & """.*?(<td (id|class)=""" & nextColumn & """|</form>)", RegexOptions.Singleline).Value
+    End Function
+
+    <Fact>
+    Public Sub CreatedUserWithARoleSignsInAndSeesTheRolesTabs()
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim page As String = CreateUser(admin, "cook@example.com", "pw1")
+        Assert.Contains("Manage User: cook@example.com", admin.Page)
+        Assert.Equal({"Home"}, SignIn("cook@example.com", "pw1").Tabs())
+
+        admin.PostBack(page, "Add user to this role", "allRoles", "1")
+        Assert.Matches(">Remove</a>\s*Admins", admin.Page)
+        Assert.Equal({"Home", "Admin"}, SignIn("cook@example.com", "pw1").Tabs())
+    End Sub
+
+    <Fact>
+    Public Sub ChangedPasswordRefusesTheOldOne()
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim page As String = CreateUser(admin, "baker@example.com", "old")
+        admin.PostBack(page, "Apply Changes", "Password", "new", "ConfirmPassword", "new")
+        Assert.Contains("Login Failed!", SignIn("baker@example.com", "old").Page)
+        Assert.Contains("Welcome baker@example.com!", SignIn("baker@example.com", "new").Page)
+    End Sub
+
+    <Fact>
+    Public Sub MismatchedPasswordConfirmationShowsItsMessage()
+        Dim admin As Browser = SignIn("admin", "admin")
+        admin.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
+        admin.Get("Admin/ManageUsers.aspx?username=admin")
+        Assert.Contains("CompareValidator1.controltovalidate = ""ConfirmPassword"";", admin.Page)
+        Assert.Contains("CompareValidator1.controltocompare = ""Password"";", admin.Page)
+        Assert.Matches("<span id=""CompareValidator1""[^>]*>Password fields do not match.</span>", admin.Page)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordCategoryIsAddedKeepsCredentialsIsRenamedAndDeleted()
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim page As String = CreateUser(admin, "clerk@example.com", "pw")
+        admin.PostBack(page, "Add category")
+        admin.PostBack(page, "Update", "txtNewPasswordCat", "Payroll")
+        Dim category As String = Regex.Match(admin.Page, "<option selected=""selected"" value=""(\d+)"">Payroll</option>").Groups(1).Value
+        Assert.NotEqual("", category)
+
+        admin.PostBack(page, "Save credentials", "cmbPasswordCats", category, "txtAltUserName", "clerk7", "txtAltPassword", "s3cret")
+        admin.Get(page)
+        Assert.Matches("value=""clerk7""[^>]*name=""txtAltUserName""", admin.Page)
+        Assert.Matches("value=""s3cret""[^>]*name=""txtAltPassword""", admin.Page)
+
+        admin.PostBack(page, "", "cmbPasswordCats", category, "btEditPasswordCat.x", "1", "btEditPasswordCat.y", "1")
+        admin.PostBack(page, "Update", "txtNewPasswordCat", "Wages")
+        Assert.Contains("value=""" & category & """>Wages</option>", admin.Page)
+
+        admin.PostBack(page, "", "cmbPasswordCats", category, "btDeletePasswordCat.x", "1", "btDeletePasswordCat.y", "1")
+        Assert.DoesNotContain(">Wages</option>", admin.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ModuleMovedToAnotherPaneShowsThereOnTheDesktop()
+        Dim admin As Browser = SignIn("admin", "admin")
+        admin.Get("DesktopDefault.aspx?tabindex=0&tabid=1")
+        Dim layout As String = Regex.Match(admin.Page, "href=/(Admin/TabLayout\.aspx\?tabid=1) ").Groups(1).Value
+        admin.Get(layout)
+        admin.PostBack(layout, "", "LeftPane\$ModulesList", "1", "LeftPane$RightBtn.x", "1", "LeftPane$RightBtn.y", "1")
+        Dim anonymous As New Browser(_site)
+        anonymous.Get("DesktopDefault.aspx")
+        Assert.Contains("$SigninBtn", Pane(anonymous.Page, "ContentPane", "RightPane"))
+        Assert.DoesNotContain("$SigninBtn", Pane(anonymous.Page, "LeftPane", "ContentColumn"))
+
+        admin.Get(layout)
+        admin.PostBack(layout, "", "ContentPane\$ModulesList", "1", "ContentPane$LeftBtn.x", "1", "ContentPane$LeftBtn.y", "1")
+        anonymous.Get("DesktopDefault.aspx")
+        Assert.Contains("$SigninBtn", Pane(anonymous.Page, "LeftPane", "ContentColumn"))
+    End Sub
+
+    <Fact>
+    Public Sub PaneSettingsAreSavedAndShapeThePaneOnTheDesktop()
+        Dim admin As Browser = SignIn("admin", "admin")
+        admin.Get("Admin/TabLayout.aspx?tabid=1")
+        admin.PostBack("Admin/TabLayout.aspx?tabid=1", "Pane settings...")
+        admin.PostBack("Admin/TabLayout.aspx?tabid=1", "Update", "LeftPane\$txtWidth", "240", "LeftPane\$txtBGColor", "#ffeecc", "LeftPane\$EmptyAction", "Pad")
+        Dim anonymous As New Browser(_site)
+        anonymous.Get("DesktopDefault.aspx")
+        Assert.Matches("<td id=""LeftPane""[^>]*width=""240""", anonymous.Page)
+        Assert.Matches("<td id=""LeftPane""[^>]*bgcolor=""#ffeecc""", anonymous.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ModulesAreOrderedWithinAPaneAndDeleted()
+        Dim tabId As Object = AddTab()
+        Dim first As Integer = AddMessageModule(tabId, "First")
+        Dim second As Integer = AddMessageModule(tabId, "Second")
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim layout As String = "Admin/TabLayout.aspx?tabid=" & tabId.ToString()
+        admin.Get(layout)
+        Assert.Matches("First - Message Center</option>\s*<option value=""" & second & """>Second", admin.Page)
+
+        admin.PostBack(layout, "", "ContentPane\$ModulesList", CStr(second), "ContentPane$btnMoveUpInPane.x", "1", "ContentPane$btnMoveUpInPane.y", "1")
+        admin.Get(layout)
+        Assert.Matches("Second - Message Center</option>\s*<option value=""" & first & """>First", admin.Page)
+
+        admin.PostBack(layout, "", "ContentPane\$ModulesList", CStr(first), "ContentPane$btnDeleteModule.x", "1", "ContentPane$btnDeleteModule.y", "1")
+        admin.Get(layout)
+        Assert.DoesNotContain(">First - ", admin.Page)
+        Assert.Contains(">Second - Message Center</option>", admin.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ModuleTitleAndEditRolesAreSavedInItsSettings()
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim settings As String = "Admin/modulesettings.aspx?tabid=1&mid=1"
+        admin.Get(settings)
+        admin.PostBack(settings, "Apply", "moduleTitle", "Members", "cacheTime", "0", "authEditRoles\$0", "All Users")
+        Dim anonymous As New Browser(_site)
+        anonymous.Get("DesktopDefault.aspx")
+        Assert.Contains(">Members</span>", anonymous.Page)
+        anonymous.Get(settings)
+        Assert.Equal("", anonymous.Location)
+
+        admin.Get(settings)
+        admin.PostBack(settings, "Apply", "moduleTitle", "Account Login", "cacheTime", "0", "authEditRoles\$1", "1")
+        anonymous.Get(settings)
+        Assert.Equal("/Admin/EditAccessDenied.aspx", anonymous.Location)
+        anonymous.Get(anonymous.Location)
+        Assert.Contains("You do not have permission", anonymous.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ModuleEditorSettingsAreSavedAndReadBack()
+        Dim tabId As Object = AddTab()
+        Dim moduleId As Integer = AddMessageModule(tabId, "Inbox")
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
+        admin.Get(settings)
+        Assert.Contains(">Messages</a>", admin.Page)
+        admin.PostBack(settings, "Apply", "moduleTitle", "Inbox", "cacheTime", "0", "MailboxList", "out", "GridWidth", "420")
+        Assert.Contains("The settings are saved.", admin.Page)
+
+        admin.Get(settings)
+        Assert.Contains("<option selected=""selected"" value=""out"">", admin.Page)
+        Assert.Matches("value=""420""[^>]*name=""[^""]*\$GridWidth""", admin.Page)
+    End Sub
+
+    <Fact>
+    Public Sub AccessRightChosenInTheSecurityTabIsSaved()
+        Dim tabId As Object = AddTab()
+        Dim moduleId As Integer = AddMessageModule(tabId, "Notes")
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
+        admin.Get(settings)
+        admin.PostBack(settings, "Add access right...")
+        Dim orgTypes As String = Regex.Match(admin.Page, "name=""([^""]*\$RightsSelector\$OrgTypes)""").Groups(1).Value
+        admin.PostBack(settings, "", "__EVENTTARGET", orgTypes, "OrgTypes", "-3")
+        admin.PostBack(settings, "", "btnSelect", "Add")
+        admin.PostBack(settings, "Apply", "moduleTitle", "Notes", "cacheTime", "0")
+        Assert.Equal("-3:0:0", _site.Sql("SELECT AccessRights FROM Modules WHERE ModuleID = " & moduleId))
+        admin.Get(settings)
+        Assert.Matches("Authenticated : Any : Any", admin.Page)
+    End Sub
+
+End Class
