@@ -1,5 +1,3 @@
-Imports System.Xml
-
 ''' <summary>
 ''' The parts of modCyvoFen that its other members and the hot-list editor call: the signed-in
 ''' user, and a module's hot list by name.
@@ -22,13 +20,13 @@ Partial Public Module modCyvoFen
     ''' The HotLists/HotList element whose Name is HotListName; with Create, a missing one is added.
     ''' Else Nothing when there is none.
     ''' </summary>
-    Public Function HotListNode(ByVal doc As XMLDocumentEx, ByVal HotListName As String, ByVal Create As Boolean) As XmlNode
-        Dim lists As XmlNode = doc.GetNodeOrCreate(doc.GetRootNode(), "HotLists")
-        For Each node As XmlNode In doc.GetNodes(lists, "HotList")
+    Public Function HotListNode(ByVal doc As XMLDocumentEx, ByVal HotListName As String, ByVal Create As Boolean) As System.Xml.XmlNode
+        Dim lists As System.Xml.XmlNode = doc.GetNodeOrCreate(doc.GetRootNode(), "HotLists")
+        For Each node As System.Xml.XmlNode In doc.GetNodes(lists, "HotList")
             If CStr(doc(node, "Name")) = HotListName Then Return node
         Next
         If Not Create Then Return Nothing
-        Dim newNode As XmlNode = doc.AppendChildElement(lists, "HotList")
+        Dim newNode As System.Xml.XmlNode = doc.AppendChildElement(lists, "HotList")
         doc(newNode, "Name") = HotListName
         Return newNode
     End Function

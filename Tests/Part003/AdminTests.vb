@@ -35,11 +35,12 @@ Public Class AdminTests
     End Function
 
     ''' <summary>
-    ''' A module of the message center (whose editor is modedit_messagecenter) on a tab of its own.
+    ''' A module of the message center (whose editor is modedit_messagecenter), or of another
+    ''' definition, on a tab of its own.
     ''' </summary>
-    Private Function AddMessageModule(ByVal tabId As Object, ByVal title As String) As Integer
+    Private Function AddMessageModule(ByVal tabId As Object, ByVal title As String, Optional ByVal definition As String = "Message Center") As Integer
         Return CInt(_site.Sql("INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame) " &
-            "SELECT " & tabId & ", ModuleDefID, 9, 'ContentPane', '" & title & "', 'Admins;', 0, 0, '', 0 FROM ModuleDefinitions WHERE FriendlyName = 'Message Center'; SELECT SCOPE_IDENTITY()"))
+            "SELECT " & tabId & ", ModuleDefID, 9, 'ContentPane', '" & title & "', 'Admins;', 0, 0, '', 0 FROM ModuleDefinitions WHERE FriendlyName = '" & definition & "'; SELECT SCOPE_IDENTITY()"))
     End Function
 
     Private Function AddTab() As Object
@@ -190,6 +191,22 @@ Public Class AdminTests
         admin.Get(settings)
         Assert.Contains("<option selected=""selected"" value=""out"">", admin.Page)
         Assert.Matches("value=""420""[^>]*name=""[^""]*\$GridWidth""", admin.Page)
+    End Sub
+
+    <Fact>
+    Public Sub HotListsAddedInTheHotListEditorAreKeptForTheModule()
+        _site.Sql("INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Sales Hot List', 'DesktopModules/SalesHotList.ascx')")
+        Dim tabId As Object = AddTab()
+        Dim moduleId As Integer = AddMessageModule(tabId, "Hot", "Sales Hot List")
+        Dim admin As Browser = SignIn("admin", "admin")
+        Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
+        admin.Get(settings)
+        admin.PostBack(settings, "Add", "HotListName", "Favourites")
+        admin.PostBack(settings, "Create the default lists")
+
+        admin.Get(settings)
+        Dim names As String() = Regex.Matches(admin.Page, "<option value=""List\d+"">([^<]*)</option>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+        Assert.Equal({"Favourites", "Top Sellers", "Bottom Sellers", "High Profit $", "High Profit %", "Low Profit $", "Low Profit %"}, names)
     End Sub
 
     <Fact>
