@@ -44,7 +44,7 @@ create_db() { # database, scripts...
 }
 create_db recipe.portal "$HERE/sql/RecipePortalSchema.sql" "$HERE/sql/RecipePortalData.sql"
 create_db cyvofen "$HERE/sql/CyvoFenSchema.sql"
-create_db recipe.system $(ls "$ROOT/001_CyvoFenRecipeDataObjects/sql/RecipeSystemSchema.sql" 2>/dev/null || true)
+create_db recipe.system "$ROOT/001_CyvoFenRecipeDataObjects/sql/RecipeSystemSchema.sql" "$ROOT/001_CyvoFenRecipeDataObjects/sql/CyvoFen_Recipe_Update.sql"
 
 # web.config points every connection at the stand-in's port.
 sed -i -E "s/server=127\.0\.0\.1,[0-9]+;/server=127.0.0.1,$SQL_PORT;/g" "$SITE/web.config"
@@ -65,6 +65,7 @@ http {
     server {
         listen 127.0.0.1:$HTTP_PORT;
         root $SITE;
+        charset utf-8;
         location ~* ^/(bin|app_data|app_code|obj)(/|\$) { return 404; }
         location ~* \.(css|js|gif|jpg|png|ico)\$ { try_files \$uri =404; }
         location / {
