@@ -313,6 +313,12 @@ Public Class Image
         Video = 2
         Flash = 3
         Url = 4
+        ' The portal's names for the same values.
+        famJPG = DataImage
+        famGIF = LocalImage
+        famVideo = Video
+        famSWF = Flash
+        famPDF = Url
     End Enum
 
 End Class

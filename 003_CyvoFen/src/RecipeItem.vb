@@ -124,6 +124,7 @@ Public Class RecipeItem
 		Images
 		ImageNotes
 		Languages
+		Variables = ColumnHeaders
 	End Enum
 
 	Public Shared Function GetRecipeData(ByVal recipeID As Guid, ByVal groupID As Guid, ByVal languageID As Guid) As DataSet

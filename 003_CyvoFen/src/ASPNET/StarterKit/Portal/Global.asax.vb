@@ -24,6 +24,8 @@ Public Class [Global]
     ''' </summary>
     Private Shared m_NSDBVersion As String = "1.0"
     Private Shared m_NSPDBVersion As String = "1.0"
+    Public Shared ReadOnly PortalVersion As String = GetType([Global]).Assembly.GetName().Version.ToString()
+    Public Shared ReadOnly RecipeConnection As New TorreTo.Data.Connectivity.Connection
 
     Public Shared Property MinimalCyvoFenDatabaseVersion() As Double
         Get
