@@ -46,3 +46,16 @@ INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, Aut
 SELECT t.TabID, d.ModuleDefID, 1, 'LeftPane', 'Account Login', 'Admins;', 0, 0, '', 0
 FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Sign In'
 GO
+-- The recipe module on the Home tab; its recipe system and viewer groups are chosen on its edit page
+-- (the empty Guid is "<None>").
+INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
+SELECT t.TabID, d.ModuleDefID, 1, 'ContentPane', 'Recipes', 'Admins;', 0, 0, '', 0
+FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Recipe Viewer'
+GO
+INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
+SELECT m.ModuleID, s.SettingName, '00000000-0000-0000-0000-000000000000'
+FROM Modules m, (SELECT 'RecipeSystem' AS SettingName UNION ALL SELECT 'ViewerGroup1' UNION ALL SELECT 'ViewerGroup2'
+    UNION ALL SELECT 'ViewerGroup3' UNION ALL SELECT 'ViewerGroup4' UNION ALL SELECT 'ViewerGroup5' UNION ALL SELECT 'ViewerGroup6'
+    UNION ALL SELECT 'ViewerGroup7' UNION ALL SELECT 'ViewerGroup8' UNION ALL SELECT 'ViewerGroup9' UNION ALL SELECT 'ViewerGroup10') s
+WHERE m.ModuleTitle = 'Recipes'
+GO

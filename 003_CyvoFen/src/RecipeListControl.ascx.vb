@@ -31,7 +31,8 @@ Public Class RecipeListControl
     End Sub
 #End Region
 
-    Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    ' Wired by its name: the control is made with New, and no markup turns automatic wiring off.
+    Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Const maxToDisplayInColumn As Integer = 120
         Dim recipeCount As Integer = 1
         Dim scriptBlock As StringBuilder

@@ -36,6 +36,78 @@ Partial Public Class RecipeModule
 #End Region
 
 #Region " Event Handlers "
+    ''' <summary>
+    ''' Builds the module from its settings RecipeSystem and ViewerGroup1 to ViewerGroup10: the edit
+    ''' link for editors, a button for each of the system's languages, a button for each viewer
+    ''' group (ID "ViewerGroup.n.groupId") labelled in the current language, and the new-and-modified
+    ''' button over all of them (ID "ViewerGroup.0.groupId.groupId..."). Keeps the current system,
+    ''' language, search options and desktop page in session for the viewer and the search.
+    ''' </summary>
+    Private Sub RecipeModule_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' The scripts that the recipe lists call.
+        ScriptManager.RegisterClientScriptInclude(Me, GetType(RecipeModule), "recipe", ResolveUrl("recipe.js"))
+        If ASPNET.StarterKit.Portal.PortalSecurity.HasEditPermissions(Me.ModuleId) Then
+            Dim editLink As New LinkButton
+            editLink.ID = "EditRecipeModule"
+            editLink.Text = "Edit"
+            AddHandler editLink.Click, AddressOf DoEdit
+            AddCell(footerTableRow, editLink)
+        End If
+
+        Dim settings As Hashtable = ASPNET.StarterKit.Portal.Configuration.GetModuleSettings(Me.ModuleId)
+        m_RecipeSystemID = New Guid(CStr(settings("RecipeSystem")))
+        m_CurrentRecipeSystem = RecipeSystem.RecipeSystems(m_RecipeSystemID)
+        If m_CurrentRecipeSystem Is Nothing Then Return
+        Session("CurrentRecipeSystem") = m_RecipeSystemID.ToString
+        Session("EnableOnScreenSearchOptions") = m_CurrentRecipeSystem.EnableOnScreenSearchOptions.ToString
+        Session("CurrentModuleTab") = Request.RawUrl
+
+        For Each systemLanguage As Language In m_CurrentRecipeSystem.Languages.GetActive()
+            Dim languageButton As New Button
+            languageButton.ID = systemLanguage.ID.ToString
+            languageButton.Text = systemLanguage.Name
+            languageButton.CssClass = "RecipeModuleLanguageButton"
+            AddHandler languageButton.Click, AddressOf Language_Click
+            AddCell(languageTableRow, languageButton)
+            m_LoadedLanguageButtons.Add(systemLanguage.ID, systemLanguage)
+        Next
+        Dim currentLanguageId As Guid = m_CurrentRecipeSystem.DefaultLanguage.ID
+        If Session("CurrentLanguage") IsNot Nothing AndAlso m_LoadedLanguageButtons.ContainsKey(New Guid(Session("CurrentLanguage").ToString)) Then currentLanguageId = New Guid(Session("CurrentLanguage").ToString)
+        m_CurrentLanguage = m_LoadedLanguageButtons(currentLanguageId)
+
+        Dim groupIds As New List(Of String)
+        For i As Integer = 1 To 10
+            Dim group As RecipeGroup = Nothing
+            If settings.Contains("ViewerGroup" & i) Then group = m_CurrentRecipeSystem.RecipeGroups(New Guid(CStr(settings("ViewerGroup" & i))))
+            If group IsNot Nothing AndAlso Not group.Disabled Then
+                Dim groupButton As New Button
+                groupButton.ID = String.Format("ViewerGroup.{0}.{1}", i, group.ID)
+                groupButton.Text = group.Name
+                groupButton.CssClass = "RecipeModuleGroupButton"
+                AddHandler groupButton.Click, AddressOf ViewerGroup_Click
+                AddCell(headerTableRow, groupButton)
+                groupIds.Add(group.ID.ToString)
+            End If
+        Next
+        If groupIds.Count > 0 Then
+            Dim newAndModifiedButton As New Button
+            newAndModifiedButton.ID = "ViewerGroup.0." & String.Join(".", groupIds.ToArray())
+            newAndModifiedButton.Text = "New & Modified"
+            newAndModifiedButton.CssClass = "RecipeModuleGroupButton"
+            AddHandler newAndModifiedButton.Click, AddressOf NewAndModifiedClick
+            AddCell(newAndModifiedTableRow, newAndModifiedButton)
+        End If
+
+        ' Labels the group buttons in the current language and marks its button.
+        Language_Click(languageTableRow.FindControl(currentLanguageId.ToString), EventArgs.Empty)
+    End Sub
+
+    Private Shared Sub AddCell(ByVal row As TableRow, ByVal control As Control)
+        Dim cell As New TableCell
+        cell.Controls.Add(control)
+        row.Cells.Add(cell)
+    End Sub
+
     Protected Sub ViewerGroup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
 

@@ -17,7 +17,7 @@ Imports System.Security.Principal
 Imports System.Web.Services
 Imports System.Web.Script.Services
 Imports System.Web.Script.Serialization
-Imports CyvoFen.Recipe.DataObjects.RecipeItem
+Imports RecipeItem
 
 Namespace CyvoFen.Portal
 Public Partial Class RecipeViewer
@@ -33,6 +33,47 @@ Public Partial Class RecipeViewer
     Public Sub New()
         AddHandler Me.Load, AddressOf Page_Load
     End Sub
+
+    ''' <summary>
+    ''' Shows the recipe of the query (rid, in language lid, from group gid; var=true when reached
+    ''' from a variation). A first request adds it to the histories, counts the view and shows the
+    ''' recipe, or with panel=image the recipe's images (iid: the image viewer of that recipe image);
+    ''' clickHistory=false keeps the request out of the click history. A postback rebuilds the image
+    ''' list, whose buttons raise their clicks.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs)
+        m_RecipeId = New Guid(Request.QueryString("rid"))
+        If Request.QueryString("lid") <> "" Then m_LanguageId = New Guid(Request.QueryString("lid"))
+        If Request.QueryString("gid") <> "" Then m_GroupId = New Guid(Request.QueryString("gid"))
+        m_ReferredVariation = (Request.QueryString("var") = "true")
+        m_RecipeItem = New RecipeItem(m_RecipeId, m_GroupId, m_LanguageId)
+        If Session("RecipeHistory") Is Nothing Then Session("RecipeHistory") = New List(Of RecipeHistoryItem)
+        If Session("RecipeVariationHistory") Is Nothing Then Session("RecipeVariationHistory") = New List(Of RecipeHistoryItem)
+
+        If IsPostBack Then
+            m_RecipeItem.RefreshData()
+            LoadImagesPanel()
+            Return
+        End If
+        AddToHistory()
+        IncrementViewCount()
+        TrackUsage(Context.User.Identity.Name, m_GroupId, m_RecipeId, Guid.Empty)
+        If Request.QueryString("clickHistory") = "false" Then passSaveSession = True
+        If Request.QueryString("panel") <> "image" Then
+            SetVisible(pnlRecipeView)
+            AddtoClickHistorySession(ClickFrom.PageLoad, pnlRecipeView, Nothing, Nothing)
+        ElseIf Request.QueryString("iid") <> "" Then
+            Dim imageButton As New ImageButton
+            imageButton.ID = Request.QueryString("iid")
+            ImageViewerImageButtonClick(imageButton, Nothing)
+        Else
+            cmdImages_Click(cmdImages, Nothing)
+        End If
+    End Sub
+
+    Private Function GetRecipeHistoryItem(ByVal referredVariation As Boolean) As RecipeHistoryItem
+        Return New RecipeHistoryItem(m_RecipeItem.GetValue(RecipeDataType.Titles, "RecipeDetailName", 0).Replace("&nbsp;", ""), m_RecipeId, m_LanguageId, m_GroupId, referredVariation)
+    End Function
 
     <Serializable()> _
     Structure Quantity
@@ -278,7 +319,7 @@ Public Partial Class RecipeViewer
         If m_RecipeItem.RecipeData.Tables(RecipeDataType.Variables).Rows.Count > 0 Then
             Dim jsonQuantities As String = String.Empty
             Dim quantities As New List(Of Quantity)
-            For Each row As DataRow In m_RecipeItem.RecipeData.Tables(RecipeDataType.Titles).Rows
+            For Each row As DataRow In m_RecipeItem.RecipeData.Tables(RecipeDataType.ColumnHeaders).Rows
                 Dim q As New Quantity
                 q.Id = New Guid(row.Item("RecipeDetailColumnID").ToString.ToLower())
                 q.Description = row.Item("RecipeDetailColumnName").ToString.Replace("&nbsp;", "")

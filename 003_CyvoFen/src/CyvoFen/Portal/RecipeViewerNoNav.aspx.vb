@@ -65,6 +65,18 @@ Partial Public Class RecipeViewerNoNav
         AddHandler Me.Load, AddressOf Page_Load
     End Sub
 
+    ''' <summary>
+    ''' Shows the recipe of the query (rid, in language lid, from group gid) and counts the view.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs)
+        m_RecipeId = New Guid(Request.QueryString("rid"))
+        If Request.QueryString("lid") <> "" Then m_LanguageId = New Guid(Request.QueryString("lid"))
+        If Request.QueryString("gid") <> "" Then m_GroupId = New Guid(Request.QueryString("gid"))
+        m_RecipeItem = New RecipeItem(m_RecipeId, m_GroupId, m_LanguageId)
+        IncrementViewCount()
+        LoadRecipePanel()
+    End Sub
+
 #Region " Properites "
 
 

@@ -1,0 +1,2 @@
+<%@ Control AutoEventWireup="false" Inherits="VideoDisplayControl" %>
+<asp:Literal id="ltPlayer" runat="server" />
