@@ -41,6 +41,13 @@ Public Class PortalSite
         End Using
     End Function
 
+    ''' <summary>
+    ''' The connection string of one of the site's databases in its SQL Server stand-in.
+    ''' </summary>
+    Public Function ConnectionString(ByVal database As String) As String
+        Return "server=127.0.0.1," & FreePort(2) & ";database=" & database & ";uid=sa;pwd=sa;"
+    End Function
+
     Private ReadOnly _ports As New List(Of String)
     Private Function FreePort(ByVal i As Integer) As String
         Do While _ports.Count <= i
@@ -80,8 +87,9 @@ Public Class Browser
     End Function
 
     ''' <summary>
-    ''' Posts the last page's form back with its hidden fields and the given fields; an event
-    ''' target is a control whose postback link is named by its text.
+    ''' Posts the last page's form back with its hidden fields and the given fields (a pattern of a
+    ''' field's name after its naming containers, else the name itself); an event target is a
+    ''' control whose postback link is named by its text.
     ''' </summary>
     Public Function PostBack(ByVal path As String, ByVal linkText As String, ParamArray fields() As String) As String
         Dim form As New Dictionary(Of String, String)
@@ -90,7 +98,8 @@ Public Class Browser
         Next
         If linkText <> "" Then form("__EVENTTARGET") = Regex.Match(Page, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)"">" & linkText & "<").Groups(1).Value
         For i As Integer = 0 To fields.Length - 2 Step 2
-            form(Regex.Match(Page, "name=""([^""]*\$" & fields(i) & ")""").Groups(1).Value) = fields(i + 1)
+            Dim field As Match = Regex.Match(Page, "name=""([^""]*\$" & fields(i) & ")""")
+            form(If(field.Success, field.Groups(1).Value, fields(i))) = fields(i + 1)
         Next
         Return Send(path, String.Join("&", form.Select(Function(f) WebUtility.UrlEncode(f.Key) & "=" & WebUtility.UrlEncode(f.Value))))
     End Function
