@@ -55,7 +55,7 @@ Partial Public Class RecipeModule
         End If
 
         Dim settings As Hashtable = ASPNET.StarterKit.Portal.Configuration.GetModuleSettings(Me.ModuleId)
-        m_RecipeSystemID = New Guid(CStr(settings("RecipeSystem")))
+        If settings.Contains("RecipeSystem") Then m_RecipeSystemID = New Guid(CStr(settings("RecipeSystem")))
         m_CurrentRecipeSystem = RecipeSystem.RecipeSystems(m_RecipeSystemID)
         If m_CurrentRecipeSystem Is Nothing Then Return
         Session("CurrentRecipeSystem") = m_RecipeSystemID.ToString

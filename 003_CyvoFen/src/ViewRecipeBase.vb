@@ -1,5 +1,3 @@
-Imports System.Web.UI.WebControls
-
 ''' <summary>
 ''' Base of the recipe layouts that RecipeDisplayControl loads by the recipe's layout mode. It holds
 ''' the recipe's data (the result sets of [Recipe.GetRecipeDetail]) and titles, relates the steps to

@@ -62,6 +62,16 @@ Public Class RecipeTests
     End Sub
 
     <Fact>
+    Public Sub OnlyEditorsGetTheEditLinkToTheModulesSettings()
+        Dim b As New Browser(_site)
+        Assert.DoesNotContain(">Edit</a>", b.Get("DesktopDefault.aspx"))
+        b.PostBack("DesktopDefault.aspx", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
+        b.Get("DesktopDefault.aspx?tabindex=0&tabid=1")
+        b.PostBack("DesktopDefault.aspx?tabindex=0&tabid=1", "Edit")
+        Assert.Matches("^/RecipeModules/EditRecipeModule\.aspx\?Mid=\d+&tabid=1&tabindex=0$", b.Location)
+    End Sub
+
+    <Fact>
     Public Sub GroupShowsItsRecipesInOrderAndOpensThemInTheViewer()
         Dim b As New Browser(_site)
         b.Get("DesktopDefault.aspx")
