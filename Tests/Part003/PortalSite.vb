@@ -41,6 +41,13 @@ Public Class PortalSite
         End Using
     End Function
 
+    ''' <summary>
+    ''' The connection string of one of the site's databases in its SQL Server stand-in.
+    ''' </summary>
+    Public Function ConnectionString(ByVal database As String) As String
+        Return "server=127.0.0.1," & FreePort(2) & ";database=" & database & ";uid=sa;pwd=sa;"
+    End Function
+
     Private ReadOnly _ports As New List(Of String)
     Private Function FreePort(ByVal i As Integer) As String
         Do While _ports.Count <= i
@@ -91,8 +98,9 @@ Public Class Browser
     End Function
 
     ''' <summary>
-    ''' Posts the last page's form back with its hidden fields and the given fields; an event
-    ''' target is a control whose postback link is named by its text.
+    ''' Posts the last page's form back with its hidden fields and the given fields (a pattern of a
+    ''' field's name after its naming containers, else the name itself); an event target is a
+    ''' control whose postback link is named by its text.
     ''' </summary>
     Public Function PostBack(ByVal path As String, ByVal linkText As String, ParamArray fields() As String) As String
         Dim form As New Dictionary(Of String, String)
