@@ -81,8 +81,62 @@ Public Class Translator
     ''' <summary>Translates tokens [a, b) of a statement or expression.</summary>
     Public Function Translate(ByVal t As List(Of Token), Optional ByVal a As Integer = 0, Optional ByVal b As Integer = -1) As String
         If b < 0 Then b = t.Count
-        Dim norm = Normalize(t, a, b)
+        Dim norm = NestJoins(Normalize(t, a, b))
         Return Range(norm, 0, norm.Count)
+    End Function
+
+    ''' <summary>T-SQL's nested joins, "A JOIN B JOIN C ON c1 ON c2", get the brackets SQLite needs:
+    ''' "A JOIN (B JOIN C ON c1) ON c2". Each ON closes the latest JOIN still open at its depth.
+    ''' SQLite can't find a column of a bracketed table whose name holds a dot, so such a table
+    ''' gets an alias without dots, and the names that qualify its columns become the alias.</summary>
+    Private Shared Function NestJoins(ByVal t As List(Of Token)) As List(Of Token)
+        Dim opens As New Dictionary(Of Integer, Integer)      ' index -> "(" to put before it
+        Dim closes As New HashSet(Of Integer)                   ' index of an ON that gets ")" before it
+        Dim stacks As New List(Of Stack(Of Integer)) From {New Stack(Of Integer)}
+        Dim joinCount As New List(Of Integer) From {0}          ' JOINs seen so far at each open depth
+        Dim counts As New Dictionary(Of Integer, Integer)       ' JOIN index + 1 -> JOINs seen before it at its depth
+        Dim depth(t.Count) As Integer
+        For i = 0 To t.Count - 1
+            If t(i).IsOp("(") Then stacks.Add(New Stack(Of Integer)) : joinCount.Add(0)
+            If t(i).IsOp(")") AndAlso stacks.Count > 1 Then stacks.RemoveAt(stacks.Count - 1) : joinCount.RemoveAt(joinCount.Count - 1)
+            depth(i) = stacks.Count
+            Dim joins = stacks(stacks.Count - 1)
+            If t(i).IsWord("JOIN") Then
+                joinCount(joinCount.Count - 1) += 1
+                If Not (i > 0 AndAlso t(i - 1).IsWord("CROSS")) Then joins.Push(i + 1) : counts(i + 1) = joinCount(joinCount.Count - 1)
+            End If
+            If t(i).IsWord("ON") AndAlso joins.Count > 0 Then
+                Dim start = joins.Pop()
+                If joinCount(joinCount.Count - 1) > counts(start) Then
+                    opens(start) = If(opens.ContainsKey(start), opens(start), 0) + 1
+                    closes.Add(i)
+                End If
+            End If
+        Next
+        If closes.Count = 0 Then Return t
+        ' the joined tables inside brackets: dotted names without an alias get one
+        Dim aliases As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim aliased As New HashSet(Of Integer)
+        For Each s In counts.Keys
+            If s + 1 >= t.Count OrElse t(s).Kind <> TokenKind.Quoted OrElse Not t(s).Text.Contains(".") Then Continue For
+            If t(s + 1).IsWord("AS") OrElse (t(s + 1).IsName AndAlso Not Keywords.Contains(t(s + 1).Text)) Then Continue For
+            If Not opens.Keys.Any(Function(o) o <= s AndAlso depth(o) = depth(s)) Then Continue For
+            aliased.Add(s)
+            aliases(t(s).Text) = t(s).Text.Replace(".", "_")
+        Next
+        Dim r As New List(Of Token)
+        For i = 0 To t.Count - 1
+            If closes.Contains(i) Then r.Add(New Token(TokenKind.Op, ")"))
+            If opens.ContainsKey(i) Then r.AddRange(Enumerable.Repeat(New Token(TokenKind.Op, "("), opens(i)))
+            If aliased.Contains(i) Then
+                r.AddRange({t(i), New Token(TokenKind.Word, "AS"), New Token(TokenKind.Quoted, aliases(t(i).Text))})
+            ElseIf t(i).Kind = TokenKind.Quoted AndAlso i + 1 < t.Count AndAlso t(i + 1).IsOp(".") AndAlso aliases.ContainsKey(t(i).Text) Then
+                r.Add(New Token(TokenKind.Quoted, aliases(t(i).Text), t(i).Pos))
+            Else
+                r.Add(t(i))
+            End If
+        Next
+        Return r
     End Function
 
     ''' <summary>Index of the token that closes the bracket opened at i.</summary>
