@@ -39,7 +39,7 @@ Public Class Argument
     Public Target As String     ' the caller's variable that gets an OUTPUT value
 End Class
 
-Public Class Session
+Partial Public Class Session
     Implements ITranslateContext
 
     <ThreadStatic> Public Shared Current As Session
@@ -258,16 +258,23 @@ Public Class Session
                 If t.Any(Function(x) x.IsWord("EXEC") OrElse x.IsWord("EXECUTE")) Then Throw New SqlError(40000, "INSERT ... EXEC is not supported by the SQL Server stand-in.")
                 Dim table As String = Nothing
                 Translator.ReadName(t, 2, table)
-                Dim n = NonQuery(tr.Translate(t), tr, 0)
-                If HasIdentity(table) Then Identity = LastRowId()
+                Dim n = Fire(table, first, Function()
+                                               Dim c = NonQuery(tr.Translate(t), tr, 0)
+                                               If HasIdentity(table) Then Identity = LastRowId()
+                                               Return c
+                                           End Function)
                 Done(&HC3, n)
                 Return
             Case "UPDATE"
-                Done(&HC5, NonQuery(tr.Translate(t), tr, 0))
+                Dim table As String = Nothing
+                Translator.ReadName(t, 1, table)
+                Done(&HC5, Fire(table, first, Function() NonQuery(tr.Translate(t), tr, 0)))
                 Return
             Case "DELETE"
                 If Not t(1).IsWord("FROM") Then t.Insert(1, New Token(TokenKind.Word, "FROM"))
-                Done(&HC4, NonQuery(tr.Translate(t), tr, 0))
+                Dim table As String = Nothing
+                Translator.ReadName(t, 2, table)
+                Done(&HC4, Fire(table, first, Function() NonQuery(tr.Translate(t), tr, 0)))
                 Return
         End Select
         ' SELECT (or WITH ... SELECT), maybe assigning variables
@@ -636,6 +643,7 @@ Public Class Session
                     End If
                     Store.Run(Conn, "DROP " & what & " IF EXISTS " & Translator.Quote(name))
                     DropProperties(name)
+                    If what = "TABLE" Then DropTriggersOf(name)
                     BitColumns.Remove(Database)
                 Case "INDEX"
                     If Not name.Contains(".") Then Throw New SqlError(159, "Must specify the table name and index name for the DROP INDEX statement.")
@@ -738,16 +746,20 @@ Public Class Session
         Dim i = 1
         If t(1).IsWord("OR") Then i = 3
         Dim kind = t(i).Upper
-        If kind = "TRIGGER" Then Throw New SqlError(40000, "Triggers are not supported by the SQL Server stand-in.")
         Dim name As String = Nothing
         Translator.ReadName(t, i + 1, name)
-        Dim type = If(kind = "FUNCTION", "FN", "P")
+        Dim type = If(kind = "FUNCTION", "FN", If(kind = "TRIGGER", "TR", "P"))
         Dim sql = If(t(0).IsWord("ALTER") OrElse t(1).IsWord("OR"), "INSERT OR REPLACE", "INSERT") & " INTO __tsql_modules (name, type, definition) VALUES (@n, @t, @d)"
         If t(0).IsWord("ALTER") AndAlso Not ModuleExists(name) Then Throw New SqlError(208, "Invalid object name '" & name & "'.")
         If t(0).IsWord("CREATE") AndAlso Not t(1).IsWord("OR") AndAlso (ModuleExists(name) OrElse ObjectExists(name, "table") OrElse ObjectExists(name, "view")) Then
             Throw New SqlError(2714, "There is already an object named '" & name & "' in the database.")
         End If
-        ParseModule(s.Source)     ' a body that can't be parsed fails now, as in SQL Server
+        If kind = "TRIGGER" Then
+            Dim table = ParseTrigger(s.Source).Table
+            If Not ObjectExists(table, "table") Then Throw New SqlError(8197, "The object '" & table & "' does not exist or is invalid for this operation.")
+        Else
+            ParseModule(s.Source)     ' a body that can't be parsed fails now, as in SQL Server
+        End If
         Using cmd = Conn.CreateCommand()
             cmd.CommandText = sql
             cmd.Parameters.Add(New SqliteParameter("@n", name))
