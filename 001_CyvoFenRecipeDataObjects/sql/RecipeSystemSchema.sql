@@ -1,6 +1,7 @@
 -- The recipe system database: the tables of the recipe data objects (part 001) and the user accounts
 -- their timestamps refer to. Keys are uniqueidentifiers given by the objects. CreatedDate and
--- ModifiedDate are filled here on insert; CreatedBy and ModifiedBy hold a UserId.
+-- ModifiedDate are filled here on insert; CreatedBy and ModifiedBy hold a UserId. The tables and
+-- columns that later versions added come with CyvoFen_Recipe_Update.sql, which runs after this.
 
 CREATE TABLE [Security.Users.Accounts] (
     UserId uniqueidentifier NOT NULL PRIMARY KEY,
@@ -62,10 +63,6 @@ CREATE TABLE [Recipe.Recipes] (
     RecipeViewCount int NOT NULL DEFAULT 0,
     UserCreatedDate datetime NULL,
     UserModifiedDate datetime NULL,
-    ShowMediaFirst uniqueidentifier NULL,
-    ButtonBackgroundColor nvarchar(50) NULL,
-    ButtonTextColor nvarchar(50) NULL,
-    RecipeLayoutMode int NOT NULL DEFAULT 0,
     Disabled bit NOT NULL DEFAULT 0,
     CreatedDate datetime NOT NULL DEFAULT GETDATE(),
     CreatedBy uniqueidentifier NULL,
@@ -83,7 +80,6 @@ CREATE TABLE [Recipe.Recipes.Details] (
     RecipeDetailProcedureText nvarchar(255) NULL,
     RecipeDetailNoteText nvarchar(255) NULL,
     RecipeDetailUtensilText nvarchar(255) NULL,
-    ExternalCode nvarchar(50) NULL,
     CreatedDate datetime NOT NULL DEFAULT GETDATE(),
     CreatedBy uniqueidentifier NULL,
     ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
@@ -128,18 +124,6 @@ CREATE TABLE [Recipe.Recipes.Details.Steps] (
     ModifiedBy uniqueidentifier NULL
 )
 
-CREATE TABLE [Recipe.Recipes.Details.Steps.Ingredients] (
-    RecipeDetailStepIngredientId uniqueidentifier NOT NULL PRIMARY KEY,
-    RecipeDetailStepId uniqueidentifier NOT NULL,
-    RecipeDetailStepIngredientValue nvarchar(max) NULL,
-    RecipeDetailStepIngredientSequenceNumber int NOT NULL DEFAULT 0,
-    RecipeDetailStepIngredientImageId uniqueidentifier NULL,
-    CreatedDate datetime NOT NULL DEFAULT GETDATE(),
-    CreatedBy uniqueidentifier NULL,
-    ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
-    ModifiedBy uniqueidentifier NULL
-)
-
 CREATE TABLE [Recipe.Recipes.Details.Steps.Ingredients.Columns] (
     RecipeDetailStepIngredientColumnId uniqueidentifier NOT NULL PRIMARY KEY,
     RecipeDetailStepIngredientId uniqueidentifier NOT NULL,
@@ -152,29 +136,6 @@ CREATE TABLE [Recipe.Recipes.Details.Steps.Procedures] (
     RecipeDetailStepId uniqueidentifier NOT NULL,
     RecipeDetailStepProcedureValue nvarchar(max) NULL,
     RecipeDetailStepProcedureSequenceNumber int NOT NULL DEFAULT 0,
-    RecipeDetailStepProcedureImageId uniqueidentifier NULL,
-    CreatedDate datetime NOT NULL DEFAULT GETDATE(),
-    CreatedBy uniqueidentifier NULL,
-    ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
-    ModifiedBy uniqueidentifier NULL
-)
-
-CREATE TABLE [Recipe.Recipes.Details.Notes] (
-    RecipeDetailNoteId uniqueidentifier NOT NULL PRIMARY KEY,
-    RecipeDetailId uniqueidentifier NOT NULL,
-    RecipeDetailNoteText nvarchar(max) NULL,
-    RecipeDetailNoteSequenceNumber int NOT NULL DEFAULT 0,
-    CreatedDate datetime NOT NULL DEFAULT GETDATE(),
-    CreatedBy uniqueidentifier NULL,
-    ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
-    ModifiedBy uniqueidentifier NULL
-)
-
-CREATE TABLE [Recipe.Recipes.Details.Utensils] (
-    RecipeDetailUtensilId uniqueidentifier NOT NULL PRIMARY KEY,
-    RecipeDetailId uniqueidentifier NOT NULL,
-    RecipeDetailUtensilText nvarchar(max) NULL,
-    RecipeDetailUtensilSequenceNumber int NOT NULL DEFAULT 0,
     CreatedDate datetime NOT NULL DEFAULT GETDATE(),
     CreatedBy uniqueidentifier NULL,
     ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
@@ -210,19 +171,6 @@ CREATE TABLE [Recipe.Recipes.Images] (
     ModifiedBy uniqueidentifier NULL
 )
 
-CREATE TABLE [Recipe.Recipes.Images.Notes] (
-    RecipeImageNoteId uniqueidentifier NOT NULL PRIMARY KEY,
-    RecipeImageId uniqueidentifier NOT NULL,
-    LanguageId uniqueidentifier NULL,
-    RecipeImageNoteTitle nvarchar(255) NULL,
-    RecipeImageNoteText nvarchar(max) NULL,
-    RecipeImageNoteSequenceNumber int NOT NULL DEFAULT 0,
-    CreatedDate datetime NOT NULL DEFAULT GETDATE(),
-    CreatedBy uniqueidentifier NULL,
-    ModifiedDate datetime NOT NULL DEFAULT GETDATE(),
-    ModifiedBy uniqueidentifier NULL
-)
-
 CREATE TABLE [Recipe.Recipes.Variations] (
     RecipeVariationId uniqueidentifier NOT NULL PRIMARY KEY,
     RecipeVariationRecipeId uniqueidentifier NOT NULL,
@@ -240,8 +188,6 @@ CREATE TABLE [Recipe.Groups] (
     GroupName nvarchar(255) NOT NULL,
     GroupDescription nvarchar(255) NULL,
     SystemId uniqueidentifier NOT NULL,
-    ButtonBackgroundColor nvarchar(50) NULL,
-    ButtonTextColor nvarchar(50) NULL,
     Disabled bit NOT NULL DEFAULT 0,
     CreatedDate datetime NOT NULL DEFAULT GETDATE(),
     CreatedBy uniqueidentifier NULL,
