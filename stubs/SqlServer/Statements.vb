@@ -205,9 +205,9 @@ Public Class StatementParser
                         seenExec = True
                     ElseIf (k.IsWord("INSERT") OrElse k.IsWord("UPDATE") OrElse k.IsWord("DELETE")) AndAlso T(start).IsWord("WITH") Then
                         goesOn = Not seenSelect : seenSelect = True
-                    ElseIf k.IsWord("UPDATE") AndAlso (prev.IsWord("ON") OrElse prev.IsWord("FOR")) Then
-                        goesOn = True    ' ON UPDATE CASCADE, FOR UPDATE
-                    ElseIf k.IsWord("DELETE") AndAlso prev.IsWord("ON") Then
+                    ElseIf k.IsWord("UPDATE") AndAlso (prev.IsWord("ON") OrElse prev.IsWord("FOR")) AndAlso kind <> "SET" Then
+                        goesOn = True    ' ON UPDATE CASCADE, FOR UPDATE (not SET option ON, then UPDATE)
+                    ElseIf k.IsWord("DELETE") AndAlso prev.IsWord("ON") AndAlso kind <> "SET" Then
                         goesOn = True
                     End If
                     If Not goesOn Then Exit While
