@@ -946,12 +946,11 @@ Partial Public Class Session
         End If
         Dim name As String = Nothing
         If t(i).Kind = TokenKind.Var Then
-            name = SqlType.ToText(VariableValue(t(i).Text))
+            name = Translator.ObjectName(SqlType.ToText(VariableValue(t(i).Text)))
             i += 1
         Else
-            i = Translator.ReadName(t, i, name)
+            i = Translator.ReadName(t, i, name)     ' [Recipe.GetRecipeDetail] keeps its dot
         End If
-        name = Translator.ObjectName(name)
         Dim args As New List(Of Argument)
         For Each part In SplitCommas(t, i, t.Count)
             Dim a As New Argument
