@@ -287,7 +287,8 @@ AS
 GO
 
 -- The audit trail: a recipe's ModifiedDate tells when its content last changed, whichever table of
--- the recipe was written (a view, which only counts, is no change).
+-- the recipe was written (a view, which only counts, is no change; a write that sets ModifiedDate
+-- itself keeps its date).
 
 -- SQL_Trigger_Recipe_Recipes_AuditTrail
 IF OBJECT_ID(N'[Recipe.Recipes.AuditTrail]', N'TR') IS NOT NULL DROP TRIGGER [Recipe.Recipes.AuditTrail]
@@ -297,7 +298,7 @@ AS
 SET NOCOUNT ON
 UPDATE [Recipe.Recipes] SET ModifiedDate = GETDATE()
 WHERE RecipeId IN (SELECT i.RecipeId FROM inserted i INNER JOIN deleted d ON d.RecipeId = i.RecipeId
-    WHERE i.RecipeViewCount = d.RecipeViewCount)
+    WHERE i.RecipeViewCount = d.RecipeViewCount AND i.ModifiedDate = d.ModifiedDate)
 GO
 
 -- SQL_Trigger_Recipe_Recipes_Details_AuditTrail
