@@ -1,7 +1,8 @@
 -- Test data for the recipe module and viewers (recipe database): the system Kitchen in English
 -- (default) and Español, the groups Soups and "Desserts and Breads", and the recipes Tomato Soup
 -- (new, in both languages, with two quantity columns and a picture with a note), Chocolate Cake
--- (new, stacked) and Old Bread (older than the new-and-modified window, staged).
+-- (new, stacked) and Old Bread (older than the new-and-modified window, staged), and the viewer
+-- group Kitchen over both groups.
 DECLARE @s uniqueidentifier, @en uniqueidentifier, @es uniqueidentifier, @r uniqueidentifier, @d uniqueidentifier, @t uniqueidentifier, @i uniqueidentifier
 SET @s = '5e000000-0000-0000-0000-000000000001'
 SET @en = '1a000000-0000-0000-0000-000000000001'
@@ -75,3 +76,8 @@ INSERT INTO [Recipe.Recipes.Details] (RecipeDetailId, RecipeId, LanguageId, Reci
 INSERT INTO [Recipe.Recipes.Details.Steps] (RecipeDetailStepId, RecipeDetailId, RecipeDetailStepSequenceNumber) VALUES (@t, @d, 1)
 INSERT INTO [Recipe.Recipes.Details.Steps.Ingredients] (RecipeDetailStepIngredientId, RecipeDetailStepId, RecipeDetailStepIngredientValue, RecipeDetailStepIngredientSequenceNumber) VALUES (NEWID(), @t, 'Flour', 1)
 INSERT INTO [Recipe.Recipes.Details.Steps.Procedures] (RecipeDetailStepProcedureId, RecipeDetailStepId, RecipeDetailStepProcedureValue, RecipeDetailStepProcedureSequenceNumber) VALUES (NEWID(), @t, 'Knead the dough.', 1)
+
+-- The viewer group Kitchen with both groups (the recipe search looks through viewer groups' groups)
+INSERT INTO [Recipe.ViewerGroups] (ViewerGroupId, ViewerGroupName, SystemId) VALUES ('90000000-0000-0000-0000-000000000001', 'Kitchen', @s)
+INSERT INTO [Recipe.ViewerGroups.Groups] (ViewerGroupGroupId, ViewerGroupId, GroupId) VALUES (NEWID(), '90000000-0000-0000-0000-000000000001', '60000000-0000-0000-0000-000000000001')
+INSERT INTO [Recipe.ViewerGroups.Groups] (ViewerGroupGroupId, ViewerGroupId, GroupId) VALUES (NEWID(), '90000000-0000-0000-0000-000000000001', '60000000-0000-0000-0000-000000000002')
