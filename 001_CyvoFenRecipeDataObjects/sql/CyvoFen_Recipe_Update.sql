@@ -1,4 +1,4 @@
--- The update of the recipe database, run on every install (and by the portal's start): after
+-- The update of the recipe database, run on every install (and at the portal's first start): after
 -- RecipeSystemSchema.sql on a new database and alone on an existing one, so each part changes only
 -- what is missing or older. Each part, from its "-- SQL_..." line to the next one, is also one of the
 -- portal's update resources (My.Resources of 003_CyvoFen, which Utilities.Versioning applies): first
