@@ -5,6 +5,13 @@
 <head runat="server">
     <title></title>
     <link href="portal.css" rel="stylesheet" type="text/css" />
+    <script type="text/javascript">
+        // Opens one module of a tab alone, zoomed, in a pop-up window; args are added to its query.
+        function popModule(tabId, moduleId, args, name, width, height, scrollbars) {
+            window.open("DesktopDefault.aspx?tabid=" + tabId + "&mid=" + moduleId + (args ? "&" + args : ""), name,
+                "width=" + width + ",height=" + height + ",scrollbars=" + scrollbars + ",resizable=yes");
+        }
+    </script>
 </head>
 <body>
     <form id="Form1" runat="server">

@@ -46,3 +46,15 @@ INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, Aut
 SELECT t.TabID, d.ModuleDefID, 1, 'LeftPane', 'Account Login', 'Admins;', 0, 0, '', 0
 FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Sign In'
 GO
+-- The message center on the Home tab, for signed-in users (access right "authenticated"),
+-- showing sent and received messages; it can be zoomed.
+INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
+SELECT t.TabID, d.ModuleDefID, 1, 'ContentPane', 'Messages', 'Admins;', 0, 0, '-3:0:0;', 0
+FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Message Center'
+GO
+INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
+SELECT m.ModuleID, 'MailBox', 'both' FROM Modules m WHERE m.ModuleTitle = 'Messages'
+GO
+INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
+SELECT m.ModuleID, 'Zoomable', 'True' FROM Modules m WHERE m.ModuleTitle = 'Messages'
+GO

@@ -117,3 +117,110 @@ GO
 CREATE VIEW Portal_Users AS
 SELECT UserID, Name, Email FROM Users
 GO
+-- Message center (issue 9): messages that users post, who receives them (a user, or the holders
+-- of an organisation role: OrgID and OrgRoleID, 0 for any) and the recipients' responses (an
+-- empty body is an acknowledgement). The procedures return the new row's id.
+CREATE TABLE Messages (
+    MessageID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PosterUserID int NOT NULL,
+    Subject nvarchar(256) NULL,
+    Body nvarchar(4000) NOT NULL,
+    DatePosted datetime NOT NULL DEFAULT GETDATE(),
+    ShowFromDate datetime NOT NULL,
+    ShowTillDate datetime NOT NULL,
+    IsAckRequired bit NOT NULL DEFAULT 0,
+    IsReplyAllowed bit NOT NULL DEFAULT 0,
+    IsReplyRequired bit NOT NULL DEFAULT 0,
+    IsCancelled bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MessageRecipients (
+    MessageRecipientID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MessageID int NOT NULL,
+    RecipientUserID int NOT NULL DEFAULT 0,
+    OrgID int NOT NULL DEFAULT 0,
+    OrgRoleID int NOT NULL DEFAULT 0,
+    IsReplyRequired bit NOT NULL DEFAULT 0,
+    IsReplyAllowed bit NOT NULL DEFAULT 0,
+    IsAckRequired bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MessageResponses (
+    MessageResponseID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MessageID int NOT NULL,
+    ResponderUserID int NOT NULL,
+    Subject nvarchar(256) NULL,
+    Body nvarchar(4000) NOT NULL DEFAULT '',
+    ResponseDate datetime NOT NULL DEFAULT GETDATE()
+)
+GO
+CREATE VIEW MessageResponsesView AS
+SELECT r.MessageID, r.MessageResponseID, m.PosterUserID, r.ResponderUserID, u.Name AS ResponderName, r.Subject, r.Body,
+    r.ResponseDate, m.ShowTillDate
+FROM MessageResponses r INNER JOIN Messages m ON m.MessageID = r.MessageID INNER JOIN Portal_Users u ON u.UserID = r.ResponderUserID
+GO
+-- The messages the user posted or receives, while their show dates hold. CanAck: a recipient who
+-- has not acknowledged it yet; CanReply: a recipient.
+CREATE PROCEDURE GetMessagesForUser
+    @UserID int
+AS
+SELECT m.MessageID, m.PosterUserID, u.Name AS PosterName, m.Subject, m.Body, m.DatePosted, m.ShowFromDate, m.ShowTillDate,
+    m.IsAckRequired, m.IsReplyAllowed, m.IsReplyRequired, m.IsCancelled,
+    CASE WHEN m.PosterUserID <> @UserID AND NOT EXISTS (SELECT * FROM MessageResponses r
+        WHERE r.MessageID = m.MessageID AND r.ResponderUserID = @UserID AND r.Body = '') THEN 1 ELSE 0 END AS CanAck,
+    CASE WHEN m.PosterUserID <> @UserID THEN 1 ELSE 0 END AS CanReply
+FROM Messages m INNER JOIN Portal_Users u ON u.UserID = m.PosterUserID
+WHERE m.ShowFromDate <= GETDATE() AND m.ShowTillDate >= GETDATE()
+    AND (m.PosterUserID = @UserID OR EXISTS (SELECT * FROM MessageRecipients mr WHERE mr.MessageID = m.MessageID
+        AND (mr.RecipientUserID = @UserID OR (mr.RecipientUserID = 0 AND EXISTS (SELECT * FROM UserOrgRoles o WHERE o.UserID = @UserID
+            AND (mr.OrgID = 0 OR o.OrgID = mr.OrgID) AND (mr.OrgRoleID = 0 OR o.OrgRoleID = mr.OrgRoleID))))))
+GO
+CREATE PROCEDURE sp_Message_Create
+    @UserID int,
+    @Subject varchar(256),
+    @Body varchar(4000),
+    @ShowFromDate varchar(30),
+    @ShowTillDate varchar(30),
+    @IsAckRequired bit,
+    @IsReplyAllowed bit,
+    @IsReplyRequired bit
+AS
+INSERT INTO Messages (PosterUserID, Subject, Body, DatePosted, ShowFromDate, ShowTillDate, IsAckRequired, IsReplyAllowed, IsReplyRequired, IsCancelled)
+VALUES (@UserID, @Subject, @Body, GETDATE(), CONVERT(datetime, @ShowFromDate), CONVERT(datetime, @ShowTillDate), @IsAckRequired, @IsReplyAllowed, @IsReplyRequired, 0)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_MessageRecipient_Create
+    @MessageID int,
+    @RecipientUserID int,
+    @OrgID int,
+    @OrgRoleID int,
+    @IsReplyRequired bit,
+    @IsReplyAllowed bit,
+    @IsAckRequired bit
+AS
+INSERT INTO MessageRecipients (MessageID, RecipientUserID, OrgID, OrgRoleID, IsReplyRequired, IsReplyAllowed, IsAckRequired)
+VALUES (@MessageID, @RecipientUserID, @OrgID, @OrgRoleID, @IsReplyRequired, @IsReplyAllowed, @IsAckRequired)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_MessageResponse_Create
+    @MessageID int,
+    @UserID int,
+    @Subject varchar(256),
+    @Body varchar(4000)
+AS
+INSERT INTO MessageResponses (MessageID, ResponderUserID, Subject, Body, ResponseDate) VALUES (@MessageID, @UserID, @Subject, ISNULL(@Body, ''), GETDATE())
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_Message_Edit
+    @MessageID int,
+    @Body varchar(4000)
+AS
+UPDATE Messages SET Body = @Body WHERE MessageID = @MessageID
+RETURN @MessageID
+GO
+-- A deleted message is cancelled: it no longer shows to anyone.
+CREATE PROCEDURE sp_Message_Delete
+    @MessageID int
+AS
+UPDATE Messages SET IsCancelled = 1 WHERE MessageID = @MessageID
+GO

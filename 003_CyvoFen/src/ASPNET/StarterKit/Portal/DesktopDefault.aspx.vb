@@ -5,7 +5,9 @@ Namespace ASPNET.StarterKit.Portal
     ''' <summary>
     ''' The portal's desktop: the banner with the tabs, and the active tab's modules in their panes.
     ''' Named panes LeftPane, ContentPane and RightPane come from the markup; the tab's grid panes
-    ''' (site settings with a row and column) are added below ContentPane.
+    ''' (site settings with a row and column) are added below ContentPane. With mid in the request
+    ''' (the pop-up that the client function popModule opens) only that module is shown, zoomed, in
+    ''' ContentPane and without the banner.
     ''' </summary>
     Public Class DesktopDefault
         Inherits PortalPage
@@ -14,6 +16,7 @@ Namespace ASPNET.StarterKit.Portal
         Protected LeftPane As HtmlTableCell
         Protected ContentPane As HtmlTableCell
         Protected RightPane As HtmlTableCell
+        Protected Banner As DesktopPortalBanner
 
         Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Init
             Dim portalSettings As PortalSettings = CType(Context.Items("PortalSettings"), PortalSettings)
@@ -31,18 +34,22 @@ Namespace ASPNET.StarterKit.Portal
             panes("ContentPane") = ContentPane
             panes("RightPane") = RightPane
             AddGridPanes(siteSettings, activeTab.TabId, panes)
+            Dim zoomId As Integer = IntValue(Request("mid"))
+            Banner.Visible = zoomId = 0
 
             For Each moduleSettings As ModuleSettings In activeTab.Modules
+                If zoomId <> 0 AndAlso moduleSettings.ModuleId <> zoomId Then Continue For
                 If moduleSettings.AuthorizedAccessRights <> "" AndAlso Not PortalSecurity.HasRights(moduleSettings.AuthorizedAccessRights) Then Continue For
                 Dim moduleControl As Control = LoadControl("~/" & moduleSettings.DesktopSrc)
                 If TypeOf moduleControl Is PortalModuleControl Then
                     DirectCast(moduleControl, PortalModuleControl).ModuleConfiguration = moduleSettings
                     DirectCast(moduleControl, PortalModuleControl).TabID = activeTab.TabId
+                    DirectCast(moduleControl, PortalModuleControl).IsZoomed = zoomId <> 0
                 End If
                 Dim frame As New HtmlGenericControl("div")
                 frame.Attributes("class") = If(moduleSettings.IsFrame, "Module ModuleFrame", "Module")
                 frame.Controls.Add(moduleControl)
-                Dim pane As HtmlTableCell = CType(If(panes(moduleSettings.PaneName), ContentPane), HtmlTableCell)
+                Dim pane As HtmlTableCell = CType(If(zoomId <> 0, ContentPane, If(panes(moduleSettings.PaneName), ContentPane)), HtmlTableCell)
                 pane.Controls.Add(frame)
             Next
 

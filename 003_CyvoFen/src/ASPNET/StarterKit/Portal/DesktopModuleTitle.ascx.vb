@@ -9,6 +9,10 @@ Namespace ASPNET.StarterKit.Portal
 
         Protected ModuleTitle As Label
         ''' <summary>
+        ''' Opens the module zoomed in a pop-up (popModule) when its setting Zoomable is on.
+        ''' </summary>
+        Protected ZoomLink As HyperLink
+        ''' <summary>
         ''' Header controls that the module adds; shown when ServerSide is set.
         ''' </summary>
         Public PlaceHolder As PlaceHolder
@@ -22,6 +26,8 @@ Namespace ASPNET.StarterKit.Portal
             Dim portalModule As PortalModuleControl = modUtil.FindPortalModuleControl(Me)
             If Not IsNothing(portalModule) Then ModuleTitle.Text = Server.HtmlEncode(portalModule.ModuleConfiguration.ModuleTitle)
             PlaceHolder.Visible = ServerSide
+            ZoomLink.Visible = Not IsNothing(portalModule) AndAlso Not portalModule.IsZoomed AndAlso BoolValue(CStr(Configuration.GetModuleSettings(portalModule.ModuleId)("Zoomable")))
+            If ZoomLink.Visible Then ZoomLink.NavigateUrl = "javascript:popModule(" & portalModule.TabID & "," & portalModule.ModuleId & ",'" & ZoomArgs & "','zoom" & portalModule.ModuleId & "',800,600,'yes')"
         End Sub
 
     End Class
