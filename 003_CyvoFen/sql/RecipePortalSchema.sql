@@ -243,6 +243,14 @@ SELECT a.ParentOrgID, p.OrgCode AS ParentOrgCode, pt.OrgTypeCode AS ParentOrgTyp
 FROM AllMembers a
 INNER JOIN Orgs p ON p.OrgID = a.ParentOrgID INNER JOIN OrgTypes pt ON pt.OrgTypeID = p.OrgTypeID
 INNER JOIN Orgs c ON c.OrgID = a.MemberOrgID INNER JOIN OrgTypes ct ON ct.OrgTypeID = c.OrgTypeID
+GO
+-- Shared with issue 10 (organisations), added by issue 9: the rights that users hold through their
+-- roles in organisations (PortalUser loads a user's rows; column 7 is the organisation's code).
+CREATE VIEW ViewAllUserRightsInfo AS
+SELECT u.UserID, o.OrgTypeID, o.OrgID, r.OrgRightID, t.OrgTypeCode, r.RightsCode, o.Name AS OrgName, o.OrgCode
+FROM UserOrgRoles u INNER JOIN OrgRoleRights rr ON rr.OrgRoleID = u.OrgRoleID INNER JOIN OrgRights r ON r.OrgRightID = rr.OrgRightID
+INNER JOIN Orgs o ON o.OrgID = u.OrgID INNER JOIN OrgTypes t ON t.OrgTypeID = o.OrgTypeID
+GO
 -- Message center (issue 9): messages that users post, who receives them (a user, or the holders
 -- of an organisation role: OrgID and OrgRoleID, 0 for any) and the recipients' responses (an
 -- empty body is an acknowledgement). The procedures return the new row's id.
