@@ -59,6 +59,14 @@ Namespace ASPNET.StarterKit.Portal
         End Sub
 
         ''' <summary>
+        ''' Without indentation: Mono's writer indents the text of a textarea with tabs, which the
+        ''' browser then posts back as part of its value.
+        ''' </summary>
+        Protected Overrides Function CreateHtmlTextWriter(ByVal tw As IO.TextWriter) As HtmlTextWriter
+            Return New HtmlTextWriter(tw, "")
+        End Function
+
+        ''' <summary>
         ''' One table row per grid row under ContentPane, one cell per grid pane in column order.
         ''' </summary>
         Private Sub AddGridPanes(ByVal siteSettings As SiteConfiguration, ByVal tabId As Integer, ByVal panes As Hashtable)
