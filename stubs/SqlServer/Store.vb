@@ -77,7 +77,7 @@ Public Class Store
     End Sub
 
     Private Function OpenFile(ByVal file As String) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & file & ";Version=3;Pooling=False")
+        Dim c As New SqliteConnection("Data Source=" & file & ";Version=3;Pooling=False;Journal Mode=WAL")
         c.Open()
         Run(c, "PRAGMA journal_mode=WAL; PRAGMA busy_timeout=30000;" &
                "CREATE TABLE IF NOT EXISTS __tsql_modules (name TEXT PRIMARY KEY COLLATE NOCASE, type TEXT, definition TEXT);" &
