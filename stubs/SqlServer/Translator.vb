@@ -491,6 +491,9 @@ Public Class Translator
                 UsedVariables.Add("@__dbname")
                 If a.Count > 0 Then Return New Piece("tsql_db_name(" & argText(0) & ")", PieceKind.Operand, isString:=True)
                 Return New Piece("@__dbname", PieceKind.Operand, isString:=True)
+            Case "IS_MEMBER"
+                ' every login is sysadmin here, which SQL Server maps to dbo: a member of db_owner and of no other role
+                Return New Piece("(CASE WHEN lower(" & argText(0) & ") = 'db_owner' THEN 1 ELSE 0 END)", PieceKind.Operand, isNumber:=True)
             Case "USER_NAME", "SUSER_SNAME", "SUSER_NAME", "CURRENT_USER"
                 UsedVariables.Add("@__user")
                 Return New Piece("@__user", PieceKind.Operand, isString:=True)
