@@ -48,9 +48,9 @@ Public Class WebInstaller
         Dim config As System.Configuration.Configuration = Nothing
 
         ' Drop the last folder so web.config is looked for one level above the assembly's folder,
-        ' e.g. C:\site\bin\Setup.dll gives C:\site\web.config. A directory with no backslash makes
+        ' e.g. C:\site\bin\Setup.dll gives C:\site\web.config. A directory with no separator makes
         ' LastIndexOf return -1, and Substring then throws.
-        webConfigPath = webConfigPath.Substring(0, webConfigPath.LastIndexOf("\"))
+        webConfigPath = webConfigPath.Substring(0, webConfigPath.LastIndexOf(Path.DirectorySeparatorChar))
 
         webConfigPath = Path.Combine(webConfigPath, "web.config")
 
