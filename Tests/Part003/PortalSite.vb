@@ -13,6 +13,13 @@ Public Class PortalSite
     Private ReadOnly _work As String = Path.Combine(Path.GetTempPath(), "portal-test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _part As String
 
+    ''' <summary>The site's folder (web.config, bin).</summary>
+    Public ReadOnly Property SiteFolder As String
+        Get
+            Return _work & "/site"
+        End Get
+    End Property
+
     Public Sub New()
         Dim root As String = AppContext.BaseDirectory
         Do Until File.Exists(Path.Combine(root, "BackEnd.sln"))
