@@ -105,7 +105,8 @@ Public Class InstallerSite
     Public Sub Dispose() Implements IDisposable.Dispose
         Portal.Dispose()
         If _xvfb IsNot Nothing Then
-            _xvfb.Kill()
+            ' SIGTERM, so that Xvfb removes its socket and lock file
+            Process.Start("kill", CStr(_xvfb.Id)).WaitForExit()
             _xvfb.WaitForExit()
         End If
     End Sub
