@@ -77,6 +77,7 @@ Public Class SqlType
     Public Shared Function FromDecl(ByVal decl As String) As SqlType
         If String.IsNullOrEmpty(decl) Then Return Nothing
         If decl.Equals("INTEGER", StringComparison.OrdinalIgnoreCase) Then Return New SqlType(SqlKind.Int, "int")
+        If decl.EndsWith(" REAL", StringComparison.OrdinalIgnoreCase) Then decl = decl.Substring(0, decl.Length - 5)
         If Not decl.StartsWith(DeclPrefix, StringComparison.OrdinalIgnoreCase) Then Return Nothing
         Dim rest = decl.Substring(DeclPrefix.Length)
         Dim args As New List(Of String)
@@ -88,10 +89,12 @@ Public Class SqlType
         Return Parse(rest.Trim(), args)
     End Function
 
-    ''' <summary>The SQLite declared type of a column of this type.</summary>
+    ''' <summary>The SQLite declared type of a column of this type; money and decimal end in " REAL",
+    ''' which gives them REAL affinity (else whole amounts are kept as INTEGER and divide as such).</summary>
     Public Function Decl() As String
         Dim d = DeclPrefix & Name.ToUpperInvariant()
         If Kind = SqlKind.Decimal Then d &= "(" & Precision & "," & Scale & ")"
+        If Kind = SqlKind.Money OrElse Kind = SqlKind.Decimal Then d &= " REAL"
         Return d
     End Function
 
