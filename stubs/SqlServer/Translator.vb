@@ -154,6 +154,14 @@ Public Class Translator
             If k.IsWord("COLLATE") AndAlso nx IsNot Nothing Then
                 i += 2 : Continue While
             End If
+            ' a select list's "name = expression" becomes "expression AS name"
+            If k.IsName AndAlso nx IsNot Nothing AndAlso nx.IsOp("=") AndAlso InSelectList(r) Then
+                Dim e = SelectItemEnd(t, i + 2, b)
+                r.AddRange(Normalize(t, i + 2, e))
+                r.Add(New Token(TokenKind.Word, "AS", k.Pos))
+                r.Add(k)
+                i = e : Continue While
+            End If
             Select Case k.Kind
                 Case TokenKind.SysVar
                     Dim v As String = Nothing
@@ -196,6 +204,38 @@ Public Class Translator
             End If
         Next
         Return r
+    End Function
+
+    ''' <summary>True when the next token starts an item of a SELECT's column list.</summary>
+    Private Shared Function InSelectList(ByVal r As List(Of Token)) As Boolean
+        If r.Count = 0 Then Return False
+        Dim last = r(r.Count - 1)
+        If Not (last.IsOp(",") OrElse last.IsWord("SELECT") OrElse last.IsWord("DISTINCT")) Then Return False
+        Dim depth = 0
+        For j = r.Count - 1 To 0 Step -1
+            If r(j).IsOp(")") Then depth += 1
+            If r(j).IsOp("(") Then
+                If depth = 0 Then Return False
+                depth -= 1
+            End If
+            If depth = 0 AndAlso r(j).Kind = TokenKind.Word AndAlso {"SELECT", "SET", "FROM", "WHERE", "BY", "VALUES", "INTO", "ON", "HAVING"}.Contains(r(j).Text.ToUpperInvariant()) Then Return r(j).IsWord("SELECT")
+        Next
+        Return False
+    End Function
+
+    ''' <summary>Index after the expression that starts at i: the next comma or clause at its level.</summary>
+    Private Shared Function SelectItemEnd(ByVal t As List(Of Token), ByVal i As Integer, ByVal b As Integer) As Integer
+        Dim depth = 0
+        While i < b
+            If t(i).IsOp("(") Then depth += 1
+            If t(i).IsOp(")") Then
+                If depth = 0 Then Return i
+                depth -= 1
+            End If
+            If depth = 0 AndAlso (t(i).IsOp(",") OrElse (t(i).Kind = TokenKind.Word AndAlso {"FROM", "INTO", "WHERE", "GROUP", "ORDER", "UNION", "HAVING"}.Contains(t(i).Text.ToUpperInvariant()))) Then Return i
+            i += 1
+        End While
+        Return b
     End Function
 
     Private Shared Function IsHint(ByVal k As Token) As Boolean
