@@ -533,6 +533,9 @@ Public Class Session
             Dim a = item.Item1, b = item.Item2
             If b <= a Then Return Nothing
             If t(b - 1).IsOp("*") Then Return Nothing
+            While b - a > 2 AndAlso t(a).IsOp("(") AndAlso Translator.Closing(t, a) = b - 1
+                a += 1 : b -= 1     ' (x) is named as x
+            End While
             Dim dotted = True
             For j = a To b - 1
                 If Not (If((j - a) Mod 2 = 0, t(j).IsName, t(j).IsOp("."))) Then dotted = False
