@@ -38,11 +38,47 @@ INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'R
 GO
 INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Custom Grid', 'DesktopModules/CustomGrid.ascx')
 GO
-INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Custom Chart', 'DesktopModules/CustomChart.ascx')
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Custom Chart', 'DesktopModules/chart.ascx')
 GO
 INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Organizations', 'DesktopModules/org_mgr.ascx')
 GO
 INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
 SELECT t.TabID, d.ModuleDefID, 1, 'LeftPane', 'Account Login', 'Admins;', 0, 0, '', 0
 FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Sign In'
+GO
+-- The business modules, on the Home tab for signed-in users (access right -3:0:0): their
+-- definitions, the modules, the charts' settings and the commit grid's due rules (sales due the
+-- day after by 10:00, payroll within 14 days by 12:00).
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Sales Hot List', 'DesktopModules/SalesHotList.ascx')
+GO
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Alerts', 'DesktopModules/alerts.ascx')
+GO
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Daily Sales Flash', 'DesktopModules/DailySalesFlash.ascx')
+GO
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Sales Graph', 'DesktopModules/salesgraph.ascx')
+GO
+INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Labor Graph', 'DesktopModules/laborgraph.ascx')
+GO
+INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
+SELECT t.TabID, d.ModuleDefID,
+    CASE d.FriendlyName WHEN 'Commit Status' THEN 1 WHEN 'Daily Sales Flash' THEN 2 WHEN 'Sales Graph' THEN 3 WHEN 'Labor Graph' THEN 4
+        WHEN 'Sales Hot List' THEN 5 WHEN 'Alerts' THEN 6 WHEN 'Reports Viewer' THEN 7 ELSE 8 END,
+    'ContentPane', d.FriendlyName, 'Admins;', 0, 0, '-3:0:0;', 0
+FROM Tabs t, ModuleDefinitions d
+WHERE t.TabName = 'Home' AND d.FriendlyName IN ('Commit Status', 'Daily Sales Flash', 'Sales Graph', 'Labor Graph', 'Sales Hot List', 'Alerts', 'Reports Viewer', 'Contacts')
+GO
+INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
+SELECT m.ModuleID, s.SettingName, CASE WHEN s.SettingName = 'TopLeftLabel' AND m.ModuleTitle = 'Labor Graph' THEN 'Labor hours by labor center' ELSE s.SettingValue END
+FROM Modules m, (
+    SELECT 'ChartWidth' AS SettingName, '420' AS SettingValue UNION ALL SELECT 'ChartHeight', '240'
+    UNION ALL SELECT 'LeftMargin', '55' UNION ALL SELECT 'RightMargin', '10' UNION ALL SELECT 'TopMargin', '22' UNION ALL SELECT 'BottomMargin', '36'
+    UNION ALL SELECT 'HorizontalGap', '8' UNION ALL SELECT 'FontFace', 'Arial' UNION ALL SELECT 'FontSize', '8'
+    UNION ALL SELECT 'AxisColor', 'black' UNION ALL SELECT 'AxisFontColor', 'black' UNION ALL SELECT 'MarginsBGColor', 'white' UNION ALL SELECT 'ChartBGColor', 'white'
+    UNION ALL SELECT 'ColumnChartColors', 'lightgreen;lightyellow;powderblue' UNION ALL SELECT 'LineChartColors', 'red;blue;orange'
+    UNION ALL SELECT 'TopLeftLabel', 'Net sales by day part' UNION ALL SELECT 'BottomCenterLabel', 'Weeks ending'
+) s
+WHERE m.ModuleTitle IN ('Sales Graph', 'Labor Graph')
+GO
+INSERT INTO Portal_CommitStatus (ModuleId, DSRDaysBack, DSRHrDueIn, PayrollDaysBack, PayrollHrDueIn)
+SELECT ModuleID, 1, '1900-01-01 10:00', 14, '1900-01-01 12:00' FROM Modules WHERE ModuleTitle = 'Commit Status'
 GO

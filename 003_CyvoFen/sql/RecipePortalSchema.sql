@@ -96,9 +96,9 @@ GO
 CREATE TABLE Portal_CommitStatus (
     ModuleId int NOT NULL,
     DSRDaysBack int NOT NULL,
-    DSRHrDueIn int NOT NULL,
+    DSRHrDueIn datetime NOT NULL,
     PayrollDaysBack int NOT NULL,
-    PayrollHrDueIn int NOT NULL
+    PayrollHrDueIn datetime NOT NULL
 )
 GO
 CREATE TABLE Portal_UserPasswordCats (
@@ -243,4 +243,48 @@ SELECT a.ParentOrgID, p.OrgCode AS ParentOrgCode, pt.OrgTypeCode AS ParentOrgTyp
 FROM AllMembers a
 INNER JOIN Orgs p ON p.OrgID = a.ParentOrgID INNER JOIN OrgTypes pt ON pt.OrgTypeID = p.OrgTypeID
 INNER JOIN Orgs c ON c.OrgID = a.MemberOrgID INNER JOIN OrgTypes ct ON ct.OrgTypeID = c.OrgTypeID
+GO
+-- The business modules: a user's rights in organisations, through the roles the user holds
+-- there (column 7, OrgCode, is what CommitGrid compares with a unit number); the contacts of
+-- Contacts modules; the reports of the reports viewer (ReportsViewerDB), with the report server's
+-- address up to its query string in URLPrefix and the flags of the dates, rollups and ranges
+-- that each report takes.
+CREATE VIEW ViewAllUserRightsInfo AS
+SELECT uor.UserID, o.OrgTypeID, o.OrgID, r.OrgRightID, t.OrgTypeCode, r.RightsCode, o.Name AS OrgName, o.OrgCode
+FROM UserOrgRoles uor
+INNER JOIN Orgs o ON o.OrgID = uor.OrgID
+INNER JOIN OrgTypes t ON t.OrgTypeID = o.OrgTypeID
+INNER JOIN OrgRoleRights rr ON rr.OrgRoleID = uor.OrgRoleID
+INNER JOIN OrgRights r ON r.OrgRightID = rr.OrgRightID
+WHERE o.Deleted = 0
+GO
+CREATE TABLE Contacts (
+    ItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ModuleID int NOT NULL,
+    Name nvarchar(50) NOT NULL,
+    Role nvarchar(100) NULL,
+    Email nvarchar(100) NULL,
+    Contact1 nvarchar(250) NULL,
+    Contact2 nvarchar(250) NULL
+)
+GO
+CREATE TABLE Portal_Reports (
+    ReportID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Title nvarchar(100) NOT NULL,
+    URLPrefix nvarchar(500) NOT NULL,
+    busestartandenddates bit NOT NULL DEFAULT 0,
+    buseenddate bit NOT NULL DEFAULT 0,
+    busedatetoproc bit NOT NULL DEFAULT 0,
+    bAll bit NOT NULL DEFAULT 0,
+    bRegion bit NOT NULL DEFAULT 0,
+    bDistrict bit NOT NULL DEFAULT 0,
+    bUnit bit NOT NULL DEFAULT 0,
+    bDateSelect bit NOT NULL DEFAULT 0,
+    bDay bit NOT NULL DEFAULT 0,
+    bWeek bit NOT NULL DEFAULT 0,
+    bFlashPayPeriod bit NOT NULL DEFAULT 0,
+    bCommitedPayPeriod bit NOT NULL DEFAULT 0,
+    bPeriod bit NOT NULL DEFAULT 0,
+    bQuarter bit NOT NULL DEFAULT 0
+)
 GO

@@ -68,7 +68,7 @@ Public Class ColumnChartImageLayer
             ' The black rectangle behind the stack is one pixel wider on each side and one pixel
             ' taller, and it is sized by the total, so it shows as an outline.
             labelRect = New RectangleF(hOffset - 1, LayerArea.Top + LayerArea.Height - yval - 1, columnWidth + 2, yval)
-            g.FillRectangle(New SolidBrush(Color.Black), labelRect)
+            g.FillRectangle(New SolidBrush(System.Drawing.Color.Black), labelRect)
             For ci = 1 To vPosArray.Count
                 ' Colour follows the segment's position in the stack, so a skipped column shifts
                 ' the colours of the segments above it.
@@ -84,7 +84,7 @@ Public Class ColumnChartImageLayer
                     Dim sf As New StringFormat
                     sf.Alignment = StringAlignment.Center
                     sf.LineAlignment = StringAlignment.Center
-                    g.DrawString(S, Me.Font, New SolidBrush(Color.Black), columnRect, sf)
+                    g.DrawString(S, Me.Font, New SolidBrush(System.Drawing.Color.Black), columnRect, sf)
                 End If
 
             Next

@@ -110,7 +110,7 @@ Public Class CustomGrid
         TotalsDatagrid.AutoGenerateColumns = False
         ' The totals grid gets one column for each shown column, in the same order, so column
         ' positions line up between the two grids.
-        For Each c As Xml.XmlNode In xConfig.GetNodes(xConfig.GetRootNode(), "Data/Columns/BoundColumn")
+        For Each c As System.Xml.XmlNode In xConfig.GetNodes(xConfig.GetRootNode(), "Data/Columns/BoundColumn")
             ' A column that fails to build is skipped and the rest still load.
             Try
                 ' Columns marked IsSortColumn appear in neither grid.
@@ -177,7 +177,7 @@ Public Class CustomGrid
     ''' </summary>
     Private Sub ApplyStyle(ByVal Style As System.Web.UI.WebControls.TableItemStyle, _
                             ByVal ConfigDocument As XMLDocumentEx, _
-                            ByVal StyleNode As Xml.XmlNode)
+                            ByVal StyleNode As System.Xml.XmlNode)
         Try
             If IsNothing(StyleNode) Then
                 Exit Sub
@@ -351,7 +351,7 @@ Public Class CustomGrid
     Private Sub ToggleSort(ByVal SortExpression As String)
         If CfgFile = "" Then Exit Sub
         Dim xDoc As XMLDocumentEx = LoadConfig(CfgFile)
-        Dim n As Xml.XmlNode = xDoc.GetNode(xDoc.GetRootNode(), "Data/Columns/BoundColumn[@SortExpression='" & SortExpression & "']", False)
+        Dim n As System.Xml.XmlNode = xDoc.GetNode(xDoc.GetRootNode(), "Data/Columns/BoundColumn[@SortExpression='" & SortExpression & "']", False)
         If Not IsNothing(n) Then
             Dim sAltSort As String = xDoc(n, "AltSortExpression")
             If sAltSort <> "" Then

@@ -509,7 +509,7 @@ Partial Public Module modCyvoFen
                     'remove the last ","
                     sql = sql.Substring(0, sql.Length - 1)
 
-                    FileOpen(1, "C:/output.sql.txt", OpenMode.Append)
+                    FileOpen(1, IO.Path.Combine(IO.Path.GetTempPath(), "output.sql.txt"), OpenMode.Append)
                     Print(1, sql & vbCrLf & vbCrLf)
                     FileClose(1)
 
@@ -582,7 +582,7 @@ Partial Public Module modCyvoFen
                             'all of the others are jumbled (only sometimes changhing by a few %).
                             Try
                                 Dim tmpTable As DataTable
-                                FileOpen(1, "C:/output.sql.txt", OpenMode.Append)
+                                FileOpen(1, IO.Path.Combine(IO.Path.GetTempPath(), "output.sql.txt"), OpenMode.Append)
                                 Print(1, percentSql & vbCrLf & vbCrLf)
                                 FileClose(1)
                                 tmpTable = AddTable(Nothing, "tmp", percentSql, con)
@@ -640,7 +640,7 @@ Partial Public Module modCyvoFen
                 'remove the last ","
                 sql = sql.Substring(0, sql.Length - 1)
 
-                FileOpen(1, "C:/output.sql.txt", OpenMode.Append)
+                FileOpen(1, IO.Path.Combine(IO.Path.GetTempPath(), "output.sql.txt"), OpenMode.Append)
                 Print(1, sql & vbCrLf & vbCrLf)
                 FileClose(1)
 

@@ -1,0 +1,5 @@
+<%@ Control AutoEventWireup="false" Inherits="LaborGraph" %>
+<%@ Register TagPrefix="portal" TagName="Title" Src="DesktopModuleTitle.ascx" %>
+<%@ Register TagPrefix="chart" Namespace="" Assembly="App" %>
+<portal:Title runat="server" />
+<chart:CustomChartImage id="CustomChartImage" runat="server" />
