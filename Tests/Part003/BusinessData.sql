@@ -1,8 +1,7 @@
 -- Sample data for the business modules' tests: region R1 with district D1 and the units 1001,
 -- 1002 and 1003, whose manager is the admin user; the fiscal calendar (weeks Monday to Sunday)
--- and the units' days from 120 days back to today; commits, contacts and reports.
-USE [recipe.portal]
-GO
+-- and the units' days from 120 days back to today; commits, contacts and reports. Two batches:
+-- the portal database's, then the CyvoFen data database's.
 INSERT INTO OrgTypes (Name, OrgTypeCode, OrgMembersType) VALUES ('Unit', 'Unit', 0)
 INSERT INTO OrgTypes (Name, OrgTypeCode, OrgMembersType) VALUES ('District', 'District', 1)
 INSERT INTO OrgTypes (Name, OrgTypeCode, OrgMembersType) VALUES ('Region', 'Region', 2)
@@ -23,13 +22,15 @@ INSERT INTO UserOrgRoles (UserID, OrgID, OrgRoleID) SELECT 1, 1, 3 UNION ALL SEL
 INSERT INTO Contacts (ModuleID, Name, Role, Email, Contact1, Contact2)
 SELECT ModuleID, 'Ann Baker', 'District Manager', 'ann@example.com', '555-0101', '' FROM Modules WHERE ModuleTitle = 'Contacts'
 UNION ALL SELECT ModuleID, 'Carl Diaz', 'Payroll', 'carl@example.com', '555-0102', 'ext. 12' FROM Modules WHERE ModuleTitle = 'Contacts'
+INSERT INTO Contacts (ModuleID, Name, Role, Email, Contact1, Contact2) VALUES (999, 'Other Module', '', '', '', '')
 INSERT INTO Portal_Reports (Title, URLPrefix, busestartandenddates, bAll, bRegion, bDistrict, bUnit, bDateSelect, bWeek, bPeriod)
 VALUES ('Sales Summary', 'http://reports.invalid/ReportServer?/Sales/Summary&rs:Command=Render', 1, 1, 1, 1, 1, 1, 1, 1)
+INSERT INTO Portal_Reports (Title, URLPrefix, busestartandenddates, bAll, bDateSelect)
+VALUES ('National Sales', 'http://reports.invalid/ReportServer?/Sales/National', 1, 1, 1)
 INSERT INTO Portal_Reports (Title, URLPrefix, busedatetoproc, bUnit, bDay)
 VALUES ('Daily Labor', 'http://reports.invalid/ReportServer?/Labor/Daily&rs:Command=Render', 1, 1, 1)
 GO
 USE cyvofen
-GO
 INSERT INTO Dim_Unit (Unit_Key, Unit_Number, Unit_Description, Unit_Shortname, Unit_Region, Unit_District, Unit_Comp_Date, CompanyCode)
 SELECT 3, '1001', 'Harbor restaurant', 'Harbor', 'R1', 'D1', '2020-01-01', 1
 UNION ALL SELECT 4, '1002', 'Mill Street restaurant', 'Mill Street', 'R1', 'D1', '2020-01-01', 1

@@ -135,6 +135,18 @@ Public Class Browser
     End Function
 
     ''' <summary>
+    ''' Requests a file, such as an image, and returns its bytes.
+    ''' </summary>
+    Public Function Download(ByVal path As String) As Byte()
+        Dim request As HttpWebRequest = CType(WebRequest.Create(_site & path.TrimStart("/"c)), HttpWebRequest)
+        request.CookieContainer = _cookies
+        Using response As WebResponse = request.GetResponse(), data As New MemoryStream
+            response.GetResponseStream().CopyTo(data)
+            Return data.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
     ''' The names of the tabs in the banner, in order.
     ''' </summary>
     Public Function Tabs() As String()
