@@ -46,6 +46,19 @@ INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, Aut
 SELECT t.TabID, d.ModuleDefID, 1, 'LeftPane', 'Account Login', 'Admins;', 0, 0, '', 0
 FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Sign In'
 GO
+-- The recipe module on the Home tab; its recipe system and viewer groups are chosen on its edit page
+-- (the empty Guid is "<None>").
+INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
+SELECT t.TabID, d.ModuleDefID, 1, 'ContentPane', 'Recipes', 'Admins;', 0, 0, '', 0
+FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Home' AND d.FriendlyName = 'Recipe Viewer'
+GO
+INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
+SELECT m.ModuleID, s.SettingName, '00000000-0000-0000-0000-000000000000'
+FROM Modules m, (SELECT 'RecipeSystem' AS SettingName UNION ALL SELECT 'ViewerGroup1' UNION ALL SELECT 'ViewerGroup2'
+    UNION ALL SELECT 'ViewerGroup3' UNION ALL SELECT 'ViewerGroup4' UNION ALL SELECT 'ViewerGroup5' UNION ALL SELECT 'ViewerGroup6'
+    UNION ALL SELECT 'ViewerGroup7' UNION ALL SELECT 'ViewerGroup8' UNION ALL SELECT 'ViewerGroup9' UNION ALL SELECT 'ViewerGroup10') s
+WHERE m.ModuleTitle = 'Recipes'
+GO
 -- The business modules, on the Home tab for signed-in users (access right -3:0:0): their
 -- definitions, the modules, the charts' settings and the commit grid's due rules (sales due the
 -- day after by 10:00, payroll within 14 days by 12:00).
@@ -61,8 +74,8 @@ INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'L
 GO
 INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
 SELECT t.TabID, d.ModuleDefID,
-    CASE d.FriendlyName WHEN 'Commit Status' THEN 1 WHEN 'Daily Sales Flash' THEN 2 WHEN 'Sales Graph' THEN 3 WHEN 'Labor Graph' THEN 4
-        WHEN 'Sales Hot List' THEN 5 WHEN 'Alerts' THEN 6 WHEN 'Reports Viewer' THEN 7 ELSE 8 END,
+    CASE d.FriendlyName WHEN 'Commit Status' THEN 2 WHEN 'Daily Sales Flash' THEN 3 WHEN 'Sales Graph' THEN 4 WHEN 'Labor Graph' THEN 5
+        WHEN 'Sales Hot List' THEN 6 WHEN 'Alerts' THEN 7 WHEN 'Reports Viewer' THEN 8 ELSE 9 END,
     'ContentPane', d.FriendlyName, 'Admins;', 0, 0, '-3:0:0;', 0
 FROM Tabs t, ModuleDefinitions d
 WHERE t.TabName = 'Home' AND d.FriendlyName IN ('Commit Status', 'Daily Sales Flash', 'Sales Graph', 'Labor Graph', 'Sales Hot List', 'Alerts', 'Reports Viewer', 'Contacts')
