@@ -13,6 +13,13 @@ Public Class PortalSite
     Private ReadOnly _work As String = Path.Combine(Path.GetTempPath(), "portal-test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _part As String
 
+    ''' <summary>The site's folder (web.config, bin).</summary>
+    Public ReadOnly Property SiteFolder As String
+        Get
+            Return _work & "/site"
+        End Get
+    End Property
+
     Public Sub New()
         Dim root As String = AppContext.BaseDirectory
         Do Until File.Exists(Path.Combine(root, "BackEnd.sln"))
@@ -39,6 +46,13 @@ Public Class PortalSite
             If p.ExitCode <> 0 Then Throw New Exception(program & " " & arguments & " failed: " & output)
             Return output
         End Using
+    End Function
+
+    ''' <summary>
+    ''' The connection string of one of the site's databases in its SQL Server stand-in.
+    ''' </summary>
+    Public Function ConnectionString(ByVal database As String) As String
+        Return "server=127.0.0.1," & FreePort(2) & ";database=" & database & ";uid=sa;pwd=sa;"
     End Function
 
     Private ReadOnly _ports As New List(Of String)
@@ -91,8 +105,9 @@ Public Class Browser
     End Function
 
     ''' <summary>
-    ''' Posts the last page's form back with its hidden fields and the given fields; an event
-    ''' target is a control whose postback link is named by its text.
+    ''' Posts the last page's form back with its hidden fields and the given fields (a pattern of a
+    ''' field's name after its naming containers, else the name itself); an event target is a
+    ''' control whose postback link is named by its text.
     ''' </summary>
     Public Function PostBack(ByVal path As String, ByVal linkText As String, ParamArray fields() As String) As String
         Dim form As New Dictionary(Of String, String)
@@ -132,6 +147,18 @@ Public Class Browser
             End Using
         End Using
         Return Page
+    End Function
+
+    ''' <summary>
+    ''' Requests a file, such as an image, and returns its bytes.
+    ''' </summary>
+    Public Function Download(ByVal path As String) As Byte()
+        Dim request As HttpWebRequest = CType(WebRequest.Create(_site & path.TrimStart("/"c)), HttpWebRequest)
+        request.CookieContainer = _cookies
+        Using response As WebResponse = request.GetResponse(), data As New MemoryStream
+            response.GetResponseStream().CopyTo(data)
+            Return data.ToArray()
+        End Using
     End Function
 
     ''' <summary>

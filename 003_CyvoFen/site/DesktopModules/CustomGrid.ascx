@@ -1,5 +1,3 @@
 <%@ Control AutoEventWireup="false" Inherits="CustomGrid" %>
-<table cellspacing="0" cellpadding="0" border="0">
-    <tr><td><div id="GridArea" runat="server"><asp:DataGrid id="DataGrid" AllowSorting="true" Height="100%" CssClass="Grid" CellPadding="3" runat="server"><HeaderStyle CssClass="GridHeader" /></asp:DataGrid></div></td></tr>
-    <tr id="TotalsRow" runat="server"><td><div id="TotalsArea" runat="server"><asp:DataGrid id="TotalsDatagrid" ShowHeader="false" CssClass="Grid" CellPadding="3" runat="server" /></div></td></tr>
-</table>
+<div id="GridArea" runat="server"><asp:DataGrid id="DataGrid" runat="server" AllowSorting="true" Height="100%" CssClass="Grid" HeaderStyle-CssClass="GridHeader" /></div>
+<table cellspacing="0" cellpadding="0" border="0"><tr id="TotalsRow" runat="server"><td><div id="TotalsArea" runat="server"><asp:DataGrid id="TotalsDatagrid" runat="server" ShowHeader="false" CssClass="Grid GridTotals" /></div></td></tr></table>
