@@ -96,9 +96,9 @@ GO
 CREATE TABLE Portal_CommitStatus (
     ModuleId int NOT NULL,
     DSRDaysBack int NOT NULL,
-    DSRHrDueIn int NOT NULL,
+    DSRHrDueIn datetime NOT NULL,
     PayrollDaysBack int NOT NULL,
-    PayrollHrDueIn int NOT NULL
+    PayrollHrDueIn datetime NOT NULL
 )
 GO
 CREATE TABLE Portal_UserPasswordCats (
@@ -243,4 +243,155 @@ SELECT a.ParentOrgID, p.OrgCode AS ParentOrgCode, pt.OrgTypeCode AS ParentOrgTyp
 FROM AllMembers a
 INNER JOIN Orgs p ON p.OrgID = a.ParentOrgID INNER JOIN OrgTypes pt ON pt.OrgTypeID = p.OrgTypeID
 INNER JOIN Orgs c ON c.OrgID = a.MemberOrgID INNER JOIN OrgTypes ct ON ct.OrgTypeID = c.OrgTypeID
+GO
+-- The business modules: a user's rights in organisations, through the roles the user holds
+-- there (column 7, OrgCode, is what CommitGrid compares with a unit number); the contacts of
+-- Contacts modules; the reports of the reports viewer (ReportsViewerDB), with the report server's
+-- address up to its query string in URLPrefix and the flags of the dates, rollups and ranges
+-- that each report takes.
+CREATE VIEW ViewAllUserRightsInfo AS
+SELECT uor.UserID, o.OrgTypeID, o.OrgID, r.OrgRightID, t.OrgTypeCode, r.RightsCode, o.Name AS OrgName, o.OrgCode
+FROM UserOrgRoles uor
+INNER JOIN Orgs o ON o.OrgID = uor.OrgID
+INNER JOIN OrgTypes t ON t.OrgTypeID = o.OrgTypeID
+INNER JOIN OrgRoleRights rr ON rr.OrgRoleID = uor.OrgRoleID
+INNER JOIN OrgRights r ON r.OrgRightID = rr.OrgRightID
+WHERE o.Deleted = 0
+GO
+CREATE TABLE Contacts (
+    ItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ModuleID int NOT NULL,
+    Name nvarchar(50) NOT NULL,
+    Role nvarchar(100) NULL,
+    Email nvarchar(100) NULL,
+    Contact1 nvarchar(250) NULL,
+    Contact2 nvarchar(250) NULL
+)
+GO
+CREATE TABLE Portal_Reports (
+    ReportID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Title nvarchar(100) NOT NULL,
+    URLPrefix nvarchar(500) NOT NULL,
+    busestartandenddates bit NOT NULL DEFAULT 0,
+    buseenddate bit NOT NULL DEFAULT 0,
+    busedatetoproc bit NOT NULL DEFAULT 0,
+    bAll bit NOT NULL DEFAULT 0,
+    bRegion bit NOT NULL DEFAULT 0,
+    bDistrict bit NOT NULL DEFAULT 0,
+    bUnit bit NOT NULL DEFAULT 0,
+    bDateSelect bit NOT NULL DEFAULT 0,
+    bDay bit NOT NULL DEFAULT 0,
+    bWeek bit NOT NULL DEFAULT 0,
+    bFlashPayPeriod bit NOT NULL DEFAULT 0,
+    bCommitedPayPeriod bit NOT NULL DEFAULT 0,
+    bPeriod bit NOT NULL DEFAULT 0,
+    bQuarter bit NOT NULL DEFAULT 0
+)
+GO
+-- Message center (issue 9): messages that users post, who receives them (a user, or the holders
+-- of an organisation role: OrgID and OrgRoleID, 0 for any) and the recipients' responses (an
+-- empty body is an acknowledgement). The procedures return the new row's id.
+CREATE TABLE Messages (
+    MessageID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PosterUserID int NOT NULL,
+    Subject nvarchar(256) NULL,
+    Body nvarchar(4000) NOT NULL,
+    DatePosted datetime NOT NULL DEFAULT GETDATE(),
+    ShowFromDate datetime NOT NULL,
+    ShowTillDate datetime NOT NULL,
+    IsAckRequired bit NOT NULL DEFAULT 0,
+    IsReplyAllowed bit NOT NULL DEFAULT 0,
+    IsReplyRequired bit NOT NULL DEFAULT 0,
+    IsCancelled bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MessageRecipients (
+    MessageRecipientID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MessageID int NOT NULL,
+    RecipientUserID int NOT NULL DEFAULT 0,
+    OrgID int NOT NULL DEFAULT 0,
+    OrgRoleID int NOT NULL DEFAULT 0,
+    IsReplyRequired bit NOT NULL DEFAULT 0,
+    IsReplyAllowed bit NOT NULL DEFAULT 0,
+    IsAckRequired bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE MessageResponses (
+    MessageResponseID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MessageID int NOT NULL,
+    ResponderUserID int NOT NULL,
+    Subject nvarchar(256) NULL,
+    Body nvarchar(4000) NOT NULL DEFAULT '',
+    ResponseDate datetime NOT NULL DEFAULT GETDATE()
+)
+GO
+CREATE VIEW MessageResponsesView AS
+SELECT r.MessageID, r.MessageResponseID, m.PosterUserID, r.ResponderUserID, u.Name AS ResponderName, r.Subject, r.Body,
+    r.ResponseDate, m.ShowTillDate
+FROM MessageResponses r INNER JOIN Messages m ON m.MessageID = r.MessageID INNER JOIN Portal_Users u ON u.UserID = r.ResponderUserID
+GO
+-- The messages the user posted or receives, while their show dates hold. CanAck: a recipient who
+-- has not acknowledged it yet; CanReply: a recipient.
+CREATE PROCEDURE GetMessagesForUser
+    @UserID int
+AS
+SELECT m.MessageID, m.PosterUserID, u.Name AS PosterName, m.Subject, m.Body, m.DatePosted, m.ShowFromDate, m.ShowTillDate,
+    m.IsAckRequired, m.IsReplyAllowed, m.IsReplyRequired, m.IsCancelled,
+    CASE WHEN m.PosterUserID <> @UserID AND NOT EXISTS (SELECT * FROM MessageResponses r
+        WHERE r.MessageID = m.MessageID AND r.ResponderUserID = @UserID AND r.Body = '') THEN 1 ELSE 0 END AS CanAck,
+    CASE WHEN m.PosterUserID <> @UserID THEN 1 ELSE 0 END AS CanReply
+FROM Messages m INNER JOIN Portal_Users u ON u.UserID = m.PosterUserID
+WHERE m.ShowFromDate <= GETDATE() AND m.ShowTillDate >= GETDATE()
+    AND (m.PosterUserID = @UserID OR EXISTS (SELECT * FROM MessageRecipients mr WHERE mr.MessageID = m.MessageID
+        AND (mr.RecipientUserID = @UserID OR (mr.RecipientUserID = 0 AND EXISTS (SELECT * FROM UserOrgRoles o WHERE o.UserID = @UserID
+            AND (mr.OrgID = 0 OR o.OrgID = mr.OrgID) AND (mr.OrgRoleID = 0 OR o.OrgRoleID = mr.OrgRoleID))))))
+GO
+CREATE PROCEDURE sp_Message_Create
+    @UserID int,
+    @Subject varchar(256),
+    @Body varchar(4000),
+    @ShowFromDate varchar(30),
+    @ShowTillDate varchar(30),
+    @IsAckRequired bit,
+    @IsReplyAllowed bit,
+    @IsReplyRequired bit
+AS
+INSERT INTO Messages (PosterUserID, Subject, Body, DatePosted, ShowFromDate, ShowTillDate, IsAckRequired, IsReplyAllowed, IsReplyRequired, IsCancelled)
+VALUES (@UserID, @Subject, @Body, GETDATE(), CONVERT(datetime, @ShowFromDate), CONVERT(datetime, @ShowTillDate), @IsAckRequired, @IsReplyAllowed, @IsReplyRequired, 0)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_MessageRecipient_Create
+    @MessageID int,
+    @RecipientUserID int,
+    @OrgID int,
+    @OrgRoleID int,
+    @IsReplyRequired bit,
+    @IsReplyAllowed bit,
+    @IsAckRequired bit
+AS
+INSERT INTO MessageRecipients (MessageID, RecipientUserID, OrgID, OrgRoleID, IsReplyRequired, IsReplyAllowed, IsAckRequired)
+VALUES (@MessageID, @RecipientUserID, @OrgID, @OrgRoleID, @IsReplyRequired, @IsReplyAllowed, @IsAckRequired)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_MessageResponse_Create
+    @MessageID int,
+    @UserID int,
+    @Subject varchar(256),
+    @Body varchar(4000)
+AS
+INSERT INTO MessageResponses (MessageID, ResponderUserID, Subject, Body, ResponseDate) VALUES (@MessageID, @UserID, @Subject, ISNULL(@Body, ''), GETDATE())
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_Message_Edit
+    @MessageID int,
+    @Body varchar(4000)
+AS
+UPDATE Messages SET Body = @Body WHERE MessageID = @MessageID
+RETURN @MessageID
+GO
+-- A deleted message is cancelled: it no longer shows to anyone.
+CREATE PROCEDURE sp_Message_Delete
+    @MessageID int
+AS
+UPDATE Messages SET IsCancelled = 1 WHERE MessageID = @MessageID
 GO

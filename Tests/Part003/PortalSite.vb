@@ -13,6 +13,13 @@ Public Class PortalSite
     Private ReadOnly _work As String = Path.Combine(Path.GetTempPath(), "portal-test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _part As String
 
+    ''' <summary>The site's folder (web.config, bin).</summary>
+    Public ReadOnly Property SiteFolder As String
+        Get
+            Return _work & "/site"
+        End Get
+    End Property
+
     Public Sub New()
         Dim root As String = AppContext.BaseDirectory
         Do Until File.Exists(Path.Combine(root, "BackEnd.sln"))
@@ -140,6 +147,18 @@ Public Class Browser
             End Using
         End Using
         Return Page
+    End Function
+
+    ''' <summary>
+    ''' Requests a file, such as an image, and returns its bytes.
+    ''' </summary>
+    Public Function Download(ByVal path As String) As Byte()
+        Dim request As HttpWebRequest = CType(WebRequest.Create(_site & path.TrimStart("/"c)), HttpWebRequest)
+        request.CookieContainer = _cookies
+        Using response As WebResponse = request.GetResponse(), data As New MemoryStream
+            response.GetResponseStream().CopyTo(data)
+            Return data.ToArray()
+        End Using
     End Function
 
     ''' <summary>
