@@ -11,7 +11,7 @@ GO
 INSERT INTO UserRoles (UserID, RoleID)
 SELECT u.UserID, r.RoleID FROM Users u, Roles r WHERE u.Email = 'admin' AND r.RoleName = 'Admins'
 GO
-INSERT INTO Tabs (PortalID, TabOrder, TabName, AuthorizedRoles, MobileTabName, ShowMobile, AccessRights) VALUES (1, 1, 'Home', 'All Users;', 'Home', 0, '')
+INSERT INTO Tabs (PortalID, TabOrder, TabName, AuthorizedRoles, MobileTabName, ShowMobile, AccessRights) VALUES (1, 1, 'Home', 'All Users;Admins;', 'Home', 0, '')
 GO
 INSERT INTO Tabs (PortalID, TabOrder, TabName, AuthorizedRoles, MobileTabName, ShowMobile, AccessRights) VALUES (1, 3, 'Admin', 'Admins;', 'Admin', 0, '')
 GO
