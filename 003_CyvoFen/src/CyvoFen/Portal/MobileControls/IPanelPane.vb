@@ -6,5 +6,7 @@ Namespace CyvoFen.Portal.MobileControls
 ''' </summary>
 Public Interface IPanelPane
     ReadOnly Property Title() As String
+    ReadOnly Property Visible() As Boolean
+    Sub RenderControl(ByVal writer As HtmlTextWriter)
 End Interface
 End Namespace
