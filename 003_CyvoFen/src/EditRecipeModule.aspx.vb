@@ -3,7 +3,7 @@ Imports ASPNET.StarterKit.Portal
 Imports CyvoFen.Recipe.DataObjects
 
 Public Class EditRecipeModule
-  Inherits System.Web.UI.Page
+  Inherits PortalPage
 
   Private moduleId As Integer = 0
   Private settings As Hashtable = Nothing

@@ -9,7 +9,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
 Public Class RecipeSearchModule
-    Inherits Page
+    Inherits PortalPage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         If Context.User.Identity IsNot Nothing Then

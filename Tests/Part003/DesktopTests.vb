@@ -76,6 +76,20 @@ Public Class DesktopTests
     End Sub
 
     <Fact>
+    Public Sub TabLayoutPageWarnsBeforeItsBannerDeletesTheTab()
+        Dim b As Browser = SignIn("admin", "admin")
+        b.PostBack("DesktopDefault.aspx", "New Tab")
+        Dim layout As String = b.Location
+        b.Get(layout)
+        b.PostBack(layout, "Delete Tab")
+        Assert.Contains("alert('This will permanently delete this tab.", b.Page)
+        Assert.Contains("New Tab", b.Tabs())
+        b.PostBack(layout, "Delete Tab")
+        b.Get(b.Location)
+        Assert.Equal({"Home", "Admin"}, b.Tabs())
+    End Sub
+
+    <Fact>
     Public Sub LogOffEndsTheSession()
         Dim b As Browser = SignIn("admin", "admin")
         b.Get("Admin/Logoff.aspx")

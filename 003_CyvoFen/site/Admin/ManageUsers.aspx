@@ -8,6 +8,7 @@
 </head>
 <body>
     <form id="Form1" runat="server">
+        <asp:Literal id="PreBody" runat="server" />
         <portal:Banner id="Banner" runat="server" />
         <div class="AdminPage">
             <h1 id="lblTitle" runat="server" class="Head">Manage User</h1>
@@ -72,6 +73,7 @@
                 <asp:HyperLink id="btBackButton" runat="server" CssClass="CommandButton" NavigateUrl="../DesktopDefault.aspx" Text="Back" />
             </p>
         </div>
+        <asp:Literal id="PostBody" runat="server" />
     </form>
 </body>
 </html>

@@ -9,6 +9,7 @@
 </head>
 <body>
     <form id="Form1" runat="server">
+        <asp:Literal id="PreBody" runat="server" />
         <portal:Banner id="Banner" runat="server" />
         <div class="AdminPage">
             <h1 class="Head">Tab Layout</h1>
@@ -21,6 +22,7 @@
                 </tr>
             </table>
         </div>
+        <asp:Literal id="PostBody" runat="server" />
     </form>
 </body>
 </html>

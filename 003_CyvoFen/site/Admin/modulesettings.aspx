@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" %>
+<%@ Page AutoEventWireup="false" Inherits="PortalPage" %>
 <%@ Register TagPrefix="portal" TagName="Banner" Src="../DesktopModules/DesktopPortalBanner.ascx" %>
 <%@ Register TagPrefix="portal" TagName="ModuleConfig" Src="ModuleConfig.ascx" %>
 <!DOCTYPE html>
@@ -9,11 +9,13 @@
 </head>
 <body>
     <form id="Form1" runat="server">
+        <asp:Literal id="PreBody" runat="server" />
         <portal:Banner id="Banner" runat="server" />
         <div class="AdminPage">
             <h1 class="Head">Module Settings</h1>
             <portal:ModuleConfig id="ModuleConfig" runat="server" />
         </div>
+        <asp:Literal id="PostBody" runat="server" />
     </form>
 </body>
 </html>

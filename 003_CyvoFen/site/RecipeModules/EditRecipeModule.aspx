@@ -8,6 +8,7 @@
 </head>
 <body>
     <form id="Form1" runat="server">
+        <asp:Literal id="PreBody" runat="server" />
         <portal:Banner id="SiteHeader" runat="server" />
         <div class="AdminPage">
             <h1 class="Head">Recipe Module Settings</h1>
@@ -29,6 +30,7 @@
                 <asp:LinkButton id="cancelButton" runat="server" CssClass="CommandButton" Text="Cancel" />
             </p>
         </div>
+        <asp:Literal id="PostBody" runat="server" />
     </form>
 </body>
 </html>

@@ -9,6 +9,7 @@
 </head>
 <body>
     <form id="RecipeSearchForm" runat="server">
+        <asp:Literal id="PreBody" runat="server" />
         <asp:ScriptManager id="RecipeSearchScriptManager" runat="server" EnablePageMethods="true" />
         <asp:HiddenField id="EnableOnScreenSearchOptions" runat="server" />
         <asp:HiddenField id="currentLanguageId" runat="server" />
@@ -64,6 +65,7 @@
                 }
             });
         </script>
+        <asp:Literal id="PostBody" runat="server" />
     </form>
 </body>
 </html>

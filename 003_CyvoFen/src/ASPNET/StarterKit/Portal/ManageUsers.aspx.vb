@@ -1,7 +1,7 @@
 Namespace ASPNET.StarterKit.Portal
 
     Public Class ManageUsers
-        Inherits System.Web.UI.Page
+        Inherits PortalPage
 
         ' implement an Email control
         Protected WithEvents Email As System.Web.UI.WebControls.TextBox

@@ -6,7 +6,7 @@ Namespace ASPNET.StarterKit.Portal
     ''' page is requested anew, so every editor shows the tab as it now is.
     ''' </summary>
     Public Class TabLayout
-        Inherits System.Web.UI.Page
+        Inherits PortalPage
 
         Protected WithEvents LeftPane As PaneEditor
         Protected WithEvents ContentPane As PaneEditor
