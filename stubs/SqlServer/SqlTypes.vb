@@ -203,6 +203,7 @@ Public Class SqlType
         If TypeOf v Is DateTime Then Return CDate(v)
         If TypeOf v Is String Then
             Dim d As DateTime
+            If CStr(v).Trim() = "" Then Return New DateTime(1900, 1, 1)
             If TryDate(CStr(v), d) Then Return d
             Throw New SqlError(241, "Conversion failed when converting date and/or time from character string.")
         End If
