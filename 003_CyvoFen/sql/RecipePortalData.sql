@@ -107,3 +107,8 @@ GO
 INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue)
 SELECT m.ModuleID, 'Zoomable', 'True' FROM Modules m WHERE m.ModuleTitle = 'Messages'
 GO
+-- The organisation manager on the Admin tab.
+INSERT INTO Modules (TabID, ModuleDefID, ModuleOrder, PaneName, ModuleTitle, AuthorizedEditRoles, CacheTime, ShowMobile, AccessRights, IsFrame)
+SELECT t.TabID, d.ModuleDefID, 1, 'ContentPane', 'Organizations', 'Admins;', 0, 0, '', 0
+FROM Tabs t, ModuleDefinitions d WHERE t.TabName = 'Admin' AND d.FriendlyName = 'Organizations'
+GO

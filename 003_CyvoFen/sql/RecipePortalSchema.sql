@@ -245,7 +245,9 @@ INNER JOIN Orgs p ON p.OrgID = a.ParentOrgID INNER JOIN OrgTypes pt ON pt.OrgTyp
 INNER JOIN Orgs c ON c.OrgID = a.MemberOrgID INNER JOIN OrgTypes ct ON ct.OrgTypeID = c.OrgTypeID
 GO
 -- The business modules: a user's rights in organisations, through the roles the user holds
--- there (column 7, OrgCode, is what CommitGrid compares with a unit number); the contacts of
+-- there, and the inferrable rights that a role held in an organisation lets the user infer in the
+-- organisations it contains at any depth (column 7, OrgCode, is what CommitGrid compares with a
+-- unit number); the contacts of
 -- Contacts modules; the reports of the reports viewer (ReportsViewerDB), with the report server's
 -- address up to its query string in URLPrefix and the flags of the dates, rollups and ranges
 -- that each report takes.
@@ -257,6 +259,15 @@ INNER JOIN OrgTypes t ON t.OrgTypeID = o.OrgTypeID
 INNER JOIN OrgRoleRights rr ON rr.OrgRoleID = uor.OrgRoleID
 INNER JOIN OrgRights r ON r.OrgRightID = rr.OrgRightID
 WHERE o.Deleted = 0
+UNION
+SELECT uor.UserID, o.OrgTypeID, o.OrgID, r.OrgRightID, t.OrgTypeCode, r.RightsCode, o.Name AS OrgName, o.OrgCode
+FROM UserOrgRoles uor
+INNER JOIN OrgAllMemberOrgsView m ON m.ParentOrgID = uor.OrgID
+INNER JOIN Orgs o ON o.OrgID = m.MemberOrgID
+INNER JOIN OrgTypes t ON t.OrgTypeID = o.OrgTypeID
+INNER JOIN OrgRoleInferredRights ir ON ir.OrgRoleID = uor.OrgRoleID
+INNER JOIN OrgRights r ON r.OrgRightID = ir.OrgRightID AND r.OrgTypeID = o.OrgTypeID
+WHERE o.Deleted = 0 AND r.IsInferrable = 1
 GO
 CREATE TABLE Contacts (
     ItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -394,4 +405,177 @@ CREATE PROCEDURE sp_Message_Delete
     @MessageID int
 AS
 UPDATE Messages SET IsCancelled = 1 WHERE MessageID = @MessageID
+GO
+-- The organisation manager (org_mgr and its editors): types, organisations and the ones they
+-- contain, roles, rights, the rights a role grants or lets infer, and users' roles in
+-- organisations. Create procedures return the new row's id. Types and organisations are marked
+-- deleted; a type that still has organisations is refused. A role's update keeps the description
+-- and code that it is given empty. A right's code is unique.
+CREATE PROCEDURE sp_OrgType_Create
+    @Name varchar(50),
+    @Description varchar(256),
+    @OrgMembersType int,
+    @OrgTypeCode varchar(50)
+AS
+INSERT INTO OrgTypes (Name, Description, OrgTypeCode, OrgMembersType, Deleted) VALUES (@Name, @Description, @OrgTypeCode, @OrgMembersType, 0)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_OrgType_Update
+    @OrgTypeID int,
+    @Name varchar(50),
+    @Description varchar(256),
+    @OrgTypeCode varchar(50)
+AS
+UPDATE OrgTypes SET Name = @Name, Description = @Description, OrgTypeCode = @OrgTypeCode WHERE OrgTypeID = @OrgTypeID
+GO
+CREATE PROCEDURE sp_OrgType_Delete
+    @OrgTypeID int
+AS
+IF EXISTS (SELECT * FROM Orgs WHERE OrgTypeID = @OrgTypeID AND Deleted = 0)
+BEGIN
+    RAISERROR('The organization type has organizations', 16, 1)
+    RETURN
+END
+UPDATE OrgTypes SET Deleted = 1 WHERE OrgTypeID = @OrgTypeID
+GO
+CREATE PROCEDURE sp_Org_Create
+    @Name varchar(100),
+    @Description varchar(256),
+    @OrgTypeID int,
+    @OrgCode varchar(50)
+AS
+INSERT INTO Orgs (OrgTypeID, Name, Description, OrgCode, Deleted) VALUES (@OrgTypeID, @Name, @Description, @OrgCode, 0)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_Org_Update
+    @OrgID int,
+    @Name varchar(100),
+    @Description varchar(256),
+    @OrgCode varchar(50)
+AS
+UPDATE Orgs SET Name = @Name, Description = @Description, OrgCode = @OrgCode WHERE OrgID = @OrgID
+GO
+CREATE PROCEDURE sp_Org_Delete
+    @OrgID int
+AS
+UPDATE Orgs SET Deleted = 1 WHERE OrgID = @OrgID
+DELETE FROM OrgMemberOrgs WHERE OrgID = @OrgID OR MemberOrgID = @OrgID
+GO
+CREATE PROCEDURE sp_OrgMemberOrg_Add
+    @OrgID int,
+    @MemberOrgID int
+AS
+IF NOT EXISTS (SELECT * FROM OrgMemberOrgs WHERE OrgID = @OrgID AND MemberOrgID = @MemberOrgID)
+    INSERT INTO OrgMemberOrgs (OrgID, MemberOrgID) VALUES (@OrgID, @MemberOrgID)
+GO
+CREATE PROCEDURE sp_OrgMemberOrg_Remove
+    @OrgID int,
+    @MemberOrgID int
+AS
+DELETE FROM OrgMemberOrgs WHERE OrgID = @OrgID AND MemberOrgID = @MemberOrgID
+GO
+CREATE PROCEDURE sp_OrgRole_Create
+    @Name varchar(50),
+    @Description varchar(256),
+    @OrgTypeID int,
+    @RoleCode varchar(50)
+AS
+INSERT INTO OrgRoles (OrgTypeID, Name, Description, RoleCode, IsInferrable, Deleted) VALUES (@OrgTypeID, @Name, @Description, @RoleCode, 0, 0)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_OrgRole_Update
+    @OrgRoleID int,
+    @Name varchar(50),
+    @Description varchar(256),
+    @RoleCode varchar(50),
+    @IsInferrable bit
+AS
+UPDATE OrgRoles SET Name = @Name, Description = ISNULL(NULLIF(@Description, ''), Description),
+    RoleCode = ISNULL(NULLIF(@RoleCode, ''), RoleCode), IsInferrable = @IsInferrable
+WHERE OrgRoleID = @OrgRoleID
+GO
+CREATE PROCEDURE sp_OrgRole_Delete
+    @OrgRoleID int
+AS
+DELETE FROM OrgRoleRights WHERE OrgRoleID = @OrgRoleID
+DELETE FROM OrgRoleInferredRights WHERE OrgRoleID = @OrgRoleID
+DELETE FROM UserOrgRoles WHERE OrgRoleID = @OrgRoleID
+DELETE FROM OrgRoles WHERE OrgRoleID = @OrgRoleID
+GO
+CREATE PROCEDURE sp_OrgRight_Create
+    @Name varchar(50),
+    @Description varchar(256),
+    @RightsCode varchar(50),
+    @IsInferrable bit,
+    @OrgTypeID int
+AS
+IF EXISTS (SELECT * FROM OrgRights WHERE RightsCode = @RightsCode)
+BEGIN
+    RAISERROR('The right code is already used', 16, 1)
+    RETURN
+END
+INSERT INTO OrgRights (OrgTypeID, Name, Description, RightsCode, IsInferrable) VALUES (@OrgTypeID, @Name, @Description, @RightsCode, @IsInferrable)
+RETURN SCOPE_IDENTITY()
+GO
+CREATE PROCEDURE sp_OrgRight_Update
+    @OrgRightID int,
+    @Name varchar(50),
+    @Description varchar(256),
+    @RightsCode varchar(50),
+    @IsInferrable bit
+AS
+IF EXISTS (SELECT * FROM OrgRights WHERE RightsCode = @RightsCode AND OrgRightID <> @OrgRightID)
+BEGIN
+    RAISERROR('The right code is already used', 16, 1)
+    RETURN
+END
+UPDATE OrgRights SET Name = @Name, Description = @Description, RightsCode = @RightsCode, IsInferrable = @IsInferrable WHERE OrgRightID = @OrgRightID
+GO
+CREATE PROCEDURE sp_OrgRight_Delete
+    @OrgRightID int
+AS
+DELETE FROM OrgRoleRights WHERE OrgRightID = @OrgRightID
+DELETE FROM OrgRoleInferredRights WHERE OrgRightID = @OrgRightID
+DELETE FROM OrgRights WHERE OrgRightID = @OrgRightID
+GO
+CREATE PROCEDURE sp_OrgRoleRight_Add
+    @OrgRoleID int,
+    @OrgRightID int
+AS
+IF NOT EXISTS (SELECT * FROM OrgRoleRights WHERE OrgRoleID = @OrgRoleID AND OrgRightID = @OrgRightID)
+    INSERT INTO OrgRoleRights (OrgRoleID, OrgRightID) VALUES (@OrgRoleID, @OrgRightID)
+GO
+CREATE PROCEDURE sp_OrgRoleRight_Remove
+    @OrgRoleID int,
+    @OrgRightID int
+AS
+DELETE FROM OrgRoleRights WHERE OrgRoleID = @OrgRoleID AND OrgRightID = @OrgRightID
+GO
+CREATE PROCEDURE sp_OrgRoleInferredRight_Add
+    @OrgRoleID int,
+    @OrgRightID int
+AS
+IF NOT EXISTS (SELECT * FROM OrgRoleInferredRights WHERE OrgRoleID = @OrgRoleID AND OrgRightID = @OrgRightID)
+    INSERT INTO OrgRoleInferredRights (OrgRoleID, OrgRightID) VALUES (@OrgRoleID, @OrgRightID)
+GO
+CREATE PROCEDURE sp_OrgRoleInferredRight_Remove
+    @OrgRoleID int,
+    @OrgRightID int
+AS
+DELETE FROM OrgRoleInferredRights WHERE OrgRoleID = @OrgRoleID AND OrgRightID = @OrgRightID
+GO
+CREATE PROCEDURE sp_UserOrgRoles_Add
+    @UserID int,
+    @OrgRoleID int,
+    @OrgID int
+AS
+IF NOT EXISTS (SELECT * FROM UserOrgRoles WHERE UserID = @UserID AND OrgRoleID = @OrgRoleID AND OrgID = @OrgID)
+    INSERT INTO UserOrgRoles (UserID, OrgID, OrgRoleID) VALUES (@UserID, @OrgID, @OrgRoleID)
+GO
+CREATE PROCEDURE sp_UserOrgRoles_Remove
+    @UserID int,
+    @OrgRoleID int,
+    @OrgID int
+AS
+DELETE FROM UserOrgRoles WHERE UserID = @UserID AND OrgRoleID = @OrgRoleID AND OrgID = @OrgID
 GO

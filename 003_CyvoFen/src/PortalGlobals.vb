@@ -71,6 +71,8 @@ Public Class PortalGlobals
             DataUtil.AddRelationship(ds, "UserOrgRolesView", "UserID", "UsersView", "UserID", "")
 
             _rolesAndRights = ds
+            ' The users' rights come from these tables, so a refresh loads each user again.
+            If Refresh Then Call New PortalUser().ClearUserTable()
             Return _rolesAndRights
 
         End Get

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The parts of modCyvoFen that its other members and the hot-list editor call: the signed-in
-''' user, and a module's hot list by name.
+''' The parts of modCyvoFen that its other members and the hot-list and organisation editors call:
+''' the signed-in user, the organisation data, and a module's hot list by name.
 ''' </summary>
 Partial Public Module modCyvoFen
 
@@ -13,6 +13,15 @@ Partial Public Module modCyvoFen
     Public ReadOnly Property CurrentUserID() As Integer
         Get
             Return PortalUser.CurrentUserID
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The organisation types, organisations, roles and rights that PortalGlobals keeps.
+    ''' </summary>
+    Public ReadOnly Property RolesAndRights() As DataSet
+        Get
+            Return PortalGlobals.RolesAndRights(False)
         End Get
     End Property
 

@@ -477,7 +477,7 @@ Namespace ASPNET.StarterKit.Portal
 					' With the default overload, Redirect ends the response by aborting the
 					' thread. The catch below cannot absorb that abort, so the redirect still
 					' takes place.
-					Response.Redirect("modulesettings.aspx?tabid=" & Me.TabID.ToString & "&mid=" & ModuleID.ToString)
+					Response.Redirect("modulesettings.aspx?tabid=" & Me.TabID.ToString & "&mid=" & ModuleID.ToString & "&tabindex=" & CType(Context.Items("PortalSettings"), PortalSettings).ActiveTab.TabIndex)
 				End If
 			Catch ex As Exception
 			End Try
