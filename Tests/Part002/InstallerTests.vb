@@ -31,10 +31,7 @@ Public Class InstallerTests
 
         ' The portal, restarted on the new web.config, signs in against the new portal database.
         _site.Scalar("shop.portal", "UPDATE Tabs SET TabName = 'Shop' WHERE TabName = 'Home'")
-        Dim b As New Browser(_site.Portal)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
-        b.Get(b.Location)
+        Dim b As Browser = Browser.SignIn(_site.Portal, "admin", "admin")
         Assert.Equal({"Shop", "Admin"}, b.Tabs())
     End Sub
 

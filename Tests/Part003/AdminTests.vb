@@ -13,14 +13,6 @@ Public Class AdminTests
         _site = site
     End Sub
 
-    Private Function SignIn(ByVal email As String, ByVal password As String) As Browser
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", password, "SigninBtn", "Sign In")
-        If b.Location <> "" Then b.Get(b.Location)
-        Return b
-    End Function
-
     ''' <summary>
     ''' The admin creates a user with this e-mail and password; returns the user's page.
     ''' </summary>
@@ -56,28 +48,28 @@ Public Class AdminTests
 
     <Fact>
     Public Sub CreatedUserWithARoleSignsInAndSeesTheRolesTabs()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim page As String = CreateUser(admin, "cook@example.com", "pw1")
         Assert.Contains("Manage User: cook@example.com", admin.Page)
-        Assert.Equal({"Home"}, SignIn("cook@example.com", "pw1").Tabs())
+        Assert.Equal({"Home"}, Browser.SignIn(_site, "cook@example.com", "pw1").Tabs())
 
         admin.PostBack(page, "Add user to this role", "allRoles", "1")
         Assert.Matches(">Remove</a>\s*Admins", admin.Page)
-        Assert.Equal({"Home", "Admin"}, SignIn("cook@example.com", "pw1").Tabs())
+        Assert.Equal({"Home", "Admin"}, Browser.SignIn(_site, "cook@example.com", "pw1").Tabs())
     End Sub
 
     <Fact>
     Public Sub ChangedPasswordRefusesTheOldOne()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim page As String = CreateUser(admin, "baker@example.com", "old")
         admin.PostBack(page, "Apply Changes", "Password", "new", "ConfirmPassword", "new")
-        Assert.Contains("Login Failed!", SignIn("baker@example.com", "old").Page)
-        Assert.Contains("Welcome baker@example.com!", SignIn("baker@example.com", "new").Page)
+        Assert.Contains("Login Failed!", Browser.SignIn(_site, "baker@example.com", "old").Page)
+        Assert.Contains("Welcome baker@example.com!", Browser.SignIn(_site, "baker@example.com", "new").Page)
     End Sub
 
     <Fact>
     Public Sub MismatchedPasswordConfirmationShowsItsMessage()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         admin.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
         admin.Get("Admin/ManageUsers.aspx?username=admin")
         Assert.Contains("CompareValidator1.controltovalidate = ""ConfirmPassword"";", admin.Page)
@@ -87,7 +79,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub PasswordCategoryIsAddedKeepsCredentialsIsRenamedAndDeleted()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim page As String = CreateUser(admin, "clerk@example.com", "pw")
         admin.PostBack(page, "Add category")
         admin.PostBack(page, "Update", "txtNewPasswordCat", "Payroll")
@@ -109,7 +101,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ModuleMovedToAnotherPaneShowsThereOnTheDesktop()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         admin.Get("DesktopDefault.aspx?tabindex=0&tabid=1")
         Dim layout As String = Regex.Match(admin.Page, "href=/(Admin/TabLayout\.aspx\?tabid=1) ").Groups(1).Value
         admin.Get(layout)
@@ -127,7 +119,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub PaneSettingsAreSavedAndShapeThePaneOnTheDesktop()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         admin.Get("Admin/TabLayout.aspx?tabid=1")
         admin.PostBack("Admin/TabLayout.aspx?tabid=1", "Pane settings...")
         admin.PostBack("Admin/TabLayout.aspx?tabid=1", "Update", "LeftPane\$txtWidth", "240", "LeftPane\$txtBGColor", "#ffeecc", "LeftPane\$EmptyAction", "Pad")
@@ -142,7 +134,7 @@ Public Class AdminTests
         Dim tabId As Object = AddTab()
         Dim first As Integer = AddMessageModule(tabId, "First")
         Dim second As Integer = AddMessageModule(tabId, "Second")
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim layout As String = "Admin/TabLayout.aspx?tabid=" & tabId.ToString()
         admin.Get(layout)
         Assert.Matches("First - Message Center</option>\s*<option value=""" & second & """>Second", admin.Page)
@@ -159,7 +151,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ModuleTitleAndEditRolesAreSavedInItsSettings()
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim settings As String = "Admin/modulesettings.aspx?tabid=1&mid=1"
         admin.Get(settings)
         admin.PostBack(settings, "Apply", "moduleTitle", "Members", "cacheTime", "0", "authEditRoles\$0", "All Users")
@@ -181,7 +173,7 @@ Public Class AdminTests
     Public Sub ModuleEditorSettingsAreSavedAndReadBack()
         Dim tabId As Object = AddTab()
         Dim moduleId As Integer = AddMessageModule(tabId, "Inbox")
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
         admin.Get(settings)
         Assert.Contains(">Messages</a>", admin.Page)
@@ -198,7 +190,7 @@ Public Class AdminTests
         _site.Sql("INSERT INTO ModuleDefinitions (PortalID, FriendlyName, DesktopSrc) VALUES (1, 'Sales Hot List', 'DesktopModules/SalesHotList.ascx')")
         Dim tabId As Object = AddTab()
         Dim moduleId As Integer = AddMessageModule(tabId, "Hot", "Sales Hot List")
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
         admin.Get(settings)
         admin.PostBack(settings, "Add", "HotListName", "Favourites")
@@ -213,7 +205,7 @@ Public Class AdminTests
     Public Sub AccessRightChosenInTheSecurityTabIsSaved()
         Dim tabId As Object = AddTab()
         Dim moduleId As Integer = AddMessageModule(tabId, "Notes")
-        Dim admin As Browser = SignIn("admin", "admin")
+        Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim settings As String = "Admin/modulesettings.aspx?tabid=" & tabId.ToString() & "&mid=" & moduleId
         admin.Get(settings)
         admin.PostBack(settings, "Add access right...")

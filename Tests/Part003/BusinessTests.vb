@@ -33,11 +33,7 @@ Public Class BusinessTests
     End Sub
 
     Private Function SignIn() As Browser
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
-        b.Get(b.Location)
-        Return b
+        Return Browser.SignIn(_site, "admin", "admin")
     End Function
 
     ''' <summary>

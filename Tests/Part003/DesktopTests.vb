@@ -13,14 +13,6 @@ Public Class DesktopTests
         _site = site
     End Sub
 
-    Private Function SignIn(ByVal email As String, ByVal password As String) As Browser
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", password, "SigninBtn", "Sign In")
-        If b.Location <> "" Then b.Get(b.Location)
-        Return b
-    End Function
-
     <Fact>
     Public Sub DesktopShowsTheTabsAnonymousUsersMaySee()
         Dim b As New Browser(_site)
@@ -40,14 +32,14 @@ Public Class DesktopTests
 
     <Fact>
     Public Sub WrongPasswordIsRefused()
-        Dim b As Browser = SignIn("admin", "wrong")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "wrong")
         Assert.Contains("Login Failed!", b.Page)
         Assert.Equal({"Home"}, b.Tabs())
     End Sub
 
     <Fact>
     Public Sub AdminSignsInAndSeesTheAdminTab()
-        Dim b As Browser = SignIn("admin", "admin")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "admin")
         Assert.Equal({"Home", "Admin"}, b.Tabs())
         Assert.Contains("Welcome admin!", b.Page)
         Assert.DoesNotContain("$SigninBtn", b.Page)
@@ -57,7 +49,7 @@ Public Class DesktopTests
 
     <Fact>
     Public Sub AdminAddsMovesAndDeletesATab()
-        Dim b As Browser = SignIn("admin", "admin")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "admin")
         b.PostBack("DesktopDefault.aspx", "New Tab")
         Dim newTab As String = Regex.Match(b.Location, "TabLayout\.aspx\?tabid=(\d+)").Groups(1).Value
         b.Get("DesktopDefault.aspx?tabindex=1&tabid=" & newTab)
@@ -77,7 +69,7 @@ Public Class DesktopTests
 
     <Fact>
     Public Sub TabLayoutPageWarnsBeforeItsBannerDeletesTheTab()
-        Dim b As Browser = SignIn("admin", "admin")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "admin")
         b.PostBack("DesktopDefault.aspx", "New Tab")
         Dim layout As String = b.Location
         b.Get(layout)
@@ -91,7 +83,7 @@ Public Class DesktopTests
 
     <Fact>
     Public Sub LogOffEndsTheSession()
-        Dim b As Browser = SignIn("admin", "admin")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "admin")
         b.Get("Admin/Logoff.aspx")
         b.Get(b.Location)
         Assert.Equal({"Home"}, b.Tabs())

@@ -41,11 +41,7 @@ Public Class MessageCenterTests
     End Sub
 
     Private Function SignIn(ByVal email As String, Optional ByVal password As String = "pw") As Browser
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", password, "SigninBtn", "Sign In")
-        b.Get(b.Location)
-        Return b
+        Return Browser.SignIn(_site, email, password)
     End Function
 
     ''' <summary>

@@ -45,10 +45,7 @@ Public Class OrgTests
     ''' The user's home page; the admin's organisation manager.
     ''' </summary>
     Private Function SignIn(ByVal email As String) As Browser
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", If(email = "admin", "admin", "pw"), "SigninBtn", "Sign In")
-        b.Get(b.Location)
+        Dim b As Browser = Browser.SignIn(_site, email, If(email = "admin", "admin", "pw"))
         If email = "admin" Then b.Get(AdminTab)
         Return b
     End Function

@@ -98,6 +98,17 @@ Public Class Browser
     End Sub
 
     ''' <summary>
+    ''' A session signed in through the Home tab's sign-in module, its redirect followed.
+    ''' </summary>
+    Public Shared Function SignIn(ByVal site As PortalSite, ByVal email As String, ByVal password As String) As Browser
+        Dim b As New Browser(site)
+        b.Get("DesktopDefault.aspx")
+        b.PostBack("DesktopDefault.aspx", "", "email", email, "password", password, "SigninBtn", "Sign In")
+        If b.Location <> "" Then b.Get(b.Location)
+        Return b
+    End Function
+
+    ''' <summary>
     ''' Requests the page (no redirects followed); the answer is in Page, a redirect in Location.
     ''' </summary>
     Public Function [Get](ByVal path As String) As String

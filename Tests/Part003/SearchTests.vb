@@ -53,9 +53,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub AdminChoosesTheModulesViewerGroupsAndTheModuleAndTheSearchKeepToThem()
-        Dim b As New Browser(_site)
-        b.Get("DesktopDefault.aspx")
-        b.PostBack("DesktopDefault.aspx", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
+        Dim b As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim edit As String = "RecipeModules/EditRecipeModule.aspx?Mid=" & CInt(_site.Sql("SELECT ModuleID FROM Modules WHERE ModuleTitle = 'Recipes'")) & "&tabid=1&tabindex=0"
         b.Get(edit)
         Assert.Contains("<option selected=""selected"" value=""5e000000-0000-0000-0000-000000000001"">Kitchen</option>", b.Page)
