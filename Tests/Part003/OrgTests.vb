@@ -139,10 +139,7 @@ Public Class OrgTests
         Dim north As String = AddOrg(b, region, "North", "R1")
         Dim harbor As String = AddOrg(b, unit, "Harbor", "101")
         b.PostBack(AdminTab, "Add", Choose(b, region, north).Concat({"NewMemberOrg", harbor}).ToArray())
-        Using cn As New SqlClient.SqlConnection(_site.ConnectionString("cyvofen")), cmd As New SqlClient.SqlCommand("SELECT Unit_Number + ' ' + Unit_District FROM Dim_Unit WHERE Unit_Key = " & harbor, cn)
-            cn.Open()
-            Assert.Equal("101 R1", cmd.ExecuteScalar())
-        End Using
+        Assert.Equal("101 R1", _site.Sql("SELECT Unit_Number + ' ' + Unit_District FROM Dim_Unit WHERE Unit_Key = " & harbor, "cyvofen"))
 
         AddMember(b, unit, harbor, manager, "cook")
         AddMember(b, region, north, director, "boss")

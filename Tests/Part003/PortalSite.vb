@@ -67,10 +67,11 @@ Public Class PortalSite
     End Function
 
     ''' <summary>
-    ''' Runs a command on the portal database and returns its first value.
+    ''' Runs a command on one of the site's databases (the portal database unless named) and returns
+    ''' its first value.
     ''' </summary>
-    Public Function Sql(ByVal command As String) As Object
-        Using cn As New SqlClient.SqlConnection("server=127.0.0.1," & FreePort(2) & ";database=recipe.portal;uid=sa;pwd=portal;"), cmd As New SqlClient.SqlCommand(command, cn)
+    Public Function Sql(ByVal command As String, Optional ByVal database As String = "recipe.portal") As Object
+        Using cn As New SqlClient.SqlConnection(ConnectionString(database)), cmd As New SqlClient.SqlCommand(command, cn)
             cn.Open()
             Return cmd.ExecuteScalar()
         End Using

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text.RegularExpressions
 
@@ -14,18 +13,11 @@ Public Class RecipeSite
     Public Const Bread As String = "rid=70000000-0000-0000-0000-000000000003"
 
     Public Sub New()
-        Execute("recipe.system", File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Part003", "RecipeSeed.sql")))
-        Execute("recipe.portal", "UPDATE ModuleSettings SET SettingValue = '5e000000-0000-0000-0000-000000000001' WHERE SettingName = 'RecipeSystem'" & vbLf &
+        Sql(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Part003", "RecipeSeed.sql")), "recipe.system")
+        Sql("UPDATE ModuleSettings SET SettingValue = '5e000000-0000-0000-0000-000000000001' WHERE SettingName = 'RecipeSystem'" & vbLf &
                 "UPDATE ModuleSettings SET SettingValue = '60000000-0000-0000-0000-000000000001' WHERE SettingName = 'ViewerGroup1'" & vbLf &
-                "UPDATE ModuleSettings SET SettingValue = '60000000-0000-0000-0000-000000000002' WHERE SettingName = 'ViewerGroup3'")
+                "UPDATE ModuleSettings SET SettingValue = '60000000-0000-0000-0000-000000000002' WHERE SettingName = 'ViewerGroup3'", "recipe.portal")
     End Sub
-
-    Public Function Execute(ByVal database As String, ByVal sql As String) As Object
-        Using cn As New SqlConnection(ConnectionString(database)), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
 End Class
 
@@ -128,14 +120,14 @@ Public Class RecipeTests
         Dim b As New Browser(_site)
         Try
             For Each layout As String In {"SideBySide", "Stacked", "Staged", "StackedIngredientsRight"}
-                _site.Execute("recipe.system", "UPDATE [Recipe.Recipes] SET RecipeLayoutMode = " & Array.IndexOf({"SideBySide", "Stacked", "Staged", "StackedIngredientsRight"}, layout) & " WHERE RecipeName = 'Chocolate Cake'")
+                _site.Sql("UPDATE [Recipe.Recipes] SET RecipeLayoutMode = " & Array.IndexOf({"SideBySide", "Stacked", "Staged", "StackedIngredientsRight"}, layout) & " WHERE RecipeName = 'Chocolate Cake'", "recipe.system")
                 Viewer(b, RecipeSite.Cake)
                 Assert.Contains("class=""RecipeLayout " & layout & """", b.Page)
                 Assert.Contains(">Dark chocolate<", b.Page)
                 Assert.Contains(">Melt the chocolate.<", b.Page)
             Next
         Finally
-            _site.Execute("recipe.system", "UPDATE [Recipe.Recipes] SET RecipeLayoutMode = 1 WHERE RecipeName = 'Chocolate Cake'")
+            _site.Sql("UPDATE [Recipe.Recipes] SET RecipeLayoutMode = 1 WHERE RecipeName = 'Chocolate Cake'", "recipe.system")
         End Try
     End Sub
 
@@ -158,7 +150,7 @@ Public Class RecipeTests
         Assert.Contains("<h4 class=""RecipeNoteText"">Plating</h4><div>Garnish with basil.</div>", imageViewer)
         Dim src As String = Regex.Match(imageViewer, "<img src=""\.\./(images/ImageViewer\.aspx\?rid=70000000-0000-0000-0000-000000000001&iid=1e000000-0000-0000-0000-000000000001&itype=\.jpg&[^""]*)""").Groups(1).Value
         Using client As New WebClient
-            Assert.Equal(CType(_site.Execute("recipe.system", "SELECT ImageData FROM [Recipe.Images]"), Byte()), client.DownloadData(_site.Url & src))
+            Assert.Equal(CType(_site.Sql("SELECT ImageData FROM [Recipe.Images]", "recipe.system"), Byte()), client.DownloadData(_site.Url & src))
             Assert.Equal("image/jpeg", client.ResponseHeaders("Content-Type"))
         End Using
     End Sub
@@ -177,13 +169,13 @@ Public Class RecipeTests
 
     <Fact>
     Public Sub EachViewOfBothViewersRaisesTheViewCountAndIsTracked()
-        Dim before As Integer = CInt(_site.Execute("recipe.system", "SELECT RecipeViewCount FROM [Recipe.Recipes] WHERE RecipeName = 'Old Bread'"))
-        Dim tracked As Integer = CInt(_site.Execute("recipe.system", "SELECT COUNT(*) FROM [Recipe.Tracking] WHERE RecipeId = '70000000-0000-0000-0000-000000000003'"))
+        Dim before As Integer = CInt(_site.Sql("SELECT RecipeViewCount FROM [Recipe.Recipes] WHERE RecipeName = 'Old Bread'", "recipe.system"))
+        Dim tracked As Integer = CInt(_site.Sql("SELECT COUNT(*) FROM [Recipe.Tracking] WHERE RecipeId = '70000000-0000-0000-0000-000000000003'", "recipe.system"))
         Dim b As New Browser(_site)
         Viewer(b, RecipeSite.Bread)
         Assert.Contains(">Knead the dough.<", b.Get("RecipeModules/RecipeViewerNoNav.aspx?" & RecipeSite.Bread))
-        Assert.Equal(before + 2, CInt(_site.Execute("recipe.system", "SELECT RecipeViewCount FROM [Recipe.Recipes] WHERE RecipeName = 'Old Bread'")))
-        Assert.Equal(tracked + 1, CInt(_site.Execute("recipe.system", "SELECT COUNT(*) FROM [Recipe.Tracking] WHERE RecipeId = '70000000-0000-0000-0000-000000000003'")))
+        Assert.Equal(before + 2, CInt(_site.Sql("SELECT RecipeViewCount FROM [Recipe.Recipes] WHERE RecipeName = 'Old Bread'", "recipe.system")))
+        Assert.Equal(tracked + 1, CInt(_site.Sql("SELECT COUNT(*) FROM [Recipe.Tracking] WHERE RecipeId = '70000000-0000-0000-0000-000000000003'", "recipe.system")))
     End Sub
 
     <Fact>
