@@ -59,6 +59,27 @@ Public Module Tokenizer
 
     Private ReadOnly TwoCharOps As String() = {"<>", "!=", ">=", "<=", "!<", "!>", "||", "+=", "-=", "*=", "/="}
 
+    ''' <summary>
+    ''' Reads a string literal or bracketed name from i (just past its opening character) to its
+    ''' closing character, a doubled closing character standing for itself; i ends past the close.
+    ''' </summary>
+    Private Function ReadDelimited(ByVal sql As String, ByRef i As Integer, ByVal close As Char, ByVal unclosed As String) As String
+        Dim sb As New StringBuilder
+        While True
+            If i >= sql.Length Then Throw New SqlError(105, unclosed & sb.ToString() & "'.")
+            If sql(i) = close Then
+                If i + 1 < sql.Length AndAlso sql(i + 1) = close Then
+                    sb.Append(close) : i += 2
+                Else
+                    i += 1 : Return sb.ToString()
+                End If
+            Else
+                sb.Append(sql(i)) : i += 1
+            End If
+        End While
+        Return Nothing
+    End Function
+
     Public Function Tokenize(ByVal sql As String) As List(Of Token)
         Dim list As New List(Of Token)
         Dim i = 0
@@ -85,37 +106,13 @@ Public Module Tokenizer
                 Dim uni = c <> "'"c
                 If uni Then i += 1
                 i += 1
-                Dim sb As New StringBuilder
-                While True
-                    If i >= n Then Throw New SqlError(105, "Unclosed quotation mark after the character string '" & sb.ToString() & "'.")
-                    If sql(i) = "'"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "'"c Then
-                            sb.Append("'"c) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                list.Add(New Token(TokenKind.Str, sb.ToString(), start, i - start) With {.Unicode = uni})
+                Dim text = ReadDelimited(sql, i, "'"c, "Unclosed quotation mark after the character string '")
+                list.Add(New Token(TokenKind.Str, text, start, i - start) With {.Unicode = uni})
             ElseIf c = "["c Then
                 Dim start = i
                 i += 1
-                Dim sb As New StringBuilder
-                While True
-                    If i >= n Then Throw New SqlError(105, "Unclosed bracket after '" & sb.ToString() & "'.")
-                    If sql(i) = "]"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "]"c Then
-                            sb.Append("]"c) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                list.Add(New Token(TokenKind.Quoted, sb.ToString(), start, i - start))
+                Dim text = ReadDelimited(sql, i, "]"c, "Unclosed bracket after '")
+                list.Add(New Token(TokenKind.Quoted, text, start, i - start))
             ElseIf c = """"c Then
                 Dim start = i
                 Dim e = sql.IndexOf(""""c, i + 1)
