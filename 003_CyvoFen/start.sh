@@ -54,6 +54,7 @@ MONO_IOMAP=all fastcgi-mono-server4 "/applications=/:$SITE" "/socket=tcp:127.0.0
 echo $! >"$DATA/fastcgi.pid"
 cat >"$DATA/nginx/nginx.conf" <<EOF
 daemon off;
+user $(id -un) $(id -gn);
 pid $DATA/nginx/nginx.pid;
 error_log $DATA/nginx/error.log;
 events { worker_connections 64; }
