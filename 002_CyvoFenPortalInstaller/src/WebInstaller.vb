@@ -73,14 +73,15 @@ Public Class WebInstaller
             Try
                 Using frmdb As New AddRecipeDatabaseDialog
                     If frmdb.ShowDialog() = DialogResult.OK Then
-                        ' The "Portal" and "Recipe" entries must already exist in web.config. A
-                        ' missing entry raises an exception inside this Try and shows the error
-                        ' box.
+                        ' The "Portal" and "Recipe" entries and the appSetting "ConnectionString" must
+                        ' already exist in web.config. A missing entry raises an exception inside this
+                        ' Try and shows the error box.
                         Log("Saving database settings to web.config")
 
                         'Save the db connections strings
                         config.ConnectionStrings.ConnectionStrings("Portal").ConnectionString = frmdb.RecipePortalConnectionString
                         config.ConnectionStrings.ConnectionStrings("Recipe").ConnectionString = frmdb.RecipeSystemConnectionString
+                        config.AppSettings.Settings("ConnectionString").Value = frmdb.RecipePortalConnectionString
                     Else
                         Log("User canceled the database setup")
                     End If

@@ -25,6 +25,7 @@ Public Class InstallerTests
 
         Dim server As String = _site.Server
         Assert.Equal("server=" & server & ";database=shop.portal;uid=sa;pwd=secret;", Setting("name=""Portal""[^>]*connectionString=""([^""]*)"""))
+        Assert.Equal("server=" & server & ";database=shop.portal;uid=sa;pwd=secret;", Setting("key=""ConnectionString"" value=""([^""]*)"""))
         Assert.Equal("server=" & server & ";database=shop.recipe;uid=sa;pwd=secret;", Setting("name=""Recipe""[^>]*connectionString=""([^""]*)"""))
         Assert.Equal("true", Setting("key=""CacheImages"" value=""([^""]*)"""))
         Assert.Equal(1, _site.Scalar("shop.recipe", "SELECT COUNT(*) FROM sys.tables WHERE name = 'Recipe.Tracking'"))
