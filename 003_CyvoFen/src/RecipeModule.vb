@@ -222,9 +222,9 @@ Partial Public Class RecipeModule
     ''' -----------------------------------------------------------------------------
     Protected Sub DoEdit(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        ' Pass the module id and the current tab parameters on to the edit page. Response.Redirect
+        ' Pass the module id and the active tab on to the edit page. Response.Redirect
         ' ends the response, so nothing after it runs.
-        Me.Response.Redirect("~/RecipeModules/EditRecipeModule.aspx?Mid=" & Me.ModuleId & "&tabid=" & Me.Request.QueryString("tabid") & "&tabindex=" & Me.Request.QueryString("tabindex"))
+        Me.Response.Redirect("~/RecipeModules/EditRecipeModule.aspx?Mid=" & Me.ModuleId & "&tabid=" & Me.TabID & "&tabindex=" & CType(Context.Items("PortalSettings"), ASPNET.StarterKit.Portal.PortalSettings).ActiveTab.TabIndex)
     End Sub
 
     Protected Sub DoSearch(sender As Object, e As EventArgs) Handles SearchButton.Click

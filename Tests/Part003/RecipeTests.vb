@@ -56,11 +56,12 @@ Public Class RecipeTests
     <Fact>
     Public Sub OnlyEditorsGetTheEditLinkToTheModulesSettings()
         Dim b As New Browser(_site)
-        Assert.DoesNotContain(">Edit</a>", b.Get("DesktopDefault.aspx"))
-        b.PostBack("DesktopDefault.aspx", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
-        b.Get("DesktopDefault.aspx?tabindex=0&tabid=1")
-        b.PostBack("DesktopDefault.aspx?tabindex=0&tabid=1", "Edit")
+        Assert.DoesNotContain(">Edit</a>", b.Get(""))
+        b.PostBack("", "", "email", "admin", "password", "admin", "SigninBtn", "Sign In")
+        b.Get("")
+        b.PostBack("", "Edit")
         Assert.Matches("^/RecipeModules/EditRecipeModule\.aspx\?Mid=\d+&tabid=1&tabindex=0$", b.Location)
+        Assert.Contains("selected=""selected"" value=""5e000000-0000-0000-0000-000000000001"">Kitchen</option>", b.Get(b.Location))
     End Sub
 
     <Fact>
