@@ -146,6 +146,9 @@ Public Class org_mgr
         ''::: Setting the controls for Org Edit User Control
         OrgUnitMgr1 = Me.tabOrg.FindControl("OrgUnitMgr1")
 
+        ''::: Setting the controls for Member Edit User Control
+        MemberEdit = Me.tabOrg.FindControl("MemberEdit")
+
     End Sub
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -466,6 +469,10 @@ Public Class org_mgr
     Private Sub Roles_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Roles.SelectedIndexChanged
         BindRole()
         BindMembers()
+    End Sub
+
+    Private Sub Members_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Members.SelectedIndexChanged
+        BindMember()
     End Sub
 
     Private Sub BindOrgType()

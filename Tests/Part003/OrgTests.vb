@@ -73,11 +73,11 @@ Public Class OrgTests
     End Function
 
     ''' <summary>
-    ''' Chooses in the lists OrgTypes, Orgs and Roles (an empty value is none) and posts each choice.
+    ''' Chooses in the lists OrgTypes, Orgs, Roles and Members (an empty value is none) and posts each choice.
     ''' </summary>
-    Private Function Choose(ByVal b As Browser, ByVal type As String, Optional ByVal org As String = "", Optional ByVal role As String = "") As String()
+    Private Function Choose(ByVal b As Browser, ByVal type As String, Optional ByVal org As String = "", Optional ByVal role As String = "", Optional ByVal member As String = "") As String()
         Dim chosen As New List(Of String)
-        For Each c As String() In New String()() {New String() {"OrgTypes", type}, New String() {"Orgs", org}, New String() {"Roles", role}}
+        For Each c As String() In New String()() {New String() {"OrgTypes", type}, New String() {"Orgs", org}, New String() {"Roles", role}, New String() {"Members", member}}
             If c(1) = "" Then Continue For
             chosen.AddRange(c)
             b.PostBack(AdminTab, "", chosen.Concat({"__EVENTTARGET", Regex.Match(b.Page, "name=""([^""]*\$" & c(0) & ")""").Groups(1).Value}).ToArray())
@@ -148,8 +148,9 @@ Public Class OrgTests
         Assert.True(Sees("boss", "Harbor sales"))
         Assert.False(Sees("clerk", "Harbor sales"))
 
-        Dim member As String() = Choose(b, unit, harbor, manager)
-        b.PostBack(AdminTab, "Remove member", member.Concat({"Members", _site.UserId("cook")}).ToArray())
+        Dim member As String() = Choose(b, unit, harbor, manager, _site.UserId("cook"))
+        Assert.Equal({"Harbor: Manager"}, Items(b, "MemberRoles"))
+        b.PostBack(AdminTab, "Remove member", member)
         Assert.False(Sees("cook", "Harbor sales"))
     End Sub
 

@@ -33,7 +33,7 @@
                     <asp:LinkButton id="btnAddOrg" runat="server" CssClass="CommandButton" Text="Add organization" />
                     <asp:LinkButton id="btnCancelOrg" runat="server" CssClass="CommandButton" Text="Cancel" />
                 </asp:Panel></asp:Panel></td>
-            <td><asp:Panel id="MembersPanel" runat="server" Visible="false">Members<br /><asp:ListBox id="Members" runat="server" Rows="8" Width="220" /><br />
+            <td><asp:Panel id="MembersPanel" runat="server" Visible="false">Members<br /><asp:ListBox id="Members" runat="server" AutoPostBack="true" Rows="8" Width="220" /><br />
                 <asp:LinkButton id="btnNewMember" runat="server" CssClass="CommandButton" Text="New member" />
                 <asp:LinkButton id="btnRemoveMember" runat="server" CssClass="CommandButton" Text="Remove member" />
                 <asp:Panel id="AddMemberPanel" runat="server" Visible="false">
