@@ -17,6 +17,7 @@ Namespace ASPNET.StarterKit.Portal
         Protected ContentPane As HtmlTableCell
         Protected RightPane As HtmlTableCell
         Protected Banner As DesktopPortalBanner
+        Private panes As New Hashtable(StringComparer.OrdinalIgnoreCase)
 
         Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Init
             Dim portalSettings As PortalSettings = CType(Context.Items("PortalSettings"), PortalSettings)
@@ -29,7 +30,6 @@ Namespace ASPNET.StarterKit.Portal
                 Response.End()
             End If
 
-            Dim panes As New Hashtable(StringComparer.OrdinalIgnoreCase)
             panes("LeftPane") = LeftPane
             panes("ContentPane") = ContentPane
             panes("RightPane") = RightPane
@@ -52,9 +52,15 @@ Namespace ASPNET.StarterKit.Portal
                 Dim pane As HtmlTableCell = CType(If(zoomId <> 0, ContentPane, If(panes(moduleSettings.PaneName), ContentPane)), HtmlTableCell)
                 pane.Controls.Add(frame)
             Next
+        End Sub
 
+        ''' <summary>
+        ''' After the modules' Load, in which a module may hide itself (the sign-in module for a signed-in user).
+        ''' </summary>
+        Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.PreRender
+            Dim siteSettings As SiteConfiguration = CType(Context.Items("SiteSettings"), SiteConfiguration)
             For Each paneName As String In panes.Keys
-                ApplyPaneSettings(CType(panes(paneName), HtmlTableCell), siteSettings(activeTab.TabId, paneName))
+                ApplyPaneSettings(CType(panes(paneName), HtmlTableCell), siteSettings(CType(Context.Items("PortalSettings"), PortalSettings).ActiveTab.TabId, paneName))
             Next
         End Sub
 
@@ -98,7 +104,12 @@ Namespace ASPNET.StarterKit.Portal
                 If DBBool(settings("IsFrame")) Then pane.Attributes("class") = "PaneFrame"
                 ifEmpty = DBStr(settings("IfEmpty"))
             End If
-            If pane.Controls.Count = 0 Then
+            ' A pane whose modules are all hidden is empty.
+            Dim shown As Boolean = False
+            For Each frame As Control In pane.Controls
+                If frame.Controls(0).Visible Then shown = True
+            Next
+            If Not shown Then
                 If ifEmpty = "Hide" Then pane.Visible = False
                 If ifEmpty = "Pad" Then pane.Controls.Add(New LiteralControl("&nbsp;"))
             End If
