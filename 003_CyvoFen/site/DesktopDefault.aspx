@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" Inherits="ASPNET.StarterKit.Portal.DesktopDefault" %>
+<%@ Page AutoEventWireup="false" ValidateRequest="false" Inherits="ASPNET.StarterKit.Portal.DesktopDefault" %>
 <%@ Register TagPrefix="portal" TagName="Banner" Src="DesktopModules/DesktopPortalBanner.ascx" %>
 <!DOCTYPE html>
 <html>

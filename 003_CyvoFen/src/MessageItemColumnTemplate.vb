@@ -74,8 +74,9 @@ Public Class MessageItemColumnTemplate
 				lcLinkBtn = CType(sender, Literal)
 				r = lcLinkBtn.NamingContainer
 				d = CStr(DataBinder.Eval(r.DataItem, columnName))
-				' The text is encoded so that message text renders as text and not as markup.
-				lcLinkBtn.Text = System.Web.HttpUtility.HtmlEncode(d) & "<BR>"
+				' The text is encoded so that message text renders as text and not as markup, but for the
+				' "<br />" line breaks that replies and edits store.
+				lcLinkBtn.Text = System.Web.HttpUtility.HtmlEncode(d).Replace("&lt;br /&gt;", "<br />") & "<BR>"
 			End If
 			phLinkBtn = New PlaceHolder
 			If sender.GetType().IsInstanceOfType(phLinkBtn) Then
@@ -156,7 +157,7 @@ Public Class MessageItemColumnTemplate
 							CellMain.Controls.Add(hyper2)
 
 							CellMain = AddHtmlTableCell(Row, "", "", "", "", "")
-							CellMain.Controls.Add(New LiteralControl(System.Web.HttpUtility.HtmlEncode(CStr(drvResponse2.Item("Body")))))
+							CellMain.Controls.Add(New LiteralControl(System.Web.HttpUtility.HtmlEncode(CStr(drvResponse2.Item("Body"))).Replace("&lt;br /&gt;", "<br />")))
 
 							dt2 = CDate(drvResponse2.Item("ResponseDate"))
 							' No zero padding here, so 3 July shows as "7/3".

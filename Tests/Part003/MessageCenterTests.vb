@@ -87,9 +87,9 @@ Public Class MessageCenterTests
         Dim bob As Browser = SignIn("bob")
         Assert.Equal({"Respond"}, Links(bob, "Count the freezer"))
         Click(bob, "Count the freezer", "btnReply")
-        bob.PostBack("DesktopDefault.aspx", "", "ResponseText", "Twelve boxes", "btnReply", "Send")
+        bob.PostBack("DesktopDefault.aspx", "", "ResponseText", "Twelve boxes" & vbCrLf & "<b>behind</b> the door", "btnReply", "Send")
         Dim ann As Browser = SignIn("ann")
-        Assert.Matches("Count the freezer<BR><table Class=""RespTable"".*?>Bob Reader</a></td><td>Twelve boxes</td>", ann.Page)
+        Assert.Matches("Count the freezer<BR><table Class=""RespTable"".*?>Bob Reader</a></td><td>Twelve boxes<br />&lt;b&gt;behind&lt;/b&gt; the door</td>", ann.Page)
         Assert.Equal({"Edit", "Delete"}, Links(ann, "Count the freezer"))
     End Sub
 
@@ -109,9 +109,9 @@ Public Class MessageCenterTests
         Dim ann As Browser = SignIn("ann")
         Click(ann, "Truck at six", "btnEdit")
         Assert.Matches(">\r?\nTruck at six</textarea>", ann.Page)
-        ann.PostBack("DesktopDefault.aspx", "", "ResponseText", "Truck at seven", "btnReply", "Update")
+        ann.PostBack("DesktopDefault.aspx", "", "ResponseText", "Truck at seven" & vbCrLf & "at the back door", "btnReply", "Update")
         Dim bob As Browser = SignIn("bob")
-        Assert.Contains(">Truck at seven<BR>", bob.Page)
+        Assert.Contains(">Truck at seven<br />at the back door<BR>", bob.Page)
         Assert.DoesNotContain("Truck at six", bob.Page)
     End Sub
 
