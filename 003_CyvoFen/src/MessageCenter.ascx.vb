@@ -21,6 +21,7 @@ Imports modCyvoFen
 ''' </summary>
 Public Class MessageCenter
     Inherits PortalModuleControl
+    Implements IPostBackEventHandler
 
 #Region " Web Form Designer Generated Code "
 
@@ -66,6 +67,9 @@ Public Class MessageCenter
 
         BindData()
 
+        ' The responders' names under a message (MessageItemColumnTemplate) call doReply, which posts
+        ' the message id back to this module.
+        Page.ClientScript.RegisterClientScriptBlock(GetType(MessageCenter), "doReply", "function doReply(responderUserID, messageID, responseID) { " & Page.ClientScript.GetPostBackEventReference(Me, "").Replace("''", "messageID") & "; }", True)
     End Sub
 
 #End Region
@@ -407,6 +411,13 @@ Public Class MessageCenter
         BindData(True)
         ResponsePanel.Visible = False
         ResponseRow.Visible = False
+    End Sub
+
+    ''' <summary>
+    ''' doReply opens the reply to the message, as its Respond link does.
+    ''' </summary>
+    Public Sub RaisePostBackEvent(ByVal eventArgument As String) Implements IPostBackEventHandler.RaisePostBackEvent
+        CustomGrid_DataGridItemCommand(Me, New DataGridCommandEventArgs(Nothing, Me, New CommandEventArgs("reply", eventArgument)))
     End Sub
 
     ''' <summary>
