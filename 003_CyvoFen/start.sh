@@ -16,12 +16,12 @@ SITE="$(cd "${PORTAL_SITE:-$HERE/site}" && pwd)"
 STANDIN="$ROOT/stubs/SqlServer/bin/Debug/SqlServer.exe"
 RUNSQL="$HERE/tools/RunSql/bin/Debug/RunSql.exe"
 
-wait_port() { # port, name: waits until something listens on 127.0.0.1:port
+wait_port() { # port, pid, name: waits until the process pid listens on 127.0.0.1:port (not some other process)
     for _ in $(seq 1 150); do
-        (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0
+        ss -Hltnp "sport = :$1" | grep -q "pid=$2," && return 0
         sleep 0.2
     done
-    echo "$2 did not start on port $1 (logs in $DATA)" >&2
+    echo "$3 did not start on port $1 (logs in $DATA)" >&2
     exit 1
 }
 
@@ -35,7 +35,7 @@ fi
 mkdir -p "$DATA/databases" "$DATA/nginx"
 mono "$STANDIN" "$SQL_PORT" "$DATA/databases" >"$DATA/sqlserver.log" 2>&1 &
 echo $! >"$DATA/sqlserver.pid"
-wait_port "$SQL_PORT" "The SQL Server stand-in"
+wait_port "$SQL_PORT" $! "The SQL Server stand-in"
 create_db() { # database, scripts...
     local db="$1"; shift
     [ -f "$DATA/databases/$db.created" ] && return 0
@@ -82,6 +82,6 @@ http {
 EOF
 nginx -c "$DATA/nginx/nginx.conf" -e "$DATA/nginx/error.log" >"$DATA/nginx/nginx.out" 2>&1 &
 echo $! >"$DATA/nginx.pid"
-wait_port "$FASTCGI_PORT" "fastcgi-mono-server4"
-wait_port "$HTTP_PORT" "nginx"
+wait_port "$FASTCGI_PORT" "$(cat "$DATA/fastcgi.pid")" "fastcgi-mono-server4"
+wait_port "$HTTP_PORT" $! "nginx"
 echo "http://127.0.0.1:$HTTP_PORT/"

@@ -45,12 +45,7 @@ Public Class XMLIntegrationTests
     <Fact>
     Public Sub VendorMenuIsImportedIntoRecipesGroupsAndMedia()
         Dim s As RecipeSystem = Db.NewSystem("Vendor")
-        Dim port As Integer
-        With New Sockets.TcpListener(IPAddress.Loopback, 0)
-            .Start()
-            port = CType(.LocalEndpoint, IPEndPoint).Port
-            .Stop()
-        End With
+        Dim port As Integer = FreePort()
         Using service As New HttpListener
             service.Prefixes.Add("http://127.0.0.1:" & port & "/")
             service.Start()

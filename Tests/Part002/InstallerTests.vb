@@ -32,6 +32,7 @@ Public Class InstallerTests
 
         ' The portal, restarted on the new web.config, signs in against the new portal database.
         _site.Scalar("shop.portal", "UPDATE Tabs SET TabName = 'Shop' WHERE TabName = 'Home'")
+        _site.Portal.Restart()
         Dim b As Browser = Browser.SignIn(_site.Portal, "admin", "admin")
         Assert.Equal({"Shop", "Admin"}, b.Tabs())
     End Sub

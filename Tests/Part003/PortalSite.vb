@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -58,10 +57,7 @@ Public Class PortalSite
     Private ReadOnly _ports As New List(Of String)
     Private Function FreePort(ByVal i As Integer) As String
         Do While _ports.Count <= i
-            Dim l As New TcpListener(IPAddress.Loopback, 0)
-            l.Start()
-            _ports.Add(CStr(CType(l.LocalEndpoint, IPEndPoint).Port))
-            l.Stop()
+            _ports.Add(CStr(Scratch.FreePort()))
         Loop
         Return _ports(i)
     End Function
@@ -76,6 +72,12 @@ Public Class PortalSite
             Return cmd.ExecuteScalar()
         End Using
     End Function
+
+    ''' <summary>Stops the portal and starts it again on the same ports and data.</summary>
+    Public Sub Restart()
+        Run("bash", "'" & Path.Combine(_part, "stop.sh") & "'")
+        Run("bash", "'" & Path.Combine(_part, "start.sh") & "'")
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Run("bash", "'" & Path.Combine(_part, "stop.sh") & "'")

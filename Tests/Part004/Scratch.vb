@@ -8,11 +8,21 @@ Public Module Scratch
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "tt-" & Guid.NewGuid().ToString("N"))).FullName
     End Function
 
+    Private ReadOnly Given As New HashSet(Of Integer)
+
+    ''' <summary>
+    ''' A port that was free and that no other caller in this test run was given: a port is probed by
+    ''' listening on port 0 and closing, so the system may hand the same one out again.
+    ''' </summary>
     Public Function FreePort() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        SyncLock Given
+            Do
+                Dim probe As New TcpListener(IPAddress.Loopback, 0)
+                probe.Start()
+                FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+                probe.Stop()
+            Loop Until Given.Add(FreePort)
+        End SyncLock
     End Function
 
     ''' <summary>Waits until something accepts TCP connections on 127.0.0.1:port.</summary>
