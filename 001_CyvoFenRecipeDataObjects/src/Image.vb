@@ -199,8 +199,8 @@ Public Class Image
     Public Function GetRecipes() As List(Of String)
         Dim results As New List(Of String)
 
-        ' A new image has no ID yet that recipes could refer to, so the scan is skipped. A recipe
-        ' using the image twice is listed twice.
+        ' No stored recipe refers to a new image, so the scan is skipped. A recipe using the image
+        ' twice is listed twice.
         If Not (IsNew) Then
             ' Walks every recipe of every system in memory, so the cost grows with all of them.
             For Each rs As RecipeSystem In RecipeSystem.RecipeSystems

@@ -44,7 +44,7 @@ Public MustInherit Class Integration
 
 
     ''' <summary>
-    ''' SaveRecipes needs this set, with a non-empty ID. AddRecipeMedia reads it through the
+    ''' SaveRecipes needs this set and stored. AddRecipeMedia reads it through the
     ''' overridable RecipeSystem property.
     ''' </summary>
     Private m_RecipeSystem As RecipeSystem = Nothing
@@ -274,7 +274,7 @@ Public MustInherit Class Integration
 
         ' This check sits outside the Try, so the exception reaches the caller instead of turning
         ' into a False result.
-        If m_RecipeSystem Is Nothing OrElse m_RecipeSystem.ID = Guid.Empty Then
+        If m_RecipeSystem Is Nothing OrElse m_RecipeSystem.IsNew Then
             Throw New RecipeSystemNotDefinedException
         End If
 
@@ -286,11 +286,10 @@ Public MustInherit Class Integration
             For Each r As Recipe In GetRecipes(New List(Of String), New List(Of String), New List(Of String))
                 ' The system is assigned before the events, so handlers see it.
                 r.System = m_RecipeSystem
-                If r.ID = Guid.Empty Then
-                    ' Handlers run before Save, so for a new recipe they still see Guid.Empty as
-                    ' its ID.
+                If r.IsNew Then
+                    ' Handlers run before Save, so a new recipe is not stored yet when they see it.
                     OnRecipeAdded(New RecipeStatusEventArgs(r))
-                ElseIf r.ID <> Guid.Empty Then
+                ElseIf Not r.IsNew Then
                     If r.Disabled Then
                         ' A disabled recipe raises RecipeDisabled and then RecipeUpdated.
                         OnRecipeDisabled(New RecipeStatusEventArgs(r))

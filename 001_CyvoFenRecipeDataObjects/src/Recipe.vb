@@ -511,8 +511,8 @@ Public Class Recipe
 
     Public Function ContainsChanges() As Boolean
         Dim Result As Boolean = False
-        ' A recipe with no ID has never been stored, so it always counts as changed.
-        If Me.ID = Guid.Empty Then
+        ' A recipe that has never been stored always counts as changed.
+        If Me.IsNew Then
             Result = True
         Else
             ' Reloads the stored copy with all its children and compares both as XML. Every call
@@ -654,7 +654,7 @@ Public Class Recipe
 
     ''' <summary>
     ''' Children are saved with this recipe's ID as the parent. Call this only once the recipe row
-    ''' itself has an ID.
+    ''' itself is stored.
     ''' </summary>
     Public Overrides Sub SaveAssociatedObjects()
         MyBase.SaveAssociatedObjects()
@@ -669,13 +669,13 @@ Public Class Recipe
 
     ''' <summary>
     ''' Writes the group links as a full replacement. All existing links for this recipe are
-    ''' deleted, then one link per distinct group is inserted. A group with an empty ID is saved
-    ''' first so that its link has a real GroupId.
+    ''' deleted, then one link per distinct group is inserted. A group not saved yet is saved
+    ''' first so that its link refers to a stored group.
     ''' </summary>
     Public Sub SaveGroups()
         Dim ChildGroups As New DataObjectList(Of RecipeGroupRecipe)
         For Each Group As RecipeGroup In Me.Groups
-            If Group.ID = Guid.Empty Then
+            If Group.IsNew Then
                 Group.Save()
             End If
             Dim AddRecipeGroup As Boolean = False

@@ -247,8 +247,8 @@ Public Class RecipeImage
 
 #Region " Save "
     Public Overrides Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
-        ' The image row is saved first so that its ID exists before it is copied into ImageId
-        ' and this row is written.
+        ' The image row is saved first so that it exists before this row, which refers to it, is
+        ' written.
         Me.Image.Save()  '  We need to save ourselves into the recipe library.
 
         ImageId = Me.Image.ID
@@ -263,8 +263,7 @@ Public Class RecipeImage
             ' 2 and 3.
             note.DisplayOrder = Me.Notes.IndexOf(note) + 1
         Next
-        ' The notes are saved under this image's ID, which is only set once the base save has
-        ' run.
+        ' The notes are saved under this image's ID.
         Me.Notes.Save(Me.ID)
     End Sub
 #End Region

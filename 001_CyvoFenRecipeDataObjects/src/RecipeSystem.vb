@@ -810,8 +810,7 @@ System.ComponentModel.Browsable(True)>
 
 	''' <summary>
 	''' CreateDefaults runs first so a system is never saved without a language. Rights and
-	''' settings follow the base save so they use the ID that save produced. Settings are saved
-	''' even when the base save returns False.
+	''' settings follow the base save. Settings are saved even when the base save returns False.
 	''' </summary>
 	Public Overrides Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
 
@@ -850,7 +849,7 @@ System.ComponentModel.Browsable(True)>
 	''' <summary>
 	''' This does nothing until Integrations has been read or loaded. Otherwise it deletes every
 	''' integration row for the system and reinserts the current map in one transaction. An
-	''' entry is written only if its recipe is in Recipes, has a non-empty ID and has a code
+	''' entry is written only if its recipe is in Recipes, is stored and has a code
 	''' above zero. Setting a code to 0 therefore removes it.
 	''' </summary>
 	Public Sub SaveIntegrations()
@@ -860,7 +859,7 @@ System.ComponentModel.Browsable(True)>
 			commands.Add("DELETE FROM [Recipe.Integrations] Where SystemId=@SystemId")
 			params.Add(New System.Data.SqlClient.SqlParameter("@SystemId", ID))
 			For Each r As Recipe In m_Integrations.Keys
-				If Recipes.Contains(r) AndAlso r.ID <> Nothing AndAlso m_Integrations(r) > 0 Then
+				If Recipes.Contains(r) AndAlso Not r.IsNew AndAlso m_Integrations(r) > 0 Then
 					' Parameter names are made unique per recipe by appending the recipe GUID
 					' without dashes. For example, @RecipeId is followed by 32 hex digits.
 					commands.Add(String.Format("INSERT INTO [Recipe.Integrations] (SystemId, RecipeId, IntegrationId) VALUES (@SystemId, @RecipeId{0}, @IntegrationId{0})", r.ID.ToString.Replace("-", "")))

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Thrown by SaveRecipes when RecipeSystem is Nothing or has an empty ID.
+''' Thrown by SaveRecipes when RecipeSystem is Nothing or not stored.
 ''' </summary>
 Public Class RecipeSystemNotDefinedException
     Inherits Exception

@@ -160,8 +160,7 @@ Public Property Image() As Recipes.Image
   Public Overrides Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
     Me.Image.Save(SaveAll)
     Me.Variation.Save(False)
-    ' Reads the ID after the save, so an ID the variation recipe gets on save is the one this
-    ' row stores. Setting VariationId also clears the cached Variation.
+    ' Setting VariationId also clears the cached Variation.
     Me.VariationId = Me.Variation.ID
     Return MyBase.Save(SaveAll)
   End Function

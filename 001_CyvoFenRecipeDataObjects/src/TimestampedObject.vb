@@ -26,7 +26,7 @@ Public Class TimestampedObject
     ''' below both depend on this, so anything that sets CreatedDate changes how the record is
     ''' treated.
     ''' </summary>
-    Protected Overrides ReadOnly Property IsNew() As Boolean
+    Public Overrides ReadOnly Property IsNew() As Boolean
         Get
             ' you can't be new if you have a date
             If Me.CreatedDate = Date.MinValue Then Return True

@@ -129,9 +129,9 @@ Public Class ViewerGroup
         MyBase.SaveAssociatedObjects()
 
         For Each rg As RecipeViewerGroup In Me.RecipeGroups
-            ' Recipe groups with an empty ID are saved first, so the link rows saved next can
+            ' Recipe groups not saved yet are saved first, so the link rows saved next can
             ' refer to them.
-            If (rg.RecipeGroup.ID = Guid.Empty) Then
+            If (rg.RecipeGroup.IsNew) Then
                 rg.RecipeGroup.Save()
             End If
         Next

@@ -111,6 +111,18 @@ Public Class RecipeDataObjectsTests
     End Sub
 
     <Fact>
+    Public Sub ANewLanguageAndARecipeWithADetailInItAreSavedWithOneSave()
+        Dim s As RecipeSystem = Db.NewSystem("One save")
+        Dim fr As Language = s.AppendLanguage("Francais")
+        s.AppendRecipe("Soup").AppendDetail(fr).AppendNote("Servir chaud")
+        Assert.True(s.Save())
+
+        Dim loaded As Recipe = New RecipeSystem(s.ID).Recipes("Soup")
+        Assert.Equal(2, loaded.Details.Count)
+        Assert.Equal("Servir chaud", loaded.GetDetailByLanguage(fr.ID).Notes.Single().Text)
+    End Sub
+
+    <Fact>
     Public Sub ImagesKeepTheirNotesAndRecipesTheirVariations()
         Dim s As RecipeSystem = Db.NewSystem("Media")
         Dim cheese As Recipe = s.AppendRecipe("Cheeseburger")
@@ -171,11 +183,11 @@ Public Class RecipeDataObjectsTests
     Public Sub ANewObjectIsNewUntilSaved()
         Dim s As RecipeSystem = Db.NewSystem("New")
         Dim r As New Recipe(s, "Fresh")
-        Assert.Equal(Guid.Empty, r.ID)
+        Dim id As Guid = r.ID
         Assert.False(r.Delete())
 
         Assert.True(r.Save())
-        Assert.NotEqual(Guid.Empty, r.ID)
+        Assert.Equal(id, r.ID)
         Assert.Equal("Fresh", New Recipe(r.ID).Name)
         Assert.True(r.Delete())
         Assert.Equal(0, Db.Rows("Recipe.Recipes", "RecipeId", r.ID))
@@ -212,7 +224,7 @@ Public Class RecipeDataObjectsTests
 
         Assert.False(r.Save())
 
-        Assert.Equal(Guid.Empty, r.ID)
+        Assert.True(r.IsNew)
         Assert.Equal(Date.MinValue, r.CreatedDate)
         Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM [Recipe.Recipes] WHERE SystemId=@p0", s.ID)))
     End Sub

@@ -45,7 +45,7 @@ Namespace Global.TorreTo.Data
         ''' <summary>
         ''' True until the object has been loaded or saved.
         ''' </summary>
-        Protected Overridable ReadOnly Property IsNew() As Boolean
+        Public Overridable ReadOnly Property IsNew() As Boolean
             Get
                 Return Not m_IsStored
             End Get
@@ -125,7 +125,6 @@ Namespace Global.TorreTo.Data
         ''' </summary>
         Public Overridable Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
             Dim insert As Boolean = IsNew
-            If insert Then PrepareInsert()
             Dim written As Boolean = False
             Try
                 Dim qb As QueryBuilder = Me.QueryBuilder
@@ -158,8 +157,6 @@ Namespace Global.TorreTo.Data
                 written = Connection.ExecuteNonQuery(sql.ToString(), parameters.ToArray()) > 0
             Catch ex As DbException
                 Trace.WriteLine(ex.Message, "TorreTo.Data")
-            Finally
-                If insert AndAlso Not written Then UndoInsert()
             End Try
             If Not written Then Return False
             m_IsStored = True
@@ -189,18 +186,6 @@ Namespace Global.TorreTo.Data
         End Function
 
         Public Overridable Sub DeleteAssociatedObjects()
-        End Sub
-
-        ''' <summary>
-        ''' Called before a new object is inserted; UniqueObject gives it its ID here.
-        ''' </summary>
-        Friend Overridable Sub PrepareInsert()
-        End Sub
-
-        ''' <summary>
-        ''' Called when an insert failed, to take back what PrepareInsert did.
-        ''' </summary>
-        Friend Overridable Sub UndoInsert()
         End Sub
 
 #End Region

@@ -71,14 +71,10 @@ Namespace Global.TorreTo.Data
             Dim result As Boolean = True
             For Each item As T In m_Removed.ToArray()
                 ' An item that was never saved has nothing to delete.
-                If item.Delete() = False AndAlso Not IsNewItem(item) Then result = False
+                If item.Delete() = False AndAlso Not item.IsNew Then result = False
             Next
             m_Removed.Clear()
             Return result
-        End Function
-
-        Private Shared Function IsNewItem(ByVal item As T) As Boolean
-            Return TypeOf item Is UniqueObject AndAlso DirectCast(DirectCast(item, DataObject), UniqueObject).ID = Guid.Empty
         End Function
 
         Private Shared Function ParentIdProperty(ByVal itemType As Type) As PropertyInfo

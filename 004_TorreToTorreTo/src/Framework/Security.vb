@@ -60,7 +60,7 @@ Namespace Global.TorreTo.Data.Authentication
             SyncLock s_Accounts
                 If s_Accounts.ContainsKey(Name) Then Return s_Accounts(Name)
             End SyncLock
-            Dim account As New UserAccount(Name)
+            Dim account As New UserAccount(Name) With {.ID = Guid.Empty}
             Dim qb As QueryBuilder = account.QueryBuilder
             qb.AppendWhere("UserName=@UserName")
             Using dt As DataTable = account.Connection.ExecuteDataTable(qb.GetSelectQuery(), New SqlParameter("@UserName", Name))

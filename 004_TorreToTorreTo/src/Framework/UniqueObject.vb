@@ -1,13 +1,13 @@
 Namespace Global.TorreTo.Data
 
     ''' <summary>
-    ''' A data object identified by a Guid. Guid.Empty marks an object that was never saved; its first
-    ''' save gives it a new ID.
+    ''' A data object identified by a Guid, which a new object has from its creation, so that what
+    ''' refers to it can take its ID before it is saved. IsNew tells whether it has been stored.
     ''' </summary>
     Public Class UniqueObject
         Inherits DataObject
 
-        Private m_ID As Guid = Guid.Empty
+        Private m_ID As Guid = Guid.NewGuid()
         Private m_EnableObjectSecurity As Boolean = False
         Private m_Rights As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase)
 
@@ -28,12 +28,6 @@ Namespace Global.TorreTo.Data
             Friend Set(ByVal value As Guid)
                 m_ID = value
             End Set
-        End Property
-
-        Protected Overrides ReadOnly Property IsNew() As Boolean
-            Get
-                Return m_ID = Guid.Empty
-            End Get
         End Property
 
         ''' <summary>
@@ -59,14 +53,6 @@ Namespace Global.TorreTo.Data
         ''' </summary>
         Protected Sub AddRight(ByVal RightKey As String, ByVal Title As String, ByVal Description As String)
             If m_EnableObjectSecurity Then m_Rights(RightKey) = New String() {Title, Description}
-        End Sub
-
-        Friend Overrides Sub PrepareInsert()
-            If m_ID = Guid.Empty Then m_ID = Guid.NewGuid()
-        End Sub
-
-        Friend Overrides Sub UndoInsert()
-            m_ID = Guid.Empty
         End Sub
 
         Public Overrides Function DumpObject(Optional ByVal Indent As Integer = 0) As String
