@@ -5,7 +5,7 @@ Imports Db = BackEnd.Tests.RecipeDatabase
 
 ''' <summary>
 ''' An XMLIntegration plug-in that reads a vendor's menu from its web service and imports each dish
-''' through the vendor's XSL.
+''' through the vendor's XSL; media that the system holds already (by file name) is used again.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class XMLIntegrationTests
@@ -18,6 +18,10 @@ Public Class XMLIntegrationTests
         Inherits XMLIntegration
 
         Public MenuUrl As String
+
+        Public Sub New()
+            ImportDuplicateMediaName = False
+        End Sub
 
         Public Overrides ReadOnly Property ConfigPage() As Type
             Get
@@ -79,29 +83,34 @@ Public Class XMLIntegrationTests
             Assert.True(integration.SaveRecipes())
             Assert.Equal({"Tomato Soup", "Bread"}, added)
             Assert.Equal({102}, integration.RecipeVariations(101))
+
+            Dim loaded As New RecipeSystem(s.ID)
+            Assert.Equal({"Bread", "Tomato Soup"}, loaded.Recipes.Select(Function(r) r.Name))
+            Dim soup As Recipe = loaded.Recipes("Tomato Soup")
+            Assert.Equal("Classic tomato soup", soup.Description)
+            Assert.Equal(New Date(2020, 1, 2), soup.UserCreatedDate)
+            Dim d As RecipeDetail = soup.Details.Single()
+            Assert.Equal({"Amount"}, d.Columns.Select(Function(c) c.Name))
+            Assert.Equal("4", d.Headers.Single().Text)
+            Assert.Equal({"Tomatoes 500 g", "Stock 1 l"}, d.Steps.Single().Ingredients.Select(Function(i) i.Value & " " & i.ColumnValues.Single()))
+            Assert.Equal("Simmer for 20 minutes", d.Steps.Single().Procedures.Single().Value)
+            Assert.Equal("Serve hot", d.Notes.Single().Text)
+            Assert.Equal("Pot", d.Utensils.Single().Text)
+            Assert.Equal("Tips", d.NoteTitle)
+            Dim media As CyvoFen.Recipe.DataObjects.Image = soup.Images(0).Image
+            Assert.Equal(CyvoFen.Recipe.DataObjects.Image.ImageTypes.Url, media.ImageType)
+            Assert.Equal("http://media.example/soup.jpg", media.FileName)
+            Assert.Equal("Soup bowl", media.Description)
+            Assert.Equal({"Soups", "Starters"}, loaded.RecipeGroups.Select(Function(g) g.Name))
+            Assert.Equal(2, loaded.RecipeGroups("Starters").RecipeCount)
+            Assert.Equal({"Soups", "Starters"}, soup.Groups.Select(Function(g) g.Name))
+
+            ' A second import, as from a new process: the system's images are loaded without their data.
+            RecipeSystem.LoadImages(False)
+            Assert.True(integration.SaveRecipes())
+            Assert.Equal(New Drawing.Size(3, 2), New CyvoFen.Recipe.DataObjects.Image(soup.Images(1).ImageId).Image.Size)
             service.Stop()
         End Using
-
-        Dim loaded As New RecipeSystem(s.ID)
-        Assert.Equal({"Bread", "Tomato Soup"}, loaded.Recipes.Select(Function(r) r.Name))
-        Dim soup As Recipe = loaded.Recipes("Tomato Soup")
-        Assert.Equal("Classic tomato soup", soup.Description)
-        Assert.Equal(New Date(2020, 1, 2), soup.UserCreatedDate)
-        Dim d As RecipeDetail = soup.Details.Single()
-        Assert.Equal({"Amount"}, d.Columns.Select(Function(c) c.Name))
-        Assert.Equal("4", d.Headers.Single().Text)
-        Assert.Equal({"Tomatoes 500 g", "Stock 1 l"}, d.Steps.Single().Ingredients.Select(Function(i) i.Value & " " & i.ColumnValues.Single()))
-        Assert.Equal("Simmer for 20 minutes", d.Steps.Single().Procedures.Single().Value)
-        Assert.Equal("Serve hot", d.Notes.Single().Text)
-        Assert.Equal("Pot", d.Utensils.Single().Text)
-        Assert.Equal("Tips", d.NoteTitle)
-        Dim media As CyvoFen.Recipe.DataObjects.Image = soup.Images.Single().Image
-        Assert.Equal(CyvoFen.Recipe.DataObjects.Image.ImageTypes.Url, media.ImageType)
-        Assert.Equal("http://media.example/soup.jpg", media.FileName)
-        Assert.Equal("Soup bowl", media.Description)
-        Assert.Equal({"Soups", "Starters"}, loaded.RecipeGroups.Select(Function(g) g.Name))
-        Assert.Equal(2, loaded.RecipeGroups("Starters").RecipeCount)
-        Assert.Equal({"Soups", "Starters"}, soup.Groups.Select(Function(g) g.Name))
     End Sub
 
 End Class

@@ -8,6 +8,9 @@
         <xsl:for-each select="photo">
           <media fileName="{@href}" type="url" description="{@caption}"><content><xsl:value-of select="@href"/></content></media>
         </xsl:for-each>
+        <xsl:for-each select="picture">
+          <media fileName="{@file}" type="dataimage" description="{@caption}"><xsl:value-of select="."/></media>
+        </xsl:for-each>
       </mediaLibrary>
       <headerColumns ingredientTitle="Ingredients" procedureTitle="Method"><name>Amount</name></headerColumns>
       <headers><header><title>Serves</title><text><xsl:value-of select="@serves"/></text></header></headers>

@@ -17,6 +17,7 @@ Namespace Global.TorreTo.Data
 
         Private m_IsLoaded As Boolean = False
         Private m_IsStored As Boolean = False
+        Private m_NotLoaded As New List(Of String)
 
         Protected Sub New()
         End Sub
@@ -95,7 +96,7 @@ Namespace Global.TorreTo.Data
 
         ''' <summary>
         ''' Sets the properties from a row holding the columns of the select, the key first. NULL values
-        ''' leave a property as it is.
+        ''' leave a property as it is, and the object counts as loaded without their columns.
         ''' </summary>
         Protected Sub Fill(ByVal row As DataRow)
             Dim rows As New List(Of DataRow)
@@ -104,9 +105,10 @@ Namespace Global.TorreTo.Data
                     If SchemaRules.IsKey(dr) Then rows.Insert(0, dr) Else rows.Add(dr)
                 End If
             Next
+            m_NotLoaded.Clear()
             For Each dr As DataRow In rows
                 Dim value As Object = row(SchemaRules.ResultName(CStr(dr("Column"))))
-                If value IsNot DBNull.Value Then SetValue(PropertyName(dr), value)
+                If value IsNot DBNull.Value Then SetValue(PropertyName(dr), value) Else m_NotLoaded.Add(PropertyName(dr))
             Next
             m_IsStored = True
             m_IsLoaded = True
@@ -126,6 +128,7 @@ Namespace Global.TorreTo.Data
         Public Overridable Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
             Dim insert As Boolean = IsNew
             Dim written As Boolean = False
+            Dim writtenProperties As New List(Of String)
             Try
                 Dim qb As QueryBuilder = Me.QueryBuilder
                 Dim columns As New List(Of String)
@@ -135,8 +138,13 @@ Namespace Global.TorreTo.Data
                     If SchemaRules.IsLive(dr) AndAlso If(insert, SchemaRules.IsInserted(dr), SchemaRules.IsUpdated(dr)) Then
                         Dim column As String = CStr(dr("Column"))
                         If Not columns.Contains(column, StringComparer.OrdinalIgnoreCase) Then
-                            columns.Add(column)
-                            parameters.Add(MakeParameter("@__p" & parameters.Count, PropertyName(dr)))
+                            Dim parameter As DbParameter = MakeParameter("@__p" & parameters.Count, PropertyName(dr))
+                            ' An update leaves alone a column the object was loaded without while its property is empty.
+                            If insert OrElse parameter.Value IsNot DBNull.Value OrElse Not m_NotLoaded.Contains(PropertyName(dr)) Then
+                                columns.Add(column)
+                                parameters.Add(parameter)
+                                writtenProperties.Add(PropertyName(dr))
+                            End If
                         End If
                     End If
                 Next
@@ -160,6 +168,7 @@ Namespace Global.TorreTo.Data
             End Try
             If Not written Then Return False
             m_IsStored = True
+            m_NotLoaded.RemoveAll(AddressOf writtenProperties.Contains)
             If SaveAll Then SaveAssociatedObjects()
             Return True
         End Function
