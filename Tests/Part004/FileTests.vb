@@ -28,6 +28,7 @@ Public Class FileTests
         Using ini As New TT.File.INI(name)
             Assert.Equal("host=1", ini.Read("db", "server"))
             Assert.Equal(254 - 3, ini.Read("db", "key").Length)
+            Assert.Equal("none", ini.Read("db", "port", "none"))
         End Using
     End Sub
 
