@@ -17,6 +17,7 @@ Namespace Global.TorreTo.Data
 
         Private m_IsLoaded As Boolean = False
         Private m_IsStored As Boolean = False
+        Private m_NotLoaded As New List(Of String)
 
         Protected Sub New()
         End Sub
@@ -45,7 +46,7 @@ Namespace Global.TorreTo.Data
         ''' <summary>
         ''' True until the object has been loaded or saved.
         ''' </summary>
-        Protected Overridable ReadOnly Property IsNew() As Boolean
+        Public Overridable ReadOnly Property IsNew() As Boolean
             Get
                 Return Not m_IsStored
             End Get
@@ -95,7 +96,7 @@ Namespace Global.TorreTo.Data
 
         ''' <summary>
         ''' Sets the properties from a row holding the columns of the select, the key first. NULL values
-        ''' leave a property as it is.
+        ''' leave a property as it is, and the object counts as loaded without their columns.
         ''' </summary>
         Protected Sub Fill(ByVal row As DataRow)
             Dim rows As New List(Of DataRow)
@@ -104,9 +105,10 @@ Namespace Global.TorreTo.Data
                     If SchemaRules.IsKey(dr) Then rows.Insert(0, dr) Else rows.Add(dr)
                 End If
             Next
+            m_NotLoaded.Clear()
             For Each dr As DataRow In rows
                 Dim value As Object = row(SchemaRules.ResultName(CStr(dr("Column"))))
-                If value IsNot DBNull.Value Then SetValue(PropertyName(dr), value)
+                If value IsNot DBNull.Value Then SetValue(PropertyName(dr), value) Else m_NotLoaded.Add(PropertyName(dr))
             Next
             m_IsStored = True
             m_IsLoaded = True
@@ -125,8 +127,8 @@ Namespace Global.TorreTo.Data
         ''' </summary>
         Public Overridable Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
             Dim insert As Boolean = IsNew
-            If insert Then PrepareInsert()
             Dim written As Boolean = False
+            Dim writtenProperties As New List(Of String)
             Try
                 Dim qb As QueryBuilder = Me.QueryBuilder
                 Dim columns As New List(Of String)
@@ -136,8 +138,13 @@ Namespace Global.TorreTo.Data
                     If SchemaRules.IsLive(dr) AndAlso If(insert, SchemaRules.IsInserted(dr), SchemaRules.IsUpdated(dr)) Then
                         Dim column As String = CStr(dr("Column"))
                         If Not columns.Contains(column, StringComparer.OrdinalIgnoreCase) Then
-                            columns.Add(column)
-                            parameters.Add(MakeParameter("@__p" & parameters.Count, PropertyName(dr)))
+                            Dim parameter As DbParameter = MakeParameter("@__p" & parameters.Count, PropertyName(dr))
+                            ' An update leaves alone a column the object was loaded without while its property is empty.
+                            If insert OrElse parameter.Value IsNot DBNull.Value OrElse Not m_NotLoaded.Contains(PropertyName(dr)) Then
+                                columns.Add(column)
+                                parameters.Add(parameter)
+                                writtenProperties.Add(PropertyName(dr))
+                            End If
                         End If
                     End If
                 Next
@@ -158,11 +165,10 @@ Namespace Global.TorreTo.Data
                 written = Connection.ExecuteNonQuery(sql.ToString(), parameters.ToArray()) > 0
             Catch ex As DbException
                 Trace.WriteLine(ex.Message, "TorreTo.Data")
-            Finally
-                If insert AndAlso Not written Then UndoInsert()
             End Try
             If Not written Then Return False
             m_IsStored = True
+            m_NotLoaded.RemoveAll(AddressOf writtenProperties.Contains)
             If SaveAll Then SaveAssociatedObjects()
             Return True
         End Function
@@ -189,18 +195,6 @@ Namespace Global.TorreTo.Data
         End Function
 
         Public Overridable Sub DeleteAssociatedObjects()
-        End Sub
-
-        ''' <summary>
-        ''' Called before a new object is inserted; UniqueObject gives it its ID here.
-        ''' </summary>
-        Friend Overridable Sub PrepareInsert()
-        End Sub
-
-        ''' <summary>
-        ''' Called when an insert failed, to take back what PrepareInsert did.
-        ''' </summary>
-        Friend Overridable Sub UndoInsert()
         End Sub
 
 #End Region
