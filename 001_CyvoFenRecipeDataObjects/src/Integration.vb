@@ -321,7 +321,8 @@ Public MustInherit Class Integration
     ''' <summary>
     ''' mediaName and fileName must not be Nothing, because their Length is read before any check.
     ''' Any image returned has been added only to RecipeSystem.Images. Linking it to the recipe is
-    ''' left to the caller. Nothing means the recipe already references the media.
+    ''' left to the caller. Nothing means the recipe already references the media, or that a
+    ''' data image was requested without a stream.
     ''' </summary>
     Protected Overridable Function AddRecipeMedia(ByVal recipe As Recipe, ByVal mediaName$, ByVal fileName$, ByVal mediaType As Image.ImageTypes, Optional ByVal mediaStream As Stream = Nothing) As Image
         Dim imageInSystem As Image = Nothing
@@ -374,8 +375,10 @@ Public MustInherit Class Integration
                     Throw New NotSupportedException("Image Format Not Supported")
             End Select
 
-            imageInSystem.FileName = fileName
-            imageInSystem.Name = mediaName
+            If Not imageInSystem Is Nothing Then
+                imageInSystem.FileName = fileName
+                imageInSystem.Name = mediaName
+            End If
         Else
             ' The media is represented in the global collection, so check whether this recipe already references it
             For Each imageInRecipe In recipe.Images
