@@ -93,8 +93,9 @@ Public Class NumberedObjectList(Of T As NumberedObject)
     ''' <param name="StartNumber">The number you wish to start with.</param>
     ''' <returns>The first available object number in the list.</returns>
     Function GetNextAvailableNumber(Optional ByVal StartNumber As Integer = 1)
-        ' Zero doubles as the "not yet found" marker for the loop below.
+        ' A separate flag marks when the loop below has found an unused number.
         Dim nNextAvailNumber As Integer = 0
+        Dim bFound As Boolean = False
         ' Assigning through the indexer instead of Add means duplicate numbers overwrite one key
         ' rather than throwing.
         Dim oHashTable As New Dictionary(Of Integer, Boolean)(Count)
@@ -108,12 +109,13 @@ Public Class NumberedObjectList(Of T As NumberedObject)
         Dim bFlagExists As Boolean = False
 
         'check the hash table for the value
-        While nNextAvailNumber = 0
+        While Not bFound
             ' Only the presence of the key matters, not the stored flag. With numbers {1, 2, 4},
             ' StartNumber 1 gives 3 and StartNumber 4 gives 5.
             If Not (oHashTable.TryGetValue(nNumberToTry, bFlagExists)) Then
                 'value was not found in the hash table
                 nNextAvailNumber = nNumberToTry
+                bFound = True
             Else
                 nNumberToTry += 1
             End If
