@@ -79,6 +79,10 @@ Public Class RecipeImage
         End Get
         Set(ByVal value As Recipe)
             m_Recipe = value
+            If Not value Is Nothing Then
+                m_RecipeId = value.ID
+            Else : m_RecipeId = Guid.Empty
+            End If
         End Set
     End Property
 
