@@ -16,7 +16,7 @@ Public Class RecipeSystem
 #Region "Declarations"
 	''' <summary>
 	''' This is one shared cache of every system for the whole process. It is filled on first
-	''' read and replaced by LoadRecipeSystems, including after each save.
+	''' read by LoadRecipeSystems, and cleared after each save so the next read reloads it.
 	''' </summary>
 	Private Shared m_RecipeSystems As NamedTimestampedObjectList(Of RecipeSystem) = Nothing
 
@@ -824,22 +824,24 @@ System.ComponentModel.Browsable(True)>
 
 	Public Overrides Sub SaveAssociatedObjects()
 		MyBase.SaveAssociatedObjects()
-		' Every save refreshes the shared list of all systems. Each system in it runs its own
-		' constructor queries.
-		LoadRecipeSystems()
 		' Languages are saved before recipes and groups.
 		Languages.Save(ID, True)
 		Recipes.Save(ID, True)
 		RecipeGroups.Save(ID, True)
 		ViewerGroups.Save(ID, True)
 		SaveIntegrations()
+		' Every save clears the shared list of all systems. The next read reloads it, and each
+		' system in it then runs its own constructor queries.
+		m_RecipeSystems = Nothing
 	End Sub
 
 	Private Sub CreateDefaults()
 		If Languages.Count = 0 Then
 			' The culture's English name is cut at "(". For example, "English (United States)"
-			' becomes "English".
-			With Languages.Add(New Language(System.Globalization.CultureInfo.CurrentCulture.EnglishName.Substring(0, System.Globalization.CultureInfo.CurrentCulture.EnglishName.IndexOf("(")).Trim))
+			' becomes "English". A name without "(" is used whole.
+			Dim EnglishName As String = System.Globalization.CultureInfo.CurrentCulture.EnglishName
+			If EnglishName.IndexOf("(") >= 0 Then EnglishName = EnglishName.Substring(0, EnglishName.IndexOf("("))
+			With Languages.Add(New Language(EnglishName.Trim))
 				.Description = "Default Language"
 				.IsDefault = True
 			End With

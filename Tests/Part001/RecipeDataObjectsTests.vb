@@ -42,6 +42,16 @@ Public Class RecipeDataObjectsTests
         Assert.False(loaded.EnableUtensils)
         Assert.Equal({"English", "Deutsch"}, loaded.Languages.Select(Function(l) l.Name))
         Assert.Equal("English", loaded.DefaultLanguage.Name)
+
+        ' A neutral culture's English name has no "(" to cut at.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en")
+        Try
+            Dim neutral As New RecipeSystem("Neutral")
+            Assert.True(neutral.Save())
+            Assert.Equal("English", New RecipeSystem(neutral.ID).DefaultLanguage.Name)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        End Try
     End Sub
 
     <Fact>
