@@ -158,7 +158,7 @@ Public Property Image() As Recipes.Image
   ''' objects are not saved.
   ''' </summary>
   Public Overrides Function Save(Optional ByVal SaveAll As Boolean = True) As Boolean
-    Me.Image.Save(SaveAll)
+    If Not Me.Image Is Nothing Then Me.Image.Save(SaveAll)
     Me.Variation.Save(False)
     ' Setting VariationId also clears the cached Variation.
     Me.VariationId = Me.Variation.ID

@@ -157,6 +157,12 @@ Public Class RecipeDataObjectsTests
         Assert.Equal(photo.ID, variation.ImageId)
         Assert.True(photo.IsUsedInRecipes())
         Assert.True(photo.IsUsedInVariations())
+
+        ' A variation without an image is saved too.
+        Dim plain As Recipe = s.AppendRecipe("Plain burger")
+        plain.AppendVariation(cheese, Nothing)
+        Assert.True(plain.Save())
+        Assert.Equal(Guid.Empty, New Recipe(plain.ID).Variations.Single().ImageId)
     End Sub
 
     <Fact>
