@@ -182,7 +182,8 @@ Public Class RecipeViewerGroup
     Public Overrides Function DumpObject(Optional ByVal Indent As Integer = 0) As String
         Dim output As String = MyBase.DumpObject(Indent)
 
-        output = output & RecipeGroup.DumpObject(Indent + 10)
+        Dim group As RecipeGroup = RecipeGroup
+        If group IsNot Nothing Then output = output & group.DumpObject(Indent + 10)
 
         Return output
     End Function
