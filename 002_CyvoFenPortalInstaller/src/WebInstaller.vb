@@ -90,7 +90,7 @@ Public Class WebInstaller
                 'An error occurred, warn the user and continue or abort
                 Dim msg = "An error was encountered while trying to install the database. " + Environment.NewLine + ex.Message
 
-                Log(msg)
+                Log("{0}", msg)
                 ' Only Abort stops the install. Retry and Ignore both continue with the image
                 ' cache step and save whatever was set.
                 If MsgBox(msg, MsgBoxStyle.AbortRetryIgnore, "Recipe Viewer Database Install Error") = MsgBoxResult.Abort Then
