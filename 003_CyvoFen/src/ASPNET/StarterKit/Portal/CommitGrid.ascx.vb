@@ -53,6 +53,7 @@ Namespace ASPNET.StarterKit.Portal
             ' needed only on the first load. On postback the grid comes back from view state.
             If Not IsPostBack Then
                 Dim sqlConn As New SqlConnection(ConfigurationManager.AppSettings("ConnectionString"))
+                Try
                 Dim sqlReader As SqlDataReader
                 Dim strSQL As String
                 sqlConn.Open()
@@ -65,8 +66,8 @@ Namespace ASPNET.StarterKit.Portal
                 ' With no settings row, the threshold fields keep their defaults.
                 If sqlReader.HasRows Then
                     sqlReader.Read()
-                    iDSRDaysBack = CShort(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("DSRDaysBack")), "", sqlReader("DSRDaysBack")))
-                    iPayrollDaysBack = CShort(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("PayrollDaysBack")), "", sqlReader("PayrollDaysBack")))
+                    iDSRDaysBack = CShort(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("DSRDaysBack")), 0, sqlReader("DSRDaysBack")))
+                    iPayrollDaysBack = CShort(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("PayrollDaysBack")), 0, sqlReader("PayrollDaysBack")))
                     dtDSRHrDueIn = CDate(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("DSRHrDueIn")), Nothing, sqlReader("DSRHrDueIn")))
                     dtPayrollHrDueIn = CDate(IIf(sqlReader.IsDBNull(sqlReader.GetOrdinal("PayrollHrDueIn")), Nothing, sqlReader("PayrollHrDueIn")))
                 End If
@@ -139,6 +140,9 @@ Namespace ASPNET.StarterKit.Portal
                 myDataGrid.DataBind()
                 myCommand.Dispose()
                 sqlConn.Close()
+                Finally
+                    sqlConn.Dispose()
+                End Try
 
                 'Parse and set unit checkbox from session
                 Dim cookieValue As String = CStr(HttpContext.Current.Session("UnitCheckboxState"))
