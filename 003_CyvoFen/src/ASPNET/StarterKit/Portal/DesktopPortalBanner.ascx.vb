@@ -133,13 +133,13 @@ Namespace ASPNET.StarterKit.Portal
                     End If
                     ' A tab is listed if the user is in its roles or has its rights.
                     If PortalSecurity.IsInRoles(TabStrip.AuthorizedRoles) Or PortalSecurity.HasRights(TabStrip.AccessRights) Then
+                        ' i counts the visible tabs, so SelectedIndex is the active tab's visible position.
+                        If tabCount = tabIndex Then
+                            tabs.SelectedIndex = i
+                        End If
                         ArrVisibleTabs.Add(TabStrip)
+                        i = i + 1
                     End If
-                    ' i always equals tabCount, so SelectedIndex ends up as tabIndex.
-                    If i = tabIndex Then
-                        tabs.SelectedIndex = i
-                    End If
-                    i = i + 1
                 Next
 
                 tabs.DataSource = ArrVisibleTabs
