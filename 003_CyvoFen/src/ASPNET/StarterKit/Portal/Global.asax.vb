@@ -115,15 +115,20 @@ Public Class [Global]
             Else
 
                 Dim fat As FormsAuthenticationTicket = System.Web.Security.FormsAuthentication.Decrypt(Context.Request.Cookies("NSportalroles").Value)
-                Dim arr As ArrayList = New ArrayList
+                If fat Is Nothing OrElse fat.Expired OrElse fat.Name <> Context.User.Identity.Name Then
+                    Dim AUTH As New UsersDB()
+                    roles = AUTH.GetRoles(Context.User.Identity.Name)
+                Else
+                    Dim arr As ArrayList = New ArrayList
 
-                Dim r As String
-                ' The trailing ";" makes Split return an extra empty string, so the role list ends
-                ' with an empty role.
-                For Each r In fat.UserData.Split(CChar(";"))
-                    arr.Add(r)
-                Next
-                roles = CType(arr.ToArray(GetType(System.String)), String())
+                    Dim r As String
+                    ' The trailing ";" makes Split return an extra empty string, so the role list ends
+                    ' with an empty role.
+                    For Each r In fat.UserData.Split(CChar(";"))
+                        arr.Add(r)
+                    Next
+                    roles = CType(arr.ToArray(GetType(System.String)), String())
+                End If
             End If
 
             Context.User = New System.Security.Principal.GenericPrincipal(Context.User.Identity, roles)
