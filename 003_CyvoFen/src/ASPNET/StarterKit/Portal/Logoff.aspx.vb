@@ -34,6 +34,7 @@ Namespace ASPNET.StarterKit.Portal
          'Record the fact that the user logged off in the web log database
 			Dim strConnection As String = ConfigurationManager.AppSettings("ConnectionString")
 			Dim cnWebLog As New SqlConnection(strConnection)
+			Try
 			cnWebLog.Open()
 			Dim strLogUpdate As String = "INSERT INTO Portal_UserLog (UserName, LogTime, LogInOrOut)"
 			strLogUpdate += " VALUES ( @UserName, " & _
@@ -48,7 +49,9 @@ Namespace ASPNET.StarterKit.Portal
 			' This purge covers every user's rows, not just this user's, and runs on each logoff.
 			objCmd.ExecuteNonQuery()
 			objCmd.Dispose()
+			Finally
 			cnWebLog.Close()
+			End Try
 			' Redirect ends the response, so it has to come after the connection is closed.
 			Response.Redirect([Global].GetApplicationPath(Request) & "/")
 		End Sub
