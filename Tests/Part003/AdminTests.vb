@@ -61,10 +61,11 @@ Public Class AdminTests
     <Fact>
     Public Sub ChangedPasswordRefusesTheOldOne()
         Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
-        Dim page As String = CreateUser(admin, "baker@example.com", "old")
+        Dim page As String = CreateUser(admin, "baker+pastry@example.com", "old")
+        Assert.Contains("Manage User: baker+pastry@example.com", admin.Page)
         admin.PostBack(page, "Apply Changes", "Password", "new", "ConfirmPassword", "new")
-        Assert.Contains("Login Failed!", Browser.SignIn(_site, "baker@example.com", "old").Page)
-        Assert.Contains("Welcome baker@example.com!", Browser.SignIn(_site, "baker@example.com", "new").Page)
+        Assert.Contains("Login Failed!", Browser.SignIn(_site, "baker+pastry@example.com", "old").Page)
+        Assert.Contains("Welcome baker+pastry@example.com!", Browser.SignIn(_site, "baker+pastry@example.com", "new").Page)
     End Sub
 
     <Fact>

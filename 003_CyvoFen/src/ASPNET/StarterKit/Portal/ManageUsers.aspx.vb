@@ -133,7 +133,7 @@ Namespace ASPNET.StarterKit.Portal
             ' Update user data
             Dim myUser As New UsersDB
             Call myUser.UpdateUser(userId, Email.Text, PortalSecurity.Encrypt(Password.Text), Trim(FullName.Text))
-            Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Email.Text & "&tabindex=" & tabIndex & "&tabid=" & tabId)
+            Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Server.UrlEncode(Email.Text) & "&tabindex=" & tabIndex & "&tabid=" & tabId)
         End Sub
 
         Private Sub UserRoles_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataListCommandEventArgs) Handles userRoles.ItemCommand
@@ -252,7 +252,7 @@ Namespace ASPNET.StarterKit.Portal
                     End If
                 End If
             End If
-            Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Email.Text & "&tabindex=" & tabIndex & "&tabid=" & tabId)
+            Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Server.UrlEncode(Email.Text) & "&tabindex=" & tabIndex & "&tabid=" & tabId)
         End Sub
 
         Private Sub btAddPasswordCat_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btAddPasswordCat.Click
@@ -303,6 +303,7 @@ Namespace ASPNET.StarterKit.Portal
             End If
         End Sub
         Private Sub btEditPasswordCat_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btEditPasswordCat.Click
+            If cmbPasswordCats.SelectedItem Is Nothing Then Exit Sub
             btAddPasswordCat.Visible = False
             btEditPasswordCat.Visible = False
             btDeletePasswordCat.Visible = False
