@@ -524,7 +524,7 @@ Namespace ASPNET.StarterKit.Portal
             'Add Parameters to SPROC 
             'Add @ItemType parameter
             Dim parameterItemType As New SqlParameter("@ItemType", SqlDbType.Int, 4)
-            ' This value is read back for the return value below.
+            ' This value is sent as given.
             parameterItemType.Value = ItemType
             myCommand.Parameters.Add(parameterItemType)
 
@@ -586,9 +586,9 @@ Namespace ASPNET.StarterKit.Portal
             myCommand.Dispose()
             myCommand = Nothing
 
-            ' This reads back the input ItemType, so the result is True whenever ItemType is
-            ' nonzero. A failed insert surfaces as an exception from ExecuteNonQuery instead.
-            Return CInt(parameterItemType.Value) <> 0
+            ' Reaching this point means the insert ran. A failed insert surfaces as an exception
+            ' from ExecuteNonQuery instead.
+            Return True
         End Function
 
 #End Region
@@ -674,9 +674,9 @@ Namespace ASPNET.StarterKit.Portal
             myCommand.Dispose()
             myCommand = Nothing
 
-            ' As in AddTask, the result is True whenever ItemType is nonzero. Failures arrive as
-            ' exceptions.
-            Return CInt(parameterItemType.Value) <> 0
+            ' Reaching this point means the update ran. A failed update surfaces as an exception
+            ' from ExecuteNonQuery instead.
+            Return True
 
         End Function
 
