@@ -359,9 +359,19 @@ Public Class ChartImage : Inherits LayeredImage
         ' whole image, margin colour is inset by BorderWidth, axis colour fills the plot
         ' rectangle, and the chart background is inset by AxisWidth. As a result each colour shows
         ' only as a frame. Reordering these fills hides the frames.
-        If _chartBorderWidth > 0 Then g.FillRectangle(New SolidBrush(ConvertedColor(_chartBorderColor)), 0, 0, Width, Height)
-        g.FillRectangle(New SolidBrush(ConvertedColor(_chartMarginsBGColor)), _chartBorderWidth, _chartBorderWidth, Width - _chartBorderWidth * 2, Height - _chartBorderWidth * 2)
-        If _chartAxisWidth > 0 Then g.FillRectangle(New SolidBrush(ConvertedColor(_chartAxisColor)), _chartLeftMargin, _chartTopMargin, Width - _chartLeftMargin - _chartRightMargin, Height - _chartTopMargin - _chartBottomMargin)
+        If _chartBorderWidth > 0 Then
+            Using b As New SolidBrush(ConvertedColor(_chartBorderColor))
+                g.FillRectangle(b, 0, 0, Width, Height)
+            End Using
+        End If
+        Using b As New SolidBrush(ConvertedColor(_chartMarginsBGColor))
+            g.FillRectangle(b, _chartBorderWidth, _chartBorderWidth, Width - _chartBorderWidth * 2, Height - _chartBorderWidth * 2)
+        End Using
+        If _chartAxisWidth > 0 Then
+            Using b As New SolidBrush(ConvertedColor(_chartAxisColor))
+                g.FillRectangle(b, _chartLeftMargin, _chartTopMargin, Width - _chartLeftMargin - _chartRightMargin, Height - _chartTopMargin - _chartBottomMargin)
+            End Using
+        End If
         ' The plot area sits inside the axis frame. With Width 300, margins of 20 and AxisWidth 1,
         ' ChartWidth is 300 - 20 - 20 - 2 = 258 and the area starts at x = 21.
         Dim ChartWidth As Integer = Width - _chartLeftMargin - _chartRightMargin - _chartAxisWidth * 2
@@ -371,13 +381,16 @@ Public Class ChartImage : Inherits LayeredImage
         ' bottom margin inside the border, horizontally matching the plot area.
         YAxisAreaRect = New RectangleF(_chartBorderWidth, _chartTopMargin, _chartLeftMargin - _chartBorderWidth, ChartHeight)
         XAxisAreaRect = New RectangleF(_chartLeftMargin + _chartAxisWidth, Height - _chartBottomMargin, ChartWidth, _chartBottomMargin - _chartBorderWidth)
-        g.FillRectangle(New SolidBrush(ConvertedColor(_chartBGColor)), ChartAreaRect)
+        Using b As New SolidBrush(ConvertedColor(_chartBGColor))
+            g.FillRectangle(b, ChartAreaRect)
+        End Using
         ' If the background image fails to load or draw, the failure is ignored and the plain
         ' background stays. The image is aligned to the top right corner of the plot area.
         If _chartBackgroundImagePath <> "" Then
             Try
-                Dim ChartBackgroundImage As Image = Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(_chartBackgroundImagePath))
-                g.DrawImage(ChartBackgroundImage, ChartAreaRect.Right - ChartBackgroundImage.Width, ChartAreaRect.Top)
+                Using ChartBackgroundImage As Image = Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(_chartBackgroundImagePath))
+                    g.DrawImage(ChartBackgroundImage, ChartAreaRect.Right - ChartBackgroundImage.Width, ChartAreaRect.Top)
+                End Using
             Catch ex As Exception
             End Try
         End If
@@ -386,7 +399,7 @@ Public Class ChartImage : Inherits LayeredImage
         ' 258 wide starting at 21 and an image 100 wide, the centred x is 21 + 79 = 100.
         If _legendImagePath <> "" Then
             Try
-                Dim img As Image = Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(LegendImagePath))
+                Using img As Image = Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(LegendImagePath))
                 Dim x, y As Integer
                 x = 0 : y = 0
                 Select Case LCase(LegendImageAlign)
@@ -400,6 +413,7 @@ Public Class ChartImage : Inherits LayeredImage
                     Case Else : y = XAxisAreaRect.Top + (XAxisAreaRect.Height - img.Height) / 2
                 End Select
                 g.DrawImage(img, x, y)
+                End Using
             Catch ex As Exception
             End Try
         End If
@@ -432,10 +446,10 @@ Public Class ChartImage : Inherits LayeredImage
         ' Every item in the layer collection must be a ChartImageLayer. The cast happens in the
         ' loop header, outside the Try.
         For Each layer As ChartImageLayer In LayersToDraw
+            Dim rgn As Region = g.Clip
             Try
                 ' Clipping to the plot area keeps series out of the margins and labels. The
                 ' previous clip is put back after the layer has drawn.
-                Dim rgn As Region = g.Clip
                 g.Clip = New Region(ChartAreaRect)
                 ' The chart's settings overwrite whatever the layer held. The layer's
                 ' HorizontalGap is an Integer, so a fractional gap is rounded here.
@@ -444,9 +458,10 @@ Public Class ChartImage : Inherits LayeredImage
                 layer.HorizontalGap = HorizontalGap
                 layer.Font = Font
                 layer.AddLayer(g, ChartAreaRect, Me)
-                g.Clip = rgn
             Catch ex As Exception
                 Unexpected(ex)
+            Finally
+                g.Clip = rgn
             End Try
         Next
     End Sub
@@ -468,9 +483,10 @@ Public Class ChartImage : Inherits LayeredImage
             Dim rect As RectangleF
             Dim s As String = xlbl.Item(0)
             rect = New RectangleF(x, XAxisAreaRect.Y, LabelWidth, XAxisAreaRect.Height)
-            Dim fmt As New StringFormat
-            fmt.Alignment = StringAlignment.Center
-            g.DrawString(s, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+            Using fmt As New StringFormat, br As New SolidBrush(ConvertedColor(AxisFontColor))
+                fmt.Alignment = StringAlignment.Center
+                g.DrawString(s, Font, br, rect, fmt)
+            End Using
             x += CInt(Fix(LabelWidth + HorizontalGap))
         Next
     End Sub
@@ -504,10 +520,11 @@ Public Class ChartImage : Inherits LayeredImage
             ' Using 90% of the margin width and far alignment leaves a gap between the text and
             ' the axis.
             rect = New RectangleF(YAxisAreaRect.X, y - h / 2, YAxisAreaRect.Width * 0.9, h)
-            Dim fmt As New StringFormat
-            fmt.Alignment = StringAlignment.Far
-            fmt.LineAlignment = StringAlignment.Center
-            g.DrawString(s, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+            Using fmt As New StringFormat, br As New SolidBrush(ConvertedColor(AxisFontColor))
+                fmt.Alignment = StringAlignment.Far
+                fmt.LineAlignment = StringAlignment.Center
+                g.DrawString(s, Font, br, rect, fmt)
+            End Using
         Next
     End Sub
 
@@ -517,22 +534,24 @@ Public Class ChartImage : Inherits LayeredImage
     ''' </summary>
     Protected Overridable Sub DrawLabels(ByVal g As Graphics)
         Dim fmt As New StringFormat, rect As RectangleF
+        Dim br As New SolidBrush(ConvertedColor(AxisFontColor))
         rect = New RectangleF(XAxisAreaRect.X, XAxisAreaRect.Y, XAxisAreaRect.Width, XAxisAreaRect.Height * 0.9)
         fmt.LineAlignment = StringAlignment.Far
         fmt.Alignment = StringAlignment.Near
-        g.DrawString(BottomLeftLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(BottomLeftLabel, Font, br, rect, fmt)
         fmt.Alignment = StringAlignment.Center
-        g.DrawString(BottomCenterLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(BottomCenterLabel, Font, br, rect, fmt)
         fmt.Alignment = StringAlignment.Far
-        g.DrawString(BottomRightLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(BottomRightLabel, Font, br, rect, fmt)
         rect = New RectangleF(XAxisAreaRect.X, BorderWidth + Me.TopMargin * 0.1, XAxisAreaRect.Width, Me.TopMargin * 0.9)
         fmt.LineAlignment = StringAlignment.Near
         fmt.Alignment = StringAlignment.Near
-        g.DrawString(TopLeftLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(TopLeftLabel, Font, br, rect, fmt)
         fmt.Alignment = StringAlignment.Center
-        g.DrawString(TopCenterLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(TopCenterLabel, Font, br, rect, fmt)
         fmt.Alignment = StringAlignment.Far
-        g.DrawString(TopRightLabel, Font, New SolidBrush(ConvertedColor(AxisFontColor)), rect, fmt)
+        g.DrawString(TopRightLabel, Font, br, rect, fmt)
+        br.Dispose() : fmt.Dispose()
     End Sub
 
     ''' <summary>
@@ -795,6 +814,7 @@ Public Class ChartImageXAxisLayer : Inherits ChartImageLayer
                     xOrig += BarWidth
                     xOrig += HorizontalGap
                 Next
+                pen.Dispose()
             Next
         Catch ex As Exception
         End Try
