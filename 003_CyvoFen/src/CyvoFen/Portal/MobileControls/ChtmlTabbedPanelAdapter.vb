@@ -23,6 +23,7 @@ Namespace CyvoFen.Portal.MobileControls
 
       Dim pane As IPanelPane
       Dim index As Integer = 0
+      Dim first As Boolean = True
 
       ' Hidden panes advance index without output, so each link posts back the pane's position
       ' among all panes.
@@ -30,7 +31,7 @@ Namespace CyvoFen.Portal.MobileControls
         If Not pane.Visible Then
           index += 1
         Else
-          If index > 0 Then
+          If Not first Then
             writer.Write(" | ")
           End If
 
@@ -49,6 +50,7 @@ Namespace CyvoFen.Portal.MobileControls
           End If
 
           index += 1
+          first = False
         End If
       Next
 
