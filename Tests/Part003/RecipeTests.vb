@@ -158,11 +158,14 @@ Public Class RecipeTests
 
     <Fact>
     Public Sub GetMediaShowsAMediaItemWithItsNotesAndNothingForAnEmptyId()
+        Dim tracked As String = "SELECT COUNT(*) FROM [Recipe.Tracking] WHERE RecipeImageId = '2e000000-0000-0000-0000-000000000001'"
+        Dim before As Integer = CInt(_site.Sql(tracked, "recipe.system"))
         Using client As New WebClient
             client.Headers("Content-Type") = "application/json; charset=utf-8"
             Dim media As String = client.UploadString(_site.Url & "RecipeModules/RecipeViewer.aspx/GetMedia", "{""id"":""1a000000-0000-0000-0000-000000000001.60000000-0000-0000-0000-000000000001.70000000-0000-0000-0000-000000000001.1e000000-0000-0000-0000-000000000001""}")
             Assert.Contains("ImageViewer.aspx?rid=70000000-0000-0000-0000-000000000001&iid=1e000000-0000-0000-0000-000000000001", media)
             Assert.Contains("Garnish with basil.", media)
+            Assert.Equal(before + 1, CInt(_site.Sql(tracked, "recipe.system")))
             client.Headers("Content-Type") = "application/json; charset=utf-8"
             Assert.Equal("{""d"":""""}", client.UploadString(_site.Url & "RecipeModules/RecipeViewer.aspx/GetMedia", "{""id"":""""}"))
         End Using

@@ -437,6 +437,7 @@ Public Partial Class RecipeViewer
             query.Append("C.LanguageId, ")
             query.Append("A.RecipeId, ")
             query.Append("A.ImageId, ")
+            query.Append("A.RecipeImageId, ")
             query.Append("B.ImageName, ")
             query.Append("B.ImageDescription, ")
             query.Append("B.ImageFileName, ")
@@ -652,7 +653,7 @@ Public Partial Class RecipeViewer
 
             mediaHtml = sbMedia.ToString
 
-            TrackUsage(System.Web.HttpContext.Current.User.Identity.Name, groupId, recipeId, imageId)
+            TrackUsage(System.Web.HttpContext.Current.User.Identity.Name, groupId, recipeId, New Guid(dt.Rows.Item(0).Item("RecipeImageId").ToString))
 
         End If
 
@@ -1224,7 +1225,7 @@ Public Partial Class RecipeViewer
 
     Private Sub cmdHome_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdHome.Click
         SetVisible(pnlRecipeView)
-        AddtoClickHistorySession(ClickFrom.cmdImages_Click, pnlImageViewer, sender, e)
+        AddtoClickHistorySession(ClickFrom.cmdHome_Click, pnlRecipeView, sender, e)
 
     End Sub
 
@@ -1266,7 +1267,7 @@ Public Partial Class RecipeViewer
                     Case ClickFrom.cmdBack_Click
                         CType(Session("ClickHistory"), List(Of ClickHistoryItem)).RemoveAt(CapturePosition)
                         cmdBack_Click(ClickHistory.sender, ClickHistory.e)
-                    Case ClickFrom.PageLoad, ClickFrom.cmdHistoryButton_Click
+                    Case ClickFrom.PageLoad, ClickFrom.cmdHistoryButton_Click, ClickFrom.cmdHome_Click
                         If ClickHistory.RecipeValues.RecipeId = m_RecipeId Then
                             SetVisible(pnlRecipeView)
                         Else
