@@ -313,11 +313,11 @@ Public Class HotListEditor
         End Set
     End Property
     Private Sub TabStrip2_TabClick(ByVal sender As Object, ByVal args As Telerik.WebControls.TabStripEventArgs) Handles TabStrip2.TabClick
-        ' The clicked tab's TabIndex is what Page_Load restores as TabStrip2.SelectedIndex.
+        ' The clicked tab's position in the strip is what Page_Load restores as TabStrip2.SelectedIndex.
         If Me.ViewState("TabStrip2:SelectedTab") Is Nothing Then
-            Me.ViewState.Add("TabStrip2:SelectedTab", args.ClickedTab.TabIndex)
+            Me.ViewState.Add("TabStrip2:SelectedTab", TabStrip2.TabCollection.IndexOf(args.ClickedTab))
         Else
-            Me.ViewState("TabStrip2:SelectedTab") = args.ClickedTab.TabIndex
+            Me.ViewState("TabStrip2:SelectedTab") = TabStrip2.TabCollection.IndexOf(args.ClickedTab)
         End If
     End Sub
 End Class
