@@ -40,7 +40,7 @@ Public Class LineChartImageLayer
                 Dim hOffset As Double = LayerArea.Left
                 Dim needPath As Boolean = False
                 Dim lastP As New PointF()
-                Dim pen As New Pen(Me.Color(ci), 2)
+                Using pen As New Pen(Me.Color(ci), 2)
                 hOffset += Me.HorizontalGap
                 For Each drv In dv
                     Dim dr As DataRow = drv.Row
@@ -68,6 +68,7 @@ Public Class LineChartImageLayer
                     hOffset += HorizontalGap
 
                 Next
+                End Using
 
             Next
 
