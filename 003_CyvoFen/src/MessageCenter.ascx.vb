@@ -380,7 +380,11 @@ Public Class MessageCenter
                             btnReply.Text = "Update"
                             lblEditLabel.Text = "Edit:"
 
-                        Catch
+                        Catch ex As Exception
+                            Tracing.Trace("Error loading message for edit in message center module", "", Tracing.TraceLevel.ErrorsOnly)
+                            ResponseText.Text = ""
+                            ResponsePanel.Visible = False
+                            ResponseRow.Visible = False
                         End Try
 
                 End Select
