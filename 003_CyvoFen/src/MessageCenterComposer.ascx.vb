@@ -93,8 +93,8 @@ Public Class MessageCenterComposer
 
         With MessageSettings
 
-            ' Any exception here is swallowed. The check below looks only at the id returned by
-            ' CreateMessage.
+            ' Any exception here clears the id, so the check below reports that the message was
+            ' not posted.
             Try
                 MsgID = CreateMessage("", .MessageText, .PostFrom, .PostTill, .AcknowledgementRequired, .ReplyAllowed, .ReplyRequired)
 
@@ -109,6 +109,7 @@ Public Class MessageCenterComposer
                     CreateMessageRecipient(MsgID, UserID, OrgID, OrgRoleID, .ReplyRequired, .ReplyAllowed, .AcknowledgementRequired)
                 Next
             Catch
+                MsgID = 0
             End Try
 
             If MsgID = 0 Then
