@@ -114,11 +114,11 @@ Public Class MessageSettings
 
     Public Property PostFrom() As Date
         Get
-            ' If the text does not parse as a date, the catch falls through and the property
-            ' returns the default Date value.
+            ' If the text does not parse as a date, the property raises a FormatException.
             Try
                 Return Date.Parse(PostFromDate.Text)
             Catch ex As Exception
+                Throw New System.FormatException("The start date is not a valid date.", ex)
             End Try
         End Get
         Set(ByVal Value As Date)
@@ -133,6 +133,7 @@ Public Class MessageSettings
             Try
                 Return Date.Parse(PostTillDate.Text)
             Catch ex As Exception
+                Throw New System.FormatException("The end date is not a valid date.", ex)
             End Try
         End Get
         Set(ByVal Value As Date)
