@@ -231,10 +231,11 @@ Public Class ModuleConfig
 
         Try
             ApplyChanges()
-        Catch
+            ' The apply panel is shown only when ApplyChanges completes.
+            ApplyPanel.Visible = True
+        Catch ex As Exception
+            modCyvoFen.SendAlert("ModEdit Screwed up", ex.Message.ToString)
         End Try
-        ' The apply panel is shown whether or not ApplyChanges completes.
-        ApplyPanel.Visible = True
     End Sub
     Private Sub ApplyChanges()
         Dim pSettings As PortalSettings = CType(HttpContext.Current.Items("PortalSettings"), PortalSettings)
@@ -294,8 +295,6 @@ Public Class ModuleConfig
         Else
             ViewState("TabStrip1:SelectedTab") = TabStrip1.SelectedIndex
         End If
-
-        BindData()
 
     End Sub
 

@@ -155,6 +155,10 @@ Public Class AdminTests
         Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim settings As String = "Admin/modulesettings.aspx?tabid=1&mid=1"
         admin.Get(settings)
+        ' Another tab's click keeps what was typed and not yet applied.
+        Dim strip As String = Regex.Match(admin.Page, "__doPostBack\(&#39;([^&]*TabStrip1)&#39;").Groups(1).Value
+        admin.PostBack(settings, "", "__EVENTTARGET", strip, "__EVENTARGUMENT", "1", "moduleTitle", "Draft title", "cacheTime", "0")
+        Assert.Contains("value=""Draft title""", admin.Page)
         admin.PostBack(settings, "Apply", "moduleTitle", "Members", "cacheTime", "0", "authEditRoles\$0", "All Users")
         Dim anonymous As New Browser(_site)
         anonymous.Get("DesktopDefault.aspx")
