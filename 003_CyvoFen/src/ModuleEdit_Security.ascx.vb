@@ -69,7 +69,7 @@ Partial Public Class ModuleEdit_Security
         PermissionsEditor.RightsString = Trim(Settings.AuthorizedAccessRights)
 
         ' Check the field if the role was previously selected
-        If Settings.AuthorizedEditRoles.LastIndexOf("All Users") > -1 Then
+        If (";" & Settings.AuthorizedEditRoles & ";").IndexOf(";All Users;") > -1 Then
             role.Selected = True
         End If
 
@@ -81,7 +81,7 @@ Partial Public Class ModuleEdit_Security
             role.Value = roles.Rows(r)("RoleID").ToString()
 
             ' Check the field if the role was previously selected
-            If Settings.AuthorizedEditRoles.LastIndexOf(role.Text) > -1 Then
+            If (";" & Settings.AuthorizedEditRoles & ";").IndexOf(";" & role.Text & ";") > -1 Then
                 role.Selected = True
             End If
 
