@@ -6,7 +6,7 @@ Imports System.Text
 Public Class OrgRights
 
 #Region "Properties"
-    Private _rights As Collection
+    Private _rights As New Collection
     Public Property Rights() As Collection
         Get
             Return _rights
