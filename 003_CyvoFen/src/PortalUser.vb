@@ -34,7 +34,9 @@ Partial Public Class PortalUser
 	End Property
 
 	Public Sub ClearUserTable()
-		Me.UserTable.Clear()
+		SyncLock PortalUser._userTable
+			Me.UserTable.Clear()
+		End SyncLock
 	End Sub
 
 	Public ReadOnly Property UserData() As DataSet
@@ -95,7 +97,9 @@ Partial Public Class PortalUser
 				M = New PortalUser(UserName)
 				M.Load()
 				Try
-					Me.UserTable(CacheKey(UserName)) = M
+					SyncLock PortalUser._userTable
+						Me.UserTable(CacheKey(UserName)) = M
+					End SyncLock
 				Catch ex As Exception
 
 				End Try
@@ -117,7 +121,9 @@ Partial Public Class PortalUser
 	Public Sub Invalidate()
 		' The key stays with a Nothing value. The indexer treats Nothing as a miss and reloads on
 		' the next request.
-		Me.UserTable(CacheKey(UserName)) = Nothing
+		SyncLock PortalUser._userTable
+			Me.UserTable(CacheKey(UserName)) = Nothing
+		End SyncLock
 	End Sub
 
 	Private Sub Load()
