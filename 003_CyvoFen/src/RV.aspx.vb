@@ -401,6 +401,14 @@ Public Class ReportsViewer
         RefreshReportURL()
     End Sub
 
+    ''' <summary>
+    ''' Escapes the characters that end or change a query value (%, &amp;, #, +); the rest stays
+    ''' as it is.
+    ''' </summary>
+    Private Shared Function QueryValue(ByVal value As String) As String
+        Return value.Replace("%", "%25").Replace("&", "%26").Replace("#", "%23").Replace("+", "%2B")
+    End Function
+
     Public Sub RefreshReportURL()
         Dim strReportURLPrefix,
             strReportURL,
@@ -495,23 +503,23 @@ Public Class ReportsViewer
                                 strAmp & "startdate=" & strDate1 &
                                 strAmp & "enddate=" & strDate2 &
                                strAmp & "reporttype=" & strReportType &
-                               strAmp & "reporton=" & strReportOn &
-                               strAmp & "reportheadertext=" & strHeaderDateText &
+                               strAmp & "reporton=" & QueryValue(strReportOn) &
+                               strAmp & "reportheadertext=" & QueryValue(strHeaderDateText) &
                                strAmp & strParameters
 
             ElseIf Me.cmbDateToPass.SelectedItem.ToString = "ED" Then
                 strReportURL = strReportURLPrefix &
                                strAmp & "enddate=" & strDate2 &
                                 strAmp & "reporttype=" & strReportType &
-                               strAmp & "reporton=" & strReportOn &
-                               strAmp & "reportheadertext=" & strHeaderDateText &
+                               strAmp & "reporton=" & QueryValue(strReportOn) &
+                               strAmp & "reportheadertext=" & QueryValue(strHeaderDateText) &
                                strAmp & strParameters
             ElseIf Me.cmbDateToPass.SelectedItem.ToString = "DTP" Then
                 strReportURL = strReportURLPrefix &
                                strAmp & "datetoproc=" & strDateToPass &
                                 strAmp & "reporttype=" & strReportType &
-                               strAmp & "reporton=" & strReportOn &
-                               strAmp & "reportheadertext=" & strHeaderDateText &
+                               strAmp & "reporton=" & QueryValue(strReportOn) &
+                               strAmp & "reportheadertext=" & QueryValue(strHeaderDateText) &
                                strAmp & strParameters
 
 
