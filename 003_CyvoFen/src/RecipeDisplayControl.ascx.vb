@@ -133,7 +133,7 @@ Public Class RecipeDisplayControl
         pnlViewRecipe.Controls.Add(ltControl)
 
         enableUtensils = True
-        Boolean.TryParse(m_RecipeItem.GetSettingValue("EnableUtensils"), enableUtensils)
+        If Not Boolean.TryParse(m_RecipeItem.GetSettingValue("EnableUtensils"), enableUtensils) Then enableUtensils = True
         pnlUtensil.Visible = (enableUtensils AndAlso (m_RecipeItem.RecipeTable(RecipeItem.RecipeDataType.Utensils).Rows.Count > 0))
 
 
