@@ -71,7 +71,7 @@ Public Class RecipeListControl
                                                         ltVariationGroupRecipe.UserModifiedDate, True, "RecipeList", "./RecipeModules", _
                                                         ltVariationGroupRecipe.ButtonBackgroundColor, ltVariationGroupRecipe.ButtonTextColor)
                                 m_recipeListDiv.Controls(m_recipeListDiv.Controls.Count - 1).Controls.Add(recipeItemButton.RecipeContainerButton)
-                                scriptBlock.AppendLine(String.Format("recipeButton[{0}] = new RecipeButtonObject(""[PFX]{1}"",""{2}"",'');", currentRecipeCount - 1, recipeItemButton.RecipeButton.ID, recipeItemButton.ButtonText.Replace(vbCrLf, "").Replace("""", "\""").Trim))
+                                scriptBlock.AppendLine(String.Format("recipeButton[{0}] = new RecipeButtonObject(""[PFX]{1}"",""{2}"",'');", currentRecipeCount - 1, recipeItemButton.RecipeButton.ID, recipeItemButton.ButtonText.Replace(vbCrLf, "").Replace("\", "\\").Replace("""", "\""").Replace("</", "<\/").Trim))
                                 If currentRecipeCount Mod 10 = 0 Then
                                     currentColumn = currentColumn + 1
                                     m_recipeListDiv.Controls.Add(RecipeColumnDiv(currentColumn))
@@ -99,7 +99,7 @@ Public Class RecipeListControl
                                             ltVariationGroupRecipe.UserModifiedDate, True, "RecipeList", "./RecipeModules", _
                                             ltVariationGroupRecipe.ButtonBackgroundColor, ltVariationGroupRecipe.ButtonTextColor)
                     m_recipeListDiv.Controls(m_recipeListDiv.Controls.Count - 1).Controls.Add(recipeItemButton.RecipeContainerButton)
-                    scriptBlock.AppendLine(String.Format("recipeButton[{0}] = new RecipeButtonObject(""[PFX]{1}"",""{2}"",'');", currentRecipeCount - 1, recipeItemButton.RecipeButton.ID, recipeItemButton.ButtonText.Replace(vbCrLf, "").Replace("""", "\""").Trim))
+                    scriptBlock.AppendLine(String.Format("recipeButton[{0}] = new RecipeButtonObject(""[PFX]{1}"",""{2}"",'');", currentRecipeCount - 1, recipeItemButton.RecipeButton.ID, recipeItemButton.ButtonText.Replace(vbCrLf, "").Replace("\", "\\").Replace("""", "\""").Replace("</", "<\/").Trim))
                     If currentRecipeCount Mod 10 = 0 Then
                         currentColumn = currentColumn + 1
                         m_recipeListDiv.Controls.Add(RecipeColumnDiv(currentColumn))
@@ -118,13 +118,12 @@ Public Class RecipeListControl
 
     Private Function RecipeColumnDiv(ByVal id As Integer) As HtmlControls.HtmlGenericControl
 
-        Using recipeColumn As New HtmlControls.HtmlGenericControl("div")
-            With recipeColumn
-                .ID = "recipeListColumn" + id.ToString
-                .Attributes.Add("class", "RecipeListColumn")
-            End With
-            Return recipeColumn
-        End Using
+        Dim recipeColumn As New HtmlControls.HtmlGenericControl("div")
+        With recipeColumn
+            .ID = "recipeListColumn" + id.ToString
+            .Attributes.Add("class", "RecipeListColumn")
+        End With
+        Return recipeColumn
 
     End Function
 
