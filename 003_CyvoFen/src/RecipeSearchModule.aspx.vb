@@ -72,8 +72,10 @@ Public Class RecipeSearchModule
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Recipes].SystemId = @systemId) ")
         If userName.Length > 0 Then
+            Dim groupList As String = GetGroupList(userName)
+            If groupList.Length = 0 Then groupList = "NULL"
             sqlQuery.Append("AND ")
-            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", GetGroupList(userName).ToString()))
+            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", groupList))
         End If
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Groups].Disabled = 0) ")
@@ -177,8 +179,10 @@ Public Class RecipeSearchModule
         sqlQuery.Append("AND ")
         sqlQuery.Append(String.Format("(dbo.[Recipe.Recipes].SystemId = '{0}') ", currentRecipeSystemId.Value.ToString.Replace("'", "''")))
         If userName.Value.ToString().Length > 0 Then
+            Dim groupList As String = GetGroupList(userName.Value.ToString())
+            If groupList.Length = 0 Then groupList = "NULL"
             sqlQuery.Append("AND ")
-            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", GetGroupList(userName.Value.ToString()).ToString()))
+            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", groupList))
         End If
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Recipes].Disabled = 0) ")
@@ -197,7 +201,7 @@ Public Class RecipeSearchModule
             sqlQuery.Append("( ")
             ' Add first condition
             If searchTitles.Checked Then
-                sqlQuery.Append(String.Format("(LTRIM(RTRIM(REPLACE(dbo.StripHtml(dbo.[Recipe.Recipes.Details].RecipeDetailName),'&nbsp;',''))) LIKE '%{0}%') ", searchResult))
+                sqlQuery.Append(String.Format("(LTRIM(RTRIM(REPLACE(dbo.StripHtml(dbo.[Recipe.Recipes.Details].RecipeDetailName),'&nbsp;',''))) LIKE N'%{0}%') ", searchResult))
             End If
             If searchProcedures.Checked Then
                 If searchTitles.Checked Then
