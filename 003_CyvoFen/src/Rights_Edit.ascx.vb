@@ -213,6 +213,7 @@ Partial Class Rights_Edit
                     End If
                 End If
             Catch ex As Exception
+                bError = True
             End Try
         Next
         ' The cache is reloaded after the writes so that BindData shows the new assignments.
@@ -251,6 +252,7 @@ Partial Class Rights_Edit
                     End If
                 End If
             Catch ex As Exception
+                bError = True
             End Try
         Next
         ' The cache is reloaded after the writes so that BindData shows the new assignments.
