@@ -17,7 +17,9 @@ Public Class SolidColorImageLayer
     ''' Fills the whole layer area and does not check Visible, unlike the chart layers.
     ''' </summary>
     Public Overrides Sub AddLayer(ByVal g As System.Drawing.Graphics, ByVal LayerArea As System.Drawing.RectangleF, ByVal LayeredImage As LayeredImage)
-        g.FillRectangle(New SolidBrush(Me.BackColor), LayerArea)
+        Using LayerBrush As New SolidBrush(Me.BackColor)
+            g.FillRectangle(LayerBrush, LayerArea)
+        End Using
     End Sub
 
 
