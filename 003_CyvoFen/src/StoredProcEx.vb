@@ -91,6 +91,7 @@ Public Class StoredProcEx
 			dbConn = Nothing
 		Catch ex As Exception
 			Dim errorMessage As String = "Stored procedure failed: " + StoredProcName + "'. " + ex.Message
+			If dbConn IsNot Nothing Then dbConn.Close()
 			Throw ex		' We don't call the global error handler here.  We just pass the buck.
 		End Try
 		Return dt
