@@ -160,20 +160,27 @@ Public Class TextImage
             Me.Height = Me.BackgroundImage.Height
             Me.Width = Me.BackgroundImage.Width
         End If
-        Dim g As Graphics = Graphics.FromImage(Me.BackgroundImage)
+        Using g As Graphics = Graphics.FromImage(Me.BackgroundImage)
         If Me.BorderWidth > 0 Then
 
             ' The border covers the full image, and the background is then painted inside it. 200
             ' x 26 with border 1 gives a 198 x 24 area at (1,1).
-            g.FillRectangle(New SolidBrush(Me.BorderColor), 0, 0, Me.Width, Me.Height)
+            Using borderBrush As New SolidBrush(Me.BorderColor)
+                g.FillRectangle(borderBrush, 0, 0, Me.Width, Me.Height)
+            End Using
         End If
-        g.FillRectangle(New SolidBrush(Me.BackgroundColor), Me.BorderWidth, Me.BorderWidth, Me.Width - (2 * Me.BorderWidth), Me.Height - (2 * Me.BorderWidth))
+        Using backBrush As New SolidBrush(Me.BackgroundColor)
+            g.FillRectangle(backBrush, Me.BorderWidth, Me.BorderWidth, Me.Width - (2 * Me.BorderWidth), Me.Height - (2 * Me.BorderWidth))
+        End Using
 
-        Dim sf As New StringFormat
+        Using sf As New StringFormat
         sf.Alignment = Me.Alignment
         sf.LineAlignment = StringAlignment.Center
         ' Indent moves only the left edge of the text box; the right edge stays at Width.
-        g.DrawString(Me.Caption, Me.Font, New SolidBrush(Me.Color), New RectangleF(Me.Indent, 0, Me.Width - Me.Indent, Me.Height), sf)
+        Using textBrush As New SolidBrush(Me.Color)
+            g.DrawString(Me.Caption, Me.Font, textBrush, New RectangleF(Me.Indent, 0, Me.Width - Me.Indent, Me.Height), sf)
+        End Using
+        End Using
 
         ' Text is drawn before rotation so it turns with the image. The rotation changes
         ' BackgroundImage in place, so a second call starts from the rotated bitmap, with width
@@ -190,7 +197,7 @@ Public Class TextImage
 
         End If
 
-        g.Dispose()
+        End Using
 
         ' Always returns True; a failure surfaces as an exception.
         Return True
