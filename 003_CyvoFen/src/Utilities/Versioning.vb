@@ -281,7 +281,7 @@ Public Class Versioning
                             " @level1name = N'{2}';", _
                             filesToSetExtendedProperty(currentFileName).Version, _
                             filesToSetExtendedProperty(currentFileName).Type, _
-                            filesToSetExtendedProperty(currentFileName).Name)
+                            filesToSetExtendedProperty(currentFileName).BoxedName.Trim("["c, "]"c))
                         If Not (ExecuteSql(connection, transaction, sql)) Then
                             success = False
                             connection.Close()
@@ -368,9 +368,9 @@ Public Class Versioning
         Dim success As Boolean = True
 
         ' GO is a client batch separator, not T-SQL, so the text is split at every line that
-        ' begins with GO, in any case. A line such as "GOTO label" also splits. Text after GO on
-        ' that line starts the next batch.
-        Dim regex As New Regex("^GO", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+        ' begins with the word GO, in any case. A line such as "GOTO label" does not split. Text
+        ' after GO on that line starts the next batch.
+        Dim regex As New Regex("^GO\b", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
         Dim strings() As String = regex.Split(value)
 
         Using command As SqlCommand = connection.CreateCommand()
