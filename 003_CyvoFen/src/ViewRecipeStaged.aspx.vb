@@ -93,6 +93,7 @@ Partial Public Class ViewRecipeStaged
         ' This uses the same filter as AppendStepTables, so this is the row shown as the step
         ' header. It is excluded below so it is not shown twice.
         Dim ingredientRow0 As DataRow = RecipeData.Tables(6).Select(String.Format("StepId = '{0}'", stepId.ToString())).FirstOrDefault()
+        If ingredientRow0 Is Nothing Then Return
 
 
         For Each ingredientRow As DataRow In RecipeData.Tables(6).Select(String.Format("StepId = '{0}' AND RecipeDetailStepIngredientID <> '{1}'", stepId.ToString(), ingredientRow0("RecipeDetailStepIngredientID")))
@@ -111,6 +112,7 @@ Partial Public Class ViewRecipeStaged
 
     Protected Sub AppendProcedures(ByVal stepId As Guid)
         Dim proceduresTable As Table = CType(StepTable.Controls(0).FindControl(String.Format("{0}.procedures", stepId.ToString())), Table)
+        If proceduresTable Is Nothing Then Return
 
         ' RecipeDetailStepSequenceNumber is read from the step's first procedure row, so the step
         ' needs at least one.
@@ -164,7 +166,7 @@ Partial Public Class ViewRecipeStaged
 
         ' This must run first, because the Append methods find their tables by the IDs it assigns.
         AppendStepTables()
-        If RecipeData.Tables(5).Rows.Count() > 0 Then
+        If StepTable.Controls.Count > 0 Then
             For Each row As DataRow In RecipeData.Tables(5).Rows
                 AppendIngredients(CType(row("RecipeDetailStepID"), Guid))
                 AppendProcedures(CType(row("RecipeDetailStepID"), Guid))

@@ -63,13 +63,16 @@ INSERT INTO [Recipe.Images] (ImageId, ImageName, ImageDescription, ImageData, Im
 INSERT INTO [Recipe.Recipes.Images] (RecipeImageId, RecipeId, ImageId, RecipeImageSequenceNumber) VALUES ('2e000000-0000-0000-0000-000000000001', @r, '1e000000-0000-0000-0000-000000000001', 1)
 INSERT INTO [Recipe.Recipes.Images.Notes] (RecipeImageNoteId, RecipeImageId, LanguageId, RecipeImageNoteTitle, RecipeImageNoteText, RecipeImageNoteSequenceNumber) VALUES (NEWID(), '2e000000-0000-0000-0000-000000000001', @en, 'Plating', 'Garnish with basil.', 1)
 
--- Chocolate Cake and Old Bread in English, one step each
+-- Chocolate Cake (its second step without ingredients) and Old Bread in English
 SET @d = NEWID()
 SET @t = NEWID()
 INSERT INTO [Recipe.Recipes.Details] (RecipeDetailId, RecipeId, LanguageId, RecipeDetailName) VALUES (@d, '70000000-0000-0000-0000-000000000002', @en, 'Chocolate Cake')
 INSERT INTO [Recipe.Recipes.Details.Steps] (RecipeDetailStepId, RecipeDetailId, RecipeDetailStepSequenceNumber) VALUES (@t, @d, 1)
 INSERT INTO [Recipe.Recipes.Details.Steps.Ingredients] (RecipeDetailStepIngredientId, RecipeDetailStepId, RecipeDetailStepIngredientValue, RecipeDetailStepIngredientSequenceNumber) VALUES (NEWID(), @t, 'Dark chocolate', 1)
 INSERT INTO [Recipe.Recipes.Details.Steps.Procedures] (RecipeDetailStepProcedureId, RecipeDetailStepId, RecipeDetailStepProcedureValue, RecipeDetailStepProcedureSequenceNumber) VALUES (NEWID(), @t, 'Melt the chocolate.', 1)
+SET @t = NEWID()
+INSERT INTO [Recipe.Recipes.Details.Steps] (RecipeDetailStepId, RecipeDetailId, RecipeDetailStepSequenceNumber) VALUES (@t, @d, 2)
+INSERT INTO [Recipe.Recipes.Details.Steps.Procedures] (RecipeDetailStepProcedureId, RecipeDetailStepId, RecipeDetailStepProcedureValue, RecipeDetailStepProcedureSequenceNumber) VALUES (NEWID(), @t, 'Let it cool.', 1)
 SET @d = NEWID()
 SET @t = NEWID()
 INSERT INTO [Recipe.Recipes.Details] (RecipeDetailId, RecipeId, LanguageId, RecipeDetailName) VALUES (@d, '70000000-0000-0000-0000-000000000003', @en, 'Old Bread')
