@@ -143,15 +143,6 @@ Public Class XMLDocumentEx
                 ' This recursive call loads the decrypted bytes as plain XML.
                 bSucceeded = LoadEx(stream)
 
-                If Not bSucceeded Then
-                    'do a new sanality test of this file - if successful, we know the decryption failed on a
-                    'previous good file
-                    Dim fsb As New System.IO.FileStream("d:\data\testXML\bad\bad.xml", System.IO.FileMode.Create, System.IO.FileAccess.Write)
-                    fsb.Write(memData.GetBuffer, 0, len)
-                    fsb.Close()
-
-                End If
-
                 DataUtil.SafeClose(stream)
 
             End If
@@ -219,7 +210,11 @@ Public Class XMLDocumentEx
     Public Function SaveEx(ByVal outStream As System.IO.Stream, Optional ByVal Encryption As Object = Nothing) As Boolean
         Dim bSucceeded As Boolean = False
         Try
-            Save(outStream)
+            If IsNothing(Encryption) Then
+                Save(outStream)
+            Else
+                Encryption.Encrypt(New System.IO.MemoryStream(GetBytes), outStream)
+            End If
             bSucceeded = True
         Catch ex As Exception
             Unexpected(ex)
@@ -243,7 +238,11 @@ Public Class XMLDocumentEx
             Else
                 'save the raw data to an Outstream
                 Dim fs As New System.IO.FileStream(FileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-                Encryption.Encrypt(New System.IO.MemoryStream(GetBytes), fs)
+                Try
+                    Encryption.Encrypt(New System.IO.MemoryStream(GetBytes), fs)
+                Finally
+                    DataUtil.SafeClose(fs)
+                End Try
 
             End If
 
@@ -291,7 +290,7 @@ Public Class XMLDocumentEx
         End Select
         GetValue = ""
         On Error GoTo L0
-        Return n.nodeTypedValue
+        Return n.InnerText
 L0:
         Return ""
     End Function
@@ -734,6 +733,7 @@ L0:     Return Nothing
         If IsCaseSensitive = False Then
             If TypeName(ParentNode) = "String" Then ParentNode = LCase(ParentNode)
             If TypeName(ChildName) = "String" Then ChildName = LCase(ChildName)
+            MatchValue = LCase(MatchValue)
         End If
         ' Adds a match predicate, for example ("Users", "User", "ID", "7") searches "User[@ID =
         ' '7']".
@@ -878,7 +878,7 @@ L0:     Return Nothing
 
 
         If Node.Name = "#text" And IsNothing(Node.Attributes) Then
-            sb.Append(Node.Value)
+            sb.Append(System.Security.SecurityElement.Escape(Node.Value))
             Return False
         End If
 
@@ -886,7 +886,7 @@ L0:     Return Nothing
         Try
             If Not IsNothing(Node.Attributes) Then
                 For Each attr In Node.Attributes
-                    sb.Append(" " + attr.Name + "=""" & attr.Value & """")
+                    sb.Append(" " + attr.Name + "=""" & System.Security.SecurityElement.Escape(attr.Value) & """")
                 Next
             End If
         Catch
