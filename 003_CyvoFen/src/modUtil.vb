@@ -141,7 +141,7 @@ Public Module modUtil
     Sub AddJavascriptAlert(ByVal Page As Web.UI.Page, ByVal Msg As String)
         Try
             Dim sEventScripts As String = ""
-            Msg = Msg.Replace("'", "")
+            Msg = Msg.Replace("\", "\\").Replace("'", "").Replace(vbCr, "\r").Replace(vbLf, "\n")
             sEventScripts &= "alert('" & Msg & "');" & vbCrLf
             DirectCast(Page, PortalPage).AddJavaScript(vbCrLf & sEventScripts)
         Catch Ex As Exception
