@@ -205,6 +205,7 @@ Public Class org_mgr
         If OrgTypeID = 0 Then
             RolesPanel.Visible = False
             OrganizationsPanel.Visible = False
+            Exit Sub
         End If
         Dim d As DataSet = PortalGlobals.RolesAndRights(bRefresh)
         Dim t As DataTable = d.Tables("OrgsView")
@@ -823,9 +824,9 @@ Public Class org_mgr
 
     Private Sub OrgRoleEdit_Deleted(ByVal sender As Object, ByVal OrgRoleID As Integer) Handles OrgRoleEdit.Deleted
         Roles.SelectedIndex = -1
+        tabOrg.SelectedIndex = TAB_ORGTYPE
         Me.tabOrg_TabClick(Nothing, Nothing)
         BindOrganizationType(0, 0, True)
-        tabOrg.SelectedIndex = TAB_ORGTYPE
 
     End Sub
 
