@@ -95,10 +95,10 @@ Public MustInherit Class ConnectionString
                         ' Hashtable rejects a Nothing key. Parse then stops, keeps the pairs read
                         ' so far and returns False. A repeated keyword overwrites the earlier
                         ' value.
-                        If Not _parsetable.Contains(KeywordLookup(connvalue(0).ToLower)) Then
-                            _parsetable.Add(KeywordLookup(connvalue(0).ToLower), connvalue(1))
+                        If Not _parsetable.Contains(KeywordLookup(connvalue(0).Trim.ToLowerInvariant)) Then
+                            _parsetable.Add(KeywordLookup(connvalue(0).Trim.ToLowerInvariant), connvalue(1))
                         Else
-                            _parsetable.Item(KeywordLookup(connvalue(0).ToLower)) = connvalue(1)
+                            _parsetable.Item(KeywordLookup(connvalue(0).Trim.ToLowerInvariant)) = connvalue(1)
                         End If
                     End If
                 Else
