@@ -38,14 +38,20 @@ Namespace Data.Database
         ''' <remarks></remarks>
         Public Function ExecuteNonQuery(ByVal Expression As String) As Integer Implements IData.ExecuteNonQuery
             Dim con As New OleDbConnection(m_connstring)
+            Dim cmd As OleDbCommand = Nothing
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return False
-            Dim cmd As New OleDbCommand(Expression, con)
+            cmd = New OleDbCommand(Expression, con)
             Dim result As Integer = cmd.ExecuteNonQuery
             con.Close()
             cmd = Nothing
             con = Nothing
             Return result
+            Finally
+                If cmd IsNot Nothing Then cmd.Dispose()
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -58,10 +64,12 @@ Namespace Data.Database
             Dim con As New OleDbConnection(m_connstring)
             Dim _row As DataRow = Nothing
             Dim ds As New DataTable
+            Dim da As OleDbDataAdapter = Nothing
 
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return Nothing
-            Dim da As New OleDbDataAdapter(Query, con)
+            da = New OleDbDataAdapter(Query, con)
             da.Fill(ds)
             If Not (ds Is Nothing) Then
                 If ds.Rows.Count >= 1 Then
@@ -72,6 +80,10 @@ Namespace Data.Database
             da = Nothing
             con = Nothing
             Return _row
+            Finally
+                If da IsNot Nothing Then da.Dispose()
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -84,6 +96,7 @@ Namespace Data.Database
             Dim con As New OleDbConnection(m_connstring)
             Dim ds As New DataTable
 
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return Nothing
             Dim da As New OleDbDataAdapter(Query, con)
@@ -93,6 +106,9 @@ Namespace Data.Database
             da = Nothing
             con = Nothing
             Return ds
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -106,6 +122,7 @@ Namespace Data.Database
             Dim ds As New DataTable
             Dim _obj As Object = Nothing
 
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return Nothing
             Dim da As New OleDbDataAdapter(Query, con)
@@ -122,6 +139,9 @@ Namespace Data.Database
             da = Nothing
             con = Nothing
             Return _obj
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -137,6 +157,7 @@ Namespace Data.Database
             If Not (Where = "") Then xSQL &= " Where " & Where
 
             Dim con As New OleDbConnection(m_connstring)
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return 0
 
@@ -150,6 +171,9 @@ Namespace Data.Database
             Else
                 Return False
             End If
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -180,6 +204,7 @@ Namespace Data.Database
             xSQL &= ")"
 
             Dim con As New OleDbConnection(m_connstring)
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return 0
 
@@ -196,6 +221,9 @@ Namespace Data.Database
             Else
                 Return False
             End If
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -224,6 +252,7 @@ Namespace Data.Database
 
             Dim con As New OleDbConnection(m_connstring)
             Dim dt As New DataTable
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return Nothing
 
@@ -235,6 +264,9 @@ Namespace Data.Database
             con = Nothing
 
             Return dt
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
@@ -260,6 +292,7 @@ Namespace Data.Database
             If Not (Where = "") Then xSQL &= " where " & Where
 
             Dim con As New OleDbConnection(m_connstring)
+            Try
             con.Open()
             If Not (con.State = ConnectionState.Open) Then Return 0
 
@@ -276,6 +309,9 @@ Namespace Data.Database
             Else
                 Return False
             End If
+            Finally
+                If con IsNot Nothing Then con.Dispose()
+            End Try
         End Function
 
         ''' <summary>
