@@ -37,8 +37,8 @@ Namespace Data.Database
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function ExecuteNonQuery(ByVal Expression As String) As Integer Implements IData.ExecuteNonQuery
+            Dim con As New SqlConnection(Me.m_connstring.ToString)
             Try
-                Dim con As New SqlConnection(Me.m_connstring.ToString)
                 Dim cmd As New SqlCommand(Expression, con)
                 con.Open()
                 cmd.CommandTimeout = 65534
@@ -49,6 +49,7 @@ Namespace Data.Database
                 Return result
 
             Catch ex As Exception
+                con.Close()
                 Throw ex
             End Try
         End Function
@@ -66,13 +67,18 @@ Namespace Data.Database
             For i As Integer = 0 To Values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, "" & Values(i))
             Next
-            con.Open()
-            cmd.CommandTimeout = 65534
-            Dim result As Integer = cmd.ExecuteNonQuery
-            con.Close()
-            con = Nothing
-            cmd = Nothing
-            Return result
+            Try
+                con.Open()
+                cmd.CommandTimeout = 65534
+                Dim result As Integer = cmd.ExecuteNonQuery
+                con.Close()
+                con = Nothing
+                cmd = Nothing
+                Return result
+            Catch ex As Exception
+                con.Close()
+                Throw
+            End Try
         End Function
 
         ''' <summary>
@@ -88,8 +94,13 @@ Namespace Data.Database
                 Dim ds As New DataTable
                 con.Open()
 
-                da.SelectCommand.CommandTimeout = 65534
-                da.Fill(ds)
+                Try
+                    da.SelectCommand.CommandTimeout = 65534
+                    da.Fill(ds)
+                Catch
+                    con.Close()
+                    Throw
+                End Try
                 Dim retval As DataRow
                 If ds.Rows.Count > 0 Then
                     retval = ds.Rows.Item(0)
@@ -114,8 +125,8 @@ Namespace Data.Database
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function GetDataTable(ByVal Query As String) As System.Data.DataTable Implements IData.GetDataTable
+            Dim con As New SqlConnection(Me.m_connstring.ToString)
             Try
-                Dim con As New SqlConnection(Me.m_connstring.ToString)
                 Dim da As New SqlDataAdapter(Query, con)
                 Dim dt As New DataTable
                 con.Open()
@@ -132,6 +143,7 @@ Namespace Data.Database
                     Return Nothing
                 End If
             Catch ex As Exception
+                con.Close()
                 Throw ex
             End Try
         End Function
@@ -143,8 +155,8 @@ Namespace Data.Database
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function GetDataValue(ByVal Query As String) As Object Implements IData.GetDataValue
+            Dim con As New SqlConnection(Me.m_connstring.ToString)
             Try
-                Dim con As New SqlConnection(Me.m_connstring.ToString)
                 Dim da As New SqlDataAdapter(Query, con)
                 Dim dt As New DataTable
                 con.Open()
@@ -161,6 +173,7 @@ Namespace Data.Database
                     Return Nothing
                 End If
             Catch ex As Exception
+                con.Close()
                 Throw ex
             End Try
         End Function
