@@ -16,6 +16,8 @@ Public Class DataTests
         Assert.Equal("2", db.GetDataValue("name = 'Stew'"))
         Assert.Equal("Stew", db.GetDataRow("price > '5'")("name"))
         Assert.Single(db.GetDataTable("id <> '2'").Rows)
+        Assert.Null(db.GetDataRow("name = 'Curry'"))
+        Assert.Null(db.GetDataValue("name = 'Curry'"))
 
         Assert.True(db.SimpleInsert("dish", {"id", "name", "price"}, {"3", "Pie", "6"}))
         Assert.True(db.SimpleUpdate("dish", {"price"}, {"7"}, "id = '1'"))

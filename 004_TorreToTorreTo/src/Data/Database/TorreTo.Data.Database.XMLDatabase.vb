@@ -60,7 +60,9 @@ Namespace Data.Database
             Dim ds As New DataSet
             ds.ReadXml(Me.m_fileName)
             Dim tb As DataTable = ds.Tables.Item(0)
-            Dim row As DataRow = tb.Select(Query)(0)
+            Dim found() As DataRow = tb.Select(Query)
+            Dim row As DataRow = Nothing
+            If found.Length > 0 Then row = found(0)
             ds = Nothing
             _xml = Nothing
             tb = Nothing
@@ -101,7 +103,9 @@ Namespace Data.Database
             Dim ds As New DataSet
             ds.ReadXml(Me.m_fileName)
             Dim tb As DataTable = ds.Tables.Item(0)
-            Dim val As Object = tb.Select(Query)(0).Item(0)
+            Dim found() As DataRow = tb.Select(Query)
+            Dim val As Object = Nothing
+            If found.Length > 0 Then val = found(0).Item(0)
             ds = Nothing
             _xml = Nothing
             tb = Nothing
