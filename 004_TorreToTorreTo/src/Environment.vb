@@ -173,7 +173,7 @@ Public Shared ReadOnly Property OSName() As String
             Dim VGA As String = CType(Registry.GetRegKey(RegistryHive.LocalMachine, "HARDWARE\DEVICEMAP\VIDEO", "\Device\Video0"), String)
             ' The first 4 bytes are read as a little-endian Int32 and divided by 1024 twice, e.g.
             ' 268435456 becomes 256.
-            Return CType(System.BitConverter.ToInt32(CType(Registry.GetRegKey(RegistryHive.LocalMachine, VGA.Replace("\Registry\Machine\", ""), "Device Description"), Byte()), 0) / 1024 / 1024, Integer)
+            Return CType(System.BitConverter.ToInt32(CType(Registry.GetRegKey(RegistryHive.LocalMachine, VGA.Replace("\Registry\Machine\", ""), "HardwareInformation.MemorySize"), Byte()), 0) / 1024 / 1024, Integer)
         End Get
     End Property
 
