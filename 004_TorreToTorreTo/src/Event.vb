@@ -19,7 +19,7 @@ Public Class [Event]
     End Structure
 
     Public Shared Function WriteEvent(ByVal NewEvent As CustomEvent, Optional ByVal AppName As String = "TorreTo.Net") As Boolean
-        Dim EvtLog As New EventLog(NewEvent.Type.ToString)
+        Using EvtLog As New EventLog(NewEvent.Type.ToString)
 
         ' A source is bound to one log. An existing source is not re-registered for this event's
         ' log, and creating one needs administrative rights.
@@ -33,7 +33,7 @@ Public Class [Event]
         ' ArgumentException is thrown.
         EvtLog.WriteEntry(NewEvent.Description, EventLogEntryType.Information, NewEvent.Code)
 
-        EvtLog = Nothing
+        End Using
 
         Return True
     End Function
