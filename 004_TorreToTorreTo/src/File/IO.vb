@@ -14,7 +14,7 @@ Public Class IO
     ''' <returns>Contenu du fichier</returns>
     ''' <remarks></remarks>
     Public Shared Function GetFileContents(ByVal FileName As String) As Byte()
-        Dim objStreamReader As StreamReader
+        Dim objStreamReader As StreamReader = Nothing
 
         Try
             ' The StreamReader is used only for its BaseStream. No text decoding takes place, so
@@ -39,6 +39,9 @@ Public Class IO
             Throw ex
 
         Finally
+            If (Not objStreamReader Is Nothing) Then
+                objStreamReader.Close()
+            End If
             objStreamReader = Nothing
         End Try
     End Function
