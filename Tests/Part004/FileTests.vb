@@ -37,8 +37,10 @@ Public Class FileTests
         For Each encrypted In {False, True}
             Dim name = Path.Combine(NewDir(), "app.config")
             Dim xml As New TT.File.XML(name) With {.Encrypted = encrypted}
-            xml.Create("config")
+            Assert.True(xml.Create("config"))
             Assert.True(xml.CreateXPath("db", "/config", "server", "a"))
+            Assert.True(xml.CreateXPath("cache", "/config/nothing", "size", "5"))
+            Assert.Equal("5", xml.GetConfigValue("/config/cache", "size"))
             Assert.True(xml.SetConfigValue("/config/db", "server", "b"))
             Assert.Equal("b", xml.GetConfigValue("/config/db", "server"))
             Assert.Equal("none", xml.GetConfigValue("/config/nope", "server", "none"))

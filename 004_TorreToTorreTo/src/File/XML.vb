@@ -228,17 +228,17 @@ Public Class XML
             xDoc = m_xDoc
         End If
 
+        Dim xNewNode As XmlNode
         If xDoc.SelectSingleNode(Parent) Is Nothing Then
-            xDoc.DocumentElement.AppendChild(xDoc.CreateNode(XmlNodeType.Element, Section, ""))
+            xNewNode = xDoc.DocumentElement.AppendChild(xDoc.CreateNode(XmlNodeType.Element, Section, ""))
         Else
-            xDoc.SelectSingleNode(Parent).AppendChild(xDoc.CreateNode(XmlNodeType.Element, Section, ""))
+            xNewNode = xDoc.SelectSingleNode(Parent).AppendChild(xDoc.CreateNode(XmlNodeType.Element, Section, ""))
         End If
 
-        ' The attribute is set through Parent's last child, so Parent must match. When the element
-        ' went under the root instead, this lookup finds nothing and throws.
+        ' The attribute is set on the element just added, wherever it went.
         If DefaultAttribute <> "" Then
-            xDoc.SelectSingleNode(Parent).LastChild.Attributes.Append(xDoc.CreateAttribute(DefaultAttribute))
-            xDoc.SelectSingleNode(Parent).LastChild.Attributes.GetNamedItem(DefaultAttribute).Value = DefaultAttributeValue
+            xNewNode.Attributes.Append(xDoc.CreateAttribute(DefaultAttribute))
+            xNewNode.Attributes.GetNamedItem(DefaultAttribute).Value = DefaultAttributeValue
         End If
 
         If (m_xDoc Is Nothing) And (m_FileName <> "") Then
@@ -362,6 +362,8 @@ Public Class XML
         Else
             System.IO.File.WriteAllText(m_FileName, System.Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(xDoc.OuterXml)))
         End If
+
+        Return True
     End Function
 #End Region
 
