@@ -17,6 +17,7 @@ Public Class Log
         'We create the directory to use by default.
 
         Directory.CreateDirectory(Application.StartupPath & "\logs\")
+        Directory.CreateDirectory(m_logFilePath)
 
     End Sub
 
@@ -216,12 +217,12 @@ Public Class Log
 
             End If
 
-            Try
-                For Each eemail As String In m_notifications.Keys
+            For Each eemail As String In m_notifications.Keys
+                Try
 
                     ' Empty pieces, such as the one after a trailing ";", are skipped below. A
-                    ' non-numeric piece makes CInt throw, and the Catch then skips every
-                    ' remaining address for this entry. A code listed twice sends two mails.
+                    ' non-numeric piece makes CInt throw, and the Catch then skips the
+                    ' remaining codes of that address only. A code listed twice sends two mails.
                     Dim codes() As String = Split(m_notifications.Item(eemail), ";")
 
                     For Each code2 As String In codes
@@ -268,10 +269,10 @@ Public Class Log
 
                     Next
 
-                Next
-            Catch ex As Exception
+                Catch ex As Exception
 
-            End Try
+                End Try
+            Next
 
             Try
                 ' Writes one fragment line per entry. The "ff" format gives hundredths of a
@@ -301,15 +302,15 @@ Public Class Log
 
             If LogEvent Then
                 Try
-                    [Event].Logger.LogEvent([Error].Message.ToString & vbCrLf & [Error].Source.ToString & vbCrLf & [Error].StackTrace.ToString, [Event].EventType.Application, 1, ApplicationName)
+                    [Event].Logger.LogEvent([Error].Message.ToString & vbCrLf & [Error].Source & vbCrLf & [Error].StackTrace, [Event].EventType.Application, 1, ApplicationName)
                 Catch ex As Exception
 
                 End Try
 
             End If
 
-            Try
                 For Each eemail As String In m_notifications.Keys
+                Try
 
                     Dim codes() As String = Split(m_notifications.Item(eemail), ";")
 
@@ -323,7 +324,7 @@ Public Class Log
                                     Dim eformat As TorreTo.File.Text
                                     eformat = New TorreTo.File.Text("./common2/Templates/Emails/Log_" & 1 & ".htm")
 
-                                    Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, eformat.Read.Replace("#ENTRY#", [Error].Message.ToString & vbCrLf & [Error].Source.ToString & vbCrLf & [Error].StackTrace.ToString), True)
+                                    Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, eformat.Read.Replace("#ENTRY#", [Error].Message.ToString & vbCrLf & [Error].Source & vbCrLf & [Error].StackTrace), True)
 
                                     eformat = Nothing
 
@@ -334,14 +335,14 @@ Public Class Log
                                         Dim eformat As TorreTo.File.Text
                                         eformat = New TorreTo.File.Text("./common2/templates/emails/Log_" & 1 & ".txt")
 
-                                        Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, eformat.Read.Replace("#ENTRY#", [Error].Message.ToString & vbCrLf & [Error].Source.ToString & vbCrLf & [Error].StackTrace.ToString), False)
+                                        Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, eformat.Read.Replace("#ENTRY#", [Error].Message.ToString & vbCrLf & [Error].Source & vbCrLf & [Error].StackTrace), False)
 
                                         eformat = Nothing
 
 
                                     Else
                                         'No template file so we will send the log entry as raw text.
-                                        Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, [Error].Message.ToString & vbCrLf & [Error].Source.ToString & vbCrLf & [Error].StackTrace.ToString, False)
+                                        Utilities.Utilities.SendEmail(SMTPServer, eemail, LogEmail, "Log Event Code " & 1, [Error].Message.ToString & vbCrLf & [Error].Source & vbCrLf & [Error].StackTrace, False)
                                     End If
 
                                 End If
@@ -350,10 +351,10 @@ Public Class Log
 
                     Next
 
-                Next
-            Catch ex As Exception
+                Catch ex As Exception
 
-            End Try
+                End Try
+                Next
 
 
             Try
@@ -361,7 +362,7 @@ Public Class Log
                 ' used by the other overload.
                 AppendTextLog("<logitem date=""" & Now.ToShortDateString & """ time=""" _
                                     & Now.ToShortTimeString & """ code=""" & 1 & """ application=""" & ApplicationName & """>" _
-                                    & File.XML.MakeSafeXML([Error].Message.ToString & vbCrLf & [Error].Source.ToString & vbCrLf & [Error].StackTrace.ToString) & "</logitem>")
+                                    & File.XML.MakeSafeXML([Error].Message.ToString & vbCrLf & [Error].Source & vbCrLf & [Error].StackTrace) & "</logitem>")
 
             Catch ex As Exception
 
@@ -458,7 +459,7 @@ Public Class Log
 
         ' InStrRev is 1-based, so using it as the Substring length keeps the trailing
         ' separator. In "C:\Data\App.xml" the last "\" is at position 8, giving "C:\Data\".
-        ' With no separator the path falls back to ./Logs/.
+        ' With no separator the path falls back to the wrapper's folder, ./.
         If InStrRev(LogFile, "\") > 0 Then
             path = LogFile.Substring(0, InStrRev(LogFile, "\"))
 
@@ -467,7 +468,7 @@ Public Class Log
                 path = LogFile.Substring(0, InStrRev(LogFile, "/"))
 
             Else
-                path = "./Logs/"
+                path = "./"
 
             End If
 
