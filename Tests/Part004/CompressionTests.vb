@@ -28,8 +28,7 @@ Public Class CompressionTests
         Assert.True(Compression.ZipFiles(Path.Combine(src, "report.csv"), zip))
         Assert.True(Compression.UnZipFile(dst, zip))
 
-        Assert.Equal({"report.csv", Path.Combine("sub", "report.csv")},
-                     Directory.GetFiles(dst, "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(dst.Length + 1)).OrderBy(Function(f) f.Length))
+        Assert.Equal({"report.csv"}, Directory.GetFiles(dst, "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(dst.Length + 1)))
         Assert.False(Compression.UnZipFile(dst, Path.Combine(dst, "missing.zip")))
     End Sub
 

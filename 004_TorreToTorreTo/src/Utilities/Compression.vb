@@ -222,9 +222,9 @@ Namespace Utilities
 
                 ZipArc = New ZipArchive(OutFile)
 
-                ' The file name acts as a filter and, with recursion on, also matches same-named
-                ' files in subfolders, so "C:\Out\report.csv" zips every report.csv under C:\Out.
-                InDir.CopyFilesTo(ZipArc, True, True, System.IO.Path.GetFileName(Files))
+                ' The file name acts as a filter. Recursion is off, so only the file in this folder
+                ' is zipped, not same-named files in subfolders.
+                InDir.CopyFilesTo(ZipArc, False, True, System.IO.Path.GetFileName(Files))
 
                 Return System.IO.File.Exists(OutputZipFile)
 
