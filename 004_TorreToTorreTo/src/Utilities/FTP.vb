@@ -103,13 +103,15 @@ Namespace Utilities
 
                         m_XceedFTP.SendFile(FileName)
 
-                        RemoveHandler m_XceedFTP.FileTransferStatus, AddressOf UpdateTransferStatus
-
                         Return True
 
                     Catch ex As Exception
 
                         Return False
+
+                    Finally
+
+                        RemoveHandler m_XceedFTP.FileTransferStatus, AddressOf UpdateTransferStatus
 
                     End Try
 
@@ -132,13 +134,15 @@ Namespace Utilities
 
                         m_XceedFTP.ReceiveFile(RemoteFileName, LocalFileName)
 
-                        RemoveHandler m_XceedFTP.FileTransferStatus, AddressOf UpdateTransferStatus
-
                         Return True
 
                     Catch ex As Exception
 
                         Return False
+
+                    Finally
+
+                        RemoveHandler m_XceedFTP.FileTransferStatus, AddressOf UpdateTransferStatus
 
                     End Try
 
@@ -157,9 +161,9 @@ Namespace Utilities
 
         Private Sub UpdateTransferStatus(ByVal sender As Object, ByVal e As FileTransferStatusEventArgs)
 
-            ' Byte counts are narrowed to Integer, and CInt throws OverflowException for values
-            ' above 2,147,483,647.
-            RaiseEvent TransferStatus(e.RemoteFilename, CInt(e.AllBytesTransferred), CInt(e.AllBytesTotal))
+            ' Byte counts are narrowed to Integer, and values above 2,147,483,647 are reported
+            ' as Integer.MaxValue.
+            RaiseEvent TransferStatus(e.RemoteFilename, CInt(Math.Min(e.AllBytesTransferred, Integer.MaxValue)), CInt(Math.Min(e.AllBytesTotal, Integer.MaxValue)))
 
         End Sub
 
