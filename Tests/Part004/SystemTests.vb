@@ -34,7 +34,7 @@ Public Class SystemTests
         File.WriteAllText(marker, "made")
         Assert.Equal("made", TT.Utilities.Utilities.GetObject("torreto.torreto.file.text", library, {marker}).Read())
         Assert.Null(TT.Utilities.Utilities.GetObject("No.Such.Type", library))
-        Assert.True(TT.Utilities.Utilities.PrevInstance(Process.GetCurrentProcess().ProcessName))
+        Assert.False(TT.Utilities.Utilities.PrevInstance(Process.GetCurrentProcess().ProcessName))
     End Sub
 
 End Class

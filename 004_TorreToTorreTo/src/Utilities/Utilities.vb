@@ -24,7 +24,7 @@ Namespace Utilities
 
             Try
 
-                Dim p As New Process()
+                Using p As New Process()
                 Dim spInfo As New ProcessStartInfo()
 
                 ' UseShellExecute defaults to True here, so Application may be a document or a
@@ -41,6 +41,7 @@ Namespace Utilities
                         Thread.Sleep(1)
                     End While
                 End If
+                End Using
 
                 ' True means the process started, not that it succeeded; the exit code is not
                 ' read.
@@ -71,14 +72,14 @@ Namespace Utilities
 
                 ' This MailMessage constructor accepts several recipients separated by commas; a
                 ' malformed address throws and the function returns False.
-                Dim newMsg As New System.Net.Mail.MailMessage(From, [To], Subject, Body)
+                Using newMsg As New System.Net.Mail.MailMessage(From, [To], Subject, Body)
                 newMsg.IsBodyHtml = IsHTML
                 ' Only the server name is given, so the port and credentials come from SmtpClient
                 ' defaults and the application configuration.
-                Dim newMail As New System.Net.Mail.SmtpClient(SMTPServer)
+                Using newMail As New System.Net.Mail.SmtpClient(SMTPServer)
                 newMail.Send(newMsg)
-                newMail = Nothing
-                newMsg = Nothing
+                End Using
+                End Using
 
                 Return True
 
@@ -194,8 +195,13 @@ Namespace Utilities
                 processes = Process.GetProcessesByName(ApplicationName)
 
                 ' GetProcessesByName matches names without the .exe extension. The calling process
-                ' counts when its name matches, so passing its own name returns True.
-                If Not processes.Length < 1 Then
+                ' is not counted, so passing its own name looks only for other instances.
+                Dim currentId As Integer = Process.GetCurrentProcess().Id
+                Dim others As Integer = 0
+                For Each proc As Process In processes
+                    If proc.Id <> currentId Then others += 1
+                Next
+                If Not others < 1 Then
 
 
                     ' previous instance
@@ -242,9 +248,9 @@ Namespace Utilities
                 Dim CRCnum As Integer
 
 
-                ' FileMode.Open fails if the file does not exist. This constructor also asks for
-                ' write access, so a read-only file throws.
-                Dim oFileStream As New FileStream(FileName, FileMode.Open)
+                ' FileMode.Open fails if the file does not exist. The file is opened for reading
+                ' only.
+                Dim oFileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read)
 
                 ' ComputeHash returns the four bytes BitConverter made from the final value, so
                 ' ToInt32 on the same machine restores it.
