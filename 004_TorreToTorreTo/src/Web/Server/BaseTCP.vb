@@ -94,6 +94,9 @@ Namespace Web.Server
 
                 Catch ex As Exception
 
+                    ' Release the port held by the failed listener before any new one is built.
+                    If Not m_serverListener Is Nothing Then m_serverListener.Stop()
+
                     ' Error number 5 ends the thread; any other error builds a new listener and
                     ' tries again.
                     If Err.Number <> 5 Then
