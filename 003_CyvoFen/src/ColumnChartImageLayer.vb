@@ -68,23 +68,28 @@ Public Class ColumnChartImageLayer
             ' The black rectangle behind the stack is one pixel wider on each side and one pixel
             ' taller, and it is sized by the total, so it shows as an outline.
             labelRect = New RectangleF(hOffset - 1, LayerArea.Top + LayerArea.Height - yval - 1, columnWidth + 2, yval)
-            g.FillRectangle(New SolidBrush(System.Drawing.Color.Black), labelRect)
+            Using b As New SolidBrush(System.Drawing.Color.Black)
+                g.FillRectangle(b, labelRect)
+            End Using
             For ci = 1 To vPosArray.Count
                 ' Colour follows the segment's position in the stack, so a skipped column shifts
                 ' the colours of the segments above it.
                 barColor = Me.Color(ci)
                 columnRect = vPosArray.Item(ci)
-                g.FillRectangle(New SolidBrush(barColor), columnRect)
+                Using b As New SolidBrush(barColor)
+                    g.FillRectangle(b, columnRect)
+                End Using
 
                 Dim S As String = vPosNames.Item(ci)
                 Dim ys As Integer = Me.TextHeight(g, Me.Font, S)
                 Dim xs As Integer = Me.TextWidth(g, Me.Font, S)
                 ' A series name is drawn only when it fits inside its segment.
                 If xs < columnRect.Width And ys < columnRect.Height Then
-                    Dim sf As New StringFormat
-                    sf.Alignment = StringAlignment.Center
-                    sf.LineAlignment = StringAlignment.Center
-                    g.DrawString(S, Me.Font, New SolidBrush(System.Drawing.Color.Black), columnRect, sf)
+                    Using sf As New StringFormat, b As New SolidBrush(System.Drawing.Color.Black)
+                        sf.Alignment = StringAlignment.Center
+                        sf.LineAlignment = StringAlignment.Center
+                        g.DrawString(S, Me.Font, b, columnRect, sf)
+                    End Using
                 End If
 
             Next
