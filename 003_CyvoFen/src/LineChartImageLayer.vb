@@ -48,8 +48,8 @@ Public Class LineChartImageLayer
                     ' next good point joins to the last one.
                     Try
                         Dim val As Double = DataUtil.DBDbl(dr.Item(ci))
-                        Dim xperc As Double = Me.PercentageOfY(val)
-                        yval = totalChartHeight * xperc / 100
+                        Dim yperc As Double = Me.PercentageOfY(val)
+                        yval = totalChartHeight * yperc / 100
 
                         Dim y As Integer = CInt(LayerArea.Top + LayerArea.Height - yval)
                         Dim p As New PointF(hOffset + columnWidth / 2, y)
