@@ -241,12 +241,12 @@ Public Module modUtil
         End Get
     End Property
 
-    ReadOnly Property OrgRoleName(ByVal RoldID As Integer) As String
+    ReadOnly Property OrgRoleName(ByVal RoleID As Integer) As String
         Get
-            If RoldID = 0 Then Return "Any"
+            If RoleID = 0 Then Return "Any"
 
             ' lookup the row
-            Dim row As DataRow = OrgRoleRow(RoldID)
+            Dim row As DataRow = OrgRoleRow(RoleID)
             If IsNothing(row) Then Return ""
 
             ' get a value
