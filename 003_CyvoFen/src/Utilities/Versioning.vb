@@ -185,7 +185,7 @@ Public Class Versioning
                     ' returns False.
                     doc.LoadXml(filesToUpdate(currentFileName))
 
-                    ' Grab the xamlPaths.
+                    ' Grab the XPath nodes.
                     Dim patchVersion As System.Xml.XmlNode = doc.SelectSingleNode("/sqlDML/version")
                     Dim Name As System.Xml.XmlNode = doc.SelectSingleNode("/sqlDML/name")
                     Dim dml As System.Xml.XmlNode = doc.SelectSingleNode("/sqlDML/dml")
