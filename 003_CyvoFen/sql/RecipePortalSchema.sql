@@ -299,7 +299,7 @@ CREATE TABLE Portal_Reports (
     bQuarter bit NOT NULL DEFAULT 0
 )
 GO
--- Message center (issue 9): messages that users post, who receives them (a user, or the holders
+-- Message center: messages that users post, who receives them (a user, or the holders
 -- of an organisation role: OrgID and OrgRoleID, 0 for any) and the recipients' responses (an
 -- empty body is an acknowledgement). The procedures return the new row's id.
 CREATE TABLE Messages (

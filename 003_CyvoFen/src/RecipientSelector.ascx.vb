@@ -41,7 +41,6 @@ Public Class RecipientSelector
         ' A first load starts with an empty list and postbacks reuse the table. The session key is
         ' fixed, so every instance of this control in a session shares one table.
         If Not IsPostBack Then
-            'Issue 383 - 9/21/2005
             'Store the dataset in the session state because the DG can't handle it.
             Session("RecipientSelectorData") = Nothing
         End If
