@@ -81,14 +81,14 @@ Public Class CustomChartEditor
         Dim config As New Configuration
 
         config.UpdateModuleSetting(ModuleID, "CustomSettings", CustomSettings.Text)
-        config.UpdateModuleSetting(ModuleID, "ChartWidthZoomed", CType(ZoomWidth.Text, String))
-        config.UpdateModuleSetting(ModuleID, "ChartHeightZoomed", CType(ZoomHeight.Text, String))
+        config.UpdateModuleSetting(ModuleID, "ChartWidthZoomed", ZoomWidth.Text)
+        config.UpdateModuleSetting(ModuleID, "ChartHeightZoomed", ZoomHeight.Text)
         config.UpdateModuleSetting(ModuleID, "ChartText", ChartText.Text)
         ' Checked becomes "True" or "False" before going through BoolValue, and the result is
         ' stored as a string.
         config.UpdateModuleSetting(ModuleID, "ChartDisplayLegend", CType(BoolValue(CType(DisplayLegend.Checked, String)), String))
-        config.UpdateModuleSetting(ModuleID, "ChartWidth", CType(ChartWidth.Text, String))
-        config.UpdateModuleSetting(ModuleID, "ChartHeight", CType(ChartHeight.Text, String))
+        config.UpdateModuleSetting(ModuleID, "ChartWidth", ChartWidth.Text)
+        config.UpdateModuleSetting(ModuleID, "ChartHeight", ChartHeight.Text)
 
         ' This is raised only after every setting has been written. An exception from a handler is
         ' swallowed, so the save still stands.

@@ -178,8 +178,8 @@ Public Class RecipeSearchModule
         sqlQuery.Append(String.Format("(dbo.[Recipe.Recipes.Details].LanguageId = '{0}') ", currentLanguageId.Value.ToString.Replace("'", "''")))
         sqlQuery.Append("AND ")
         sqlQuery.Append(String.Format("(dbo.[Recipe.Recipes].SystemId = '{0}') ", currentRecipeSystemId.Value.ToString.Replace("'", "''")))
-        If userName.Value.ToString().Length > 0 Then
-            Dim groupList As String = GetGroupList(userName.Value.ToString())
+        If userName.Value.Length > 0 Then
+            Dim groupList As String = GetGroupList(userName.Value)
             If groupList.Length = 0 Then groupList = "NULL"
             sqlQuery.Append("AND ")
             sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", groupList))

@@ -31,7 +31,7 @@ Namespace Telerik.WebControls
 
         Public Property SelectedIndex As Integer
             Get
-                Return If(CType(ViewState("SelectedIndex"), Object), 0)
+                Return If(ViewState("SelectedIndex"), 0)
             End Get
             Set(ByVal value As Integer)
                 ViewState("SelectedIndex") = value
@@ -101,7 +101,7 @@ Namespace Telerik.WebControls
 
         Public Property Enabled As Boolean
             Get
-                Return If(CType(ViewState("Enabled"), Object), True)
+                Return If(ViewState("Enabled"), True)
             End Get
             Set(ByVal value As Boolean)
                 ViewState("Enabled") = value
