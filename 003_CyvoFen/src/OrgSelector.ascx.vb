@@ -73,9 +73,9 @@ Public Class OrgSelector
             ' btnSelect_Click turns into fixed right strings. They get no rights, roles or
             ' organisations, because those lists are disabled unless the type is positive.
             OrgTypes.Items.Add(New ListItem("", 0))
-            OrgTypes.Items.Add(New ListItem("Everyone", -2))
-            OrgTypes.Items.Add(New ListItem("Authenticated", -3))
-            OrgTypes.Items.Add(New ListItem("Unauthenticated", -4))
+            OrgTypes.Items.Add(New ListItem("Everyone", OrgRight.RIGHT_EVERYONE))
+            OrgTypes.Items.Add(New ListItem("Authenticated", OrgRight.RIGHT_AUTHENTICATED))
+            OrgTypes.Items.Add(New ListItem("Unauthenticated", OrgRight.RIGHT_UNAUTHENTICATED))
             For Each OrgTypeView As DataRowView In OrgTypesView
                 OrgTypes.Items.Add(New ListItem(DBStr(OrgTypeView("Name")), OrgTypeView("OrgTypeID")))
             Next

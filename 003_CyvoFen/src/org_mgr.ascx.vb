@@ -803,7 +803,7 @@ Public Class org_mgr
                 End If
             End If
         Catch 'if an error occur set selected index to zero and select first tab.
-            Me.tabOrg.SelectedIndex = 0
+            Me.tabOrg.SelectedIndex = TAB_ORGTYPE
             ' The handler ignores its arguments. It is called directly to store the current index
             ' in view state.
             Me.tabOrg_TabClick(Nothing, Nothing)
