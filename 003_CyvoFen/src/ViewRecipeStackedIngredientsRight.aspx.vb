@@ -14,24 +14,24 @@ Partial Class ViewRecipeStackedIngredientsRight
         lblProcedureTitle.Text = Me.ProcedureTitle
         lblQuantityTitle.Text = Me.QuantityTitle
 
-        ' Tables(3) holds one row per quantity column. With no rows, the quantity header cell is
+        ' The ColumnHeaders table holds one row per quantity column. With no rows, the quantity header cell is
         ' hidden.
-        If RecipeData.Tables(3).Rows.Count > 0 Then
+        If RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count > 0 Then
             If Me.EnableQuantityColumnFilter = False Then
                 ' The quantity header spans one cell per column row, so 3 columns give colspan 3.
-                tbcQuantity.Attributes.Add("colspan", RecipeData.Tables(3).Rows.Count())
+                tbcQuantity.Attributes.Add("colspan", RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count())
                 rpColumnTitles.Visible = True
-                rpColumnTitles.DataSource = RecipeData.Tables(3)
+                rpColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 rpColumnTitles.DataBind()
 
             Else
                 ' The drop-down HTML-encodes item text, so a literal "&nbsp;" would show as text.
-                ' The shared rows are edited in place, so later readers of Tables(3) also see
+                ' The shared rows are edited in place, so later readers of the ColumnHeaders table also see
                 ' plain spaces.
-                For Each row As DataRow In RecipeData.Tables(3).Rows
+                For Each row As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows
                     row("RecipeDetailColumnName") = Replace(row("RecipeDetailColumnName"), "&nbsp;", " ")
                 Next
-                ddlColumnTitles.DataSource = RecipeData.Tables(3)
+                ddlColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 ddlColumnTitles.DataBind()
                 ddlColumnTitles.Attributes.Add("onchange", "toggleQuantity('Q' + this.value)")
             End If
@@ -42,14 +42,14 @@ Partial Class ViewRecipeStackedIngredientsRight
         End If
 
 
-        If RecipeData.Tables(5) Is Nothing = False Then
-            rpSteps.DataSource = RecipeData.Tables(5)
+        If RecipeData.Tables(RecipeItem.RecipeDataType.Steps) Is Nothing = False Then
+            rpSteps.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.Steps)
             ' Both repeaters share one handler that branches on the sender's ID. Renaming either
             ' repeater breaks that branch.
             AddHandler rpSteps.ItemDataBound, AddressOf ItemDataBound
             rpSteps.DataBind()
 
-            rpSteps2.DataSource = RecipeData.Tables(5)
+            rpSteps2.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.Steps)
             AddHandler rpSteps2.ItemDataBound, AddressOf ItemDataBound
             rpSteps2.DataBind()
         End If
@@ -65,10 +65,10 @@ Partial Class ViewRecipeStackedIngredientsRight
                 DirectCast(e.Item.FindControl("rpIngredients"), Repeater).DataSource = drView.CreateChildView("StepToIngredient")
                 DirectCast(e.Item.FindControl("rpIngredients"), Repeater).DataBind()
 
-                ' Each step gets its own copy, so adding the StepId column leaves Tables(3)
+                ' Each step gets its own copy, so adding the StepId column leaves the ColumnHeaders table
                 ' untouched. Every column row is tagged with this step's ID for the column
                 ' repeater's handler.
-                Dim tempDataTable As DataTable = RecipeData.Tables(3).Copy
+                Dim tempDataTable As DataTable = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Copy
                 tempDataTable.Columns.Add(New DataColumn("StepId", GetType(Guid)))
                 Dim count As Integer = 0
                 For Each tableRow As DataRow In tempDataTable.Rows

@@ -32,8 +32,8 @@ Partial Public Class ViewRecipeStaged
     ''' </summary>
     Protected Sub AppendStepTables()
         Dim currentStepID As System.Guid = Guid.Empty
-        For Each stepRow As DataRow In RecipeData.Tables(5).Rows
-            Dim ingredientRows As DataRow() = RecipeData.Tables(6).Select(String.Format("StepId = '{0}'", stepRow("RecipeDetailStepID").ToString()))
+        For Each stepRow As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.Steps).Rows
+            Dim ingredientRows As DataRow() = RecipeData.Tables(RecipeItem.RecipeDataType.Ingredients).Select(String.Format("StepId = '{0}'", stepRow("RecipeDetailStepID").ToString()))
             For Each ingredientRow As DataRow In ingredientRows
                 Dim stepId As Guid = CType(stepRow("RecipeDetailStepID"), Guid)
                 ' Only the first ingredient of each step creates that step's tables.
@@ -92,11 +92,11 @@ Partial Public Class ViewRecipeStaged
         Dim ingredientsTable As Table = CType(StepTable.Controls(0).FindControl(String.Format("{0}.ingredients", stepId.ToString())), Table)
         ' This uses the same filter as AppendStepTables, so this is the row shown as the step
         ' header. It is excluded below so it is not shown twice.
-        Dim ingredientRow0 As DataRow = RecipeData.Tables(6).Select(String.Format("StepId = '{0}'", stepId.ToString())).FirstOrDefault()
+        Dim ingredientRow0 As DataRow = RecipeData.Tables(RecipeItem.RecipeDataType.Ingredients).Select(String.Format("StepId = '{0}'", stepId.ToString())).FirstOrDefault()
         If ingredientRow0 Is Nothing Then Return
 
 
-        For Each ingredientRow As DataRow In RecipeData.Tables(6).Select(String.Format("StepId = '{0}' AND RecipeDetailStepIngredientID <> '{1}'", stepId.ToString(), ingredientRow0("RecipeDetailStepIngredientID")))
+        For Each ingredientRow As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.Ingredients).Select(String.Format("StepId = '{0}' AND RecipeDetailStepIngredientID <> '{1}'", stepId.ToString(), ingredientRow0("RecipeDetailStepIngredientID")))
             Dim cell2 As New TableCell()
             Dim ingredientTitle = CType(ingredientRow("IngredientText"), String)
             cell2.Text = ingredientTitle
@@ -116,13 +116,13 @@ Partial Public Class ViewRecipeStaged
 
         ' RecipeDetailStepSequenceNumber is read from the step's first procedure row, so the step
         ' needs at least one.
-        Dim stepSequenceNumber As Integer = CType(RecipeData.Tables(8).Select(String.Format("StepId = '{0}'", stepId.ToString()))(0)("RecipeDetailStepSequenceNumber"), Integer)
+        Dim stepSequenceNumber As Integer = CType(RecipeData.Tables(RecipeItem.RecipeDataType.Procedures).Select(String.Format("StepId = '{0}'", stepId.ToString()))(0)("RecipeDetailStepSequenceNumber"), Integer)
 
         ' Procedures fill two-column blocks by row number j. Sequence numbers 1 to 8, taken in
         ' that order, land as row 1: (1,3), row 2: (2,4), row 3: (5,7), row 4: (6,8).
         If stepSequenceNumber = 2 Then
             Dim j As Integer = 1
-            For Each row As DataRow In RecipeData.Tables(8).Select(String.Format("StepId = '{0}'", stepId.ToString()))
+            For Each row As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.Procedures).Select(String.Format("StepId = '{0}'", stepId.ToString()))
                 Dim cell As New TableCell()
                 cell.Text = CType(row("ProcedureText"), String)
                 Dim rowId As String = String.Format("{0}.{1}", stepId.ToString, j.ToString)
@@ -152,7 +152,7 @@ Partial Public Class ViewRecipeStaged
             Next
 
         Else
-            For Each row As DataRow In RecipeData.Tables(8).Select(String.Format("StepId = '{0}'", stepId.ToString()))
+            For Each row As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.Procedures).Select(String.Format("StepId = '{0}'", stepId.ToString()))
                 Dim cell2 As New TableCell()
                 cell2.Text = CType(row("ProcedureText"), String)
                 Dim row2 As New TableRow()
@@ -167,7 +167,7 @@ Partial Public Class ViewRecipeStaged
         ' This must run first, because the Append methods find their tables by the IDs it assigns.
         AppendStepTables()
         If StepTable.Controls.Count > 0 Then
-            For Each row As DataRow In RecipeData.Tables(5).Rows
+            For Each row As DataRow In RecipeData.Tables(RecipeItem.RecipeDataType.Steps).Rows
                 AppendIngredients(CType(row("RecipeDetailStepID"), Guid))
                 AppendProcedures(CType(row("RecipeDetailStepID"), Guid))
             Next

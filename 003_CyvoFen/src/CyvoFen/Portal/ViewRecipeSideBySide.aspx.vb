@@ -14,9 +14,9 @@ Partial Public Class ViewRecipeSideBySide
     ''' </summary>
     Public ReadOnly Property QuantityColumnCount() As Integer
         Get
-            If EnableQuantityColumnFilter AndAlso RecipeData.Tables(3).Rows.Count > 0 Then
+            If EnableQuantityColumnFilter AndAlso RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count > 0 Then
 
-                If RecipeData.Tables(3).Rows.Count = 0 Then Return 1 Else Return RecipeData.Tables(3).Rows.Count
+                If RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count = 0 Then Return 1 Else Return RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count
             Else
                 Return 1
             End If
@@ -33,24 +33,24 @@ Partial Public Class ViewRecipeSideBySide
         lblProcedureTitle.Text = ProcedureTitle
         lblQuantityTitle.Text = QuantityTitle
 
-        If RecipeData.Tables(3).Rows.Count > 0 Then
+        If RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count > 0 Then
 
             If Not EnableQuantityColumnFilter Then
 
-                tbcQuantity.Attributes.Add("colspan", CStr(RecipeData.Tables(3).Rows.Count))
+                tbcQuantity.Attributes.Add("colspan", CStr(RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count))
                 rpColumnTitles.Visible = True
-                rpColumnTitles.DataSource = RecipeData.Tables(3)
+                rpColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 rpColumnTitles.DataBind()
             Else
 
-                Dim context As DataTable = RecipeData.Tables(3)
+                Dim context As DataTable = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 For Each row As DataRow In context.Rows
                     ' Dropdown text is HTML-encoded, so "&nbsp;" would show as literal characters.
-                    ' This edits the shared table in place, so later readers of Tables(3) see
+                    ' This edits the shared table in place, so later readers of the ColumnHeaders table see
                     ' spaces.
                     row("RecipeDetailColumnName") = Replace(CType(row("RecipeDetailColumnName"), String), "&nbsp;", " ")
                 Next
-                ddlColumnTitles.DataSource = RecipeData.Tables(3)
+                ddlColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 ddlColumnTitles.DataBind()
                 ' The client receives 'Q' plus the selected value, so a value of 2 becomes 'Q2'.
                 ddlColumnTitles.Attributes.Add("onchange", "toggleQuantity('Q' + this.value)")
@@ -64,8 +64,8 @@ Partial Public Class ViewRecipeSideBySide
         End If
 
 
-        If Not RecipeData.Tables(5) Is Nothing Then
-            rpSteps.DataSource = RecipeData.Tables(5)
+        If Not RecipeData.Tables(RecipeItem.RecipeDataType.Steps) Is Nothing Then
+            rpSteps.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.Steps)
             ' The handler is added on every call, so calling BindControls twice would run
             ' ItemDataBound twice per item.
             AddHandler rpSteps.ItemDataBound, AddressOf ItemDataBound

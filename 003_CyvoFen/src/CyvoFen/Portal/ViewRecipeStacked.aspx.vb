@@ -17,21 +17,21 @@ Partial Public Class ViewRecipeStacked
         lblProcedureTitle.Text = ProcedureTitle
         lblQuantityTitle.Text = QuantityTitle
         'Bind Quantity Columns.
-        If RecipeData.Tables(3).Rows.Count > 0 Then
+        If RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count > 0 Then
 
             If Not EnableQuantityColumnFilter Then
 
-                tbcQuantity.Attributes.Add("colspan", CStr(RecipeData.Tables(3).Rows.Count))
+                tbcQuantity.Attributes.Add("colspan", CStr(RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Rows.Count))
                 rpColumnTitles.Visible = True
-                rpColumnTitles.DataSource = RecipeData.Tables(3)
+                rpColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 rpColumnTitles.DataBind()
             Else
                 'this is to remove markup characters which causes errors
-                Dim ingContext As DataTable = RecipeData.Tables(3)
+                Dim ingContext As DataTable = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 For Each row As DataRow In ingContext.Rows
                     row("RecipeDetailColumnName") = Replace(CType(row("RecipeDetailColumnName"), String), "&nbsp;", " ")
                 Next
-                ddlColumnTitles.DataSource = RecipeData.Tables(3)
+                ddlColumnTitles.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders)
                 ddlColumnTitles.DataBind()
                 ddlColumnTitles.Attributes.Add("onchange", "toggleQuantity('Q' + this.value)")
             End If
@@ -42,16 +42,16 @@ Partial Public Class ViewRecipeStacked
         'Bind Steps.
 
 
-        If Not RecipeData.Tables(5) Is Nothing Then
+        If Not RecipeData.Tables(RecipeItem.RecipeDataType.Steps) Is Nothing Then
 
-            rpSteps.DataSource = RecipeData.Tables(5)
+            rpSteps.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.Steps)
             AddHandler rpSteps.ItemDataBound, AddressOf ItemDataBound
 
             rpSteps.DataBind()
 
             ' The same step table is bound a second time. rpSteps fills ingredients and
             ' quantities, and rpSteps2 fills procedures.
-            rpSteps2.DataSource = RecipeData.Tables(5)
+            rpSteps2.DataSource = RecipeData.Tables(RecipeItem.RecipeDataType.Steps)
             AddHandler rpSteps2.ItemDataBound, AddressOf ItemDataBound
 
             rpSteps2.DataBind()
@@ -82,9 +82,9 @@ Partial Public Class ViewRecipeStacked
                 CType(e.Item.FindControl("rpIngredients"), Repeater).DataBind()
 
                 'Bind on Quantity column
-                Dim IngQuantities As DataTable = RecipeData.Tables(3).Copy
+                Dim IngQuantities As DataTable = RecipeData.Tables(RecipeItem.RecipeDataType.ColumnHeaders).Copy
 
-                ' The table is a copy so that adding StepId leaves Tables(3) unchanged. Each row
+                ' The table is a copy so that adding StepId leaves the ColumnHeaders table unchanged. Each row
                 ' gets this step's id, so 3 columns give 3 rows tagged with the current step.
                 IngQuantities.Columns.Add(New DataColumn("StepId", GetType(Guid)))
                 Dim rowindex As Integer = 0
