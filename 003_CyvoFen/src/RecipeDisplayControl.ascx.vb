@@ -132,7 +132,6 @@ Public Class RecipeDisplayControl
         viewRecipe = Nothing
         pnlViewRecipe.Controls.Add(ltControl)
 
-        enableUtensils = True
         If Not Boolean.TryParse(m_RecipeItem.GetSettingValue("EnableUtensils"), enableUtensils) Then enableUtensils = True
         pnlUtensil.Visible = (enableUtensils AndAlso (m_RecipeItem.RecipeTable(RecipeItem.RecipeDataType.Utensils).Rows.Count > 0))
 
