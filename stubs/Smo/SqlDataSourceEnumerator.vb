@@ -2,7 +2,7 @@
 ' (NotImplementedException). It asks the SQL Server Browser service (SQL Server Resolution Protocol,
 ' UDP port 1434) of this machine for its instances; the real one broadcasts the same question on the
 ' network, which these machines don't reach. No answer gives an empty table.
-' Compiled into the installer (002_CyvoFenPortalInstaller) itself: a second assembly declaring this
+' Compiled into the installer (CyvoFen.Portal.Installer) itself: a second assembly declaring this
 ' type beside System.Data would make the installer's reference to it ambiguous.
 
 Imports System.Net

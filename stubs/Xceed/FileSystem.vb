@@ -1,5 +1,5 @@
 ' Stand-in for Xceed.FileSystem (Xceed Zip): AbstractFile, DiskFile, AbstractFolder, DiskFolder and
-' AbstractFolder.CopyFilesTo, the members part 004 calls. Files on disk go through System.IO.
+' AbstractFolder.CopyFilesTo, the members the utility library calls. Files on disk go through System.IO.
 Imports System.Text.RegularExpressions
 
 Namespace Xceed.FileSystem

@@ -1,5 +1,5 @@
 ' Stand-in for Xceed.Ftp's FtpClient, FtpClientState and FileTransferStatusEventArgs (Xceed FTP): the
-' members part 004 calls. Each command is handed on to System.Net.FtpWebRequest; the client keeps
+' members the utility library calls. Each command is handed on to System.Net.FtpWebRequest; the client keeps
 ' the server, the login and the current folder (relative to the login folder) between them.
 Imports System.Net
 Imports System.Net.Sockets
