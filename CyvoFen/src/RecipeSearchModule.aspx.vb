@@ -72,10 +72,8 @@ Public Class RecipeSearchModule
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Recipes].SystemId = @systemId) ")
         If userName.Length > 0 Then
-            Dim groupList As String = GetGroupList(userName)
-            If groupList.Length = 0 Then groupList = "NULL"
             sqlQuery.Append("AND ")
-            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", groupList))
+            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", GetGroupList(userName)))
         End If
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Groups].Disabled = 0) ")
@@ -179,10 +177,8 @@ Public Class RecipeSearchModule
         sqlQuery.Append("AND ")
         sqlQuery.Append(String.Format("(dbo.[Recipe.Recipes].SystemId = '{0}') ", currentRecipeSystemId.Value.ToString.Replace("'", "''")))
         If userName.Value.Length > 0 Then
-            Dim groupList As String = GetGroupList(userName.Value)
-            If groupList.Length = 0 Then groupList = "NULL"
             sqlQuery.Append("AND ")
-            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", groupList))
+            sqlQuery.Append(String.Format("(dbo.[Recipe.ViewerGroups.Groups].GroupId IN ({0})) ", GetGroupList(userName.Value)))
         End If
         sqlQuery.Append("AND ")
         sqlQuery.Append("(dbo.[Recipe.Recipes].Disabled = 0) ")
@@ -314,6 +310,8 @@ Public Class RecipeSearchModule
             End Using
         End Using
 
+        ' An empty list becomes NULL, which matches no group in the callers' IN lists.
+        If portalIdValues.Count = 0 Then Return "NULL"
         Return [String].Join(",", portalIdValues.ToArray())
     End Function
 
