@@ -84,11 +84,12 @@ FROM tblInfoFiscal f,
      UNION ALL SELECT 'B100', 'Soda', 'Beverages', 6, 0.25, 2.00
      UNION ALL SELECT 'D100', 'Pie', 'Desserts', 1, 0.90, 3.50) i
 WHERE f.BusinessDate <= @today
--- Commits: 1001 up to yesterday, 1002 up to today, 1003 up to five days back (late); payroll
+-- Commits: 1001 up to yesterday, each loaded at 11:00 the next day (after the 10:00 due time),
+-- 1002 up to today, 1003 up to five days back (late), both loaded at 6:00 the next day; payroll
 -- periods end every 14 days, 1003's last one committed is a period older.
 INSERT INTO tblDSRIntegrity (UNITNUM, SALESDATE, MGRCOMMITTED, TimeStmp)
-SELECT u.UNITNUM, f.BusinessDate, '1', DATEADD(hour, 30, f.BusinessDate)
-FROM tblInfoFiscal f, (SELECT '1001' AS UNITNUM, 1 AS DaysBack UNION ALL SELECT '1002', 0 UNION ALL SELECT '1003', 5) u
+SELECT u.UNITNUM, f.BusinessDate, '1', DATEADD(hour, u.LoadedHours, f.BusinessDate)
+FROM tblInfoFiscal f, (SELECT '1001' AS UNITNUM, 1 AS DaysBack, 35 AS LoadedHours UNION ALL SELECT '1002', 0, 30 UNION ALL SELECT '1003', 5, 30) u
 WHERE f.BusinessDate <= DATEADD(day, -u.DaysBack, @today)
 INSERT INTO tblPayrollIntegrity (Unitnum, PayPeriodEndDate, [Commit], TimeStmp)
 SELECT u.UNITNUM, f.BusinessDate, 1, DATEADD(day, 2, f.BusinessDate)

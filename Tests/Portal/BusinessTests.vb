@@ -50,7 +50,8 @@ Public Class BusinessTests
     <Fact>
     Public Sub CommitGridColoursALateUnitUnlikeTheUnitsOnTime()
         Dim grid As String = Part(SignIn().Page, "Commit Status")
-        Assert.Contains("<td>1001</td><td>Harbor</td><td style=""background-color:LightGreen;"">", grid)
+        ' 1001's sales of yesterday, the last day due, were loaded after the due time.
+        Assert.Contains("<td>1001</td><td>Harbor</td><td style=""background-color:Yellow;"">", grid)
         Assert.Contains("<td>1002</td><td>Mill Street</td><td style=""background-color:LightGreen;"">" & Today & "<", grid)
         Assert.Matches("<td>1003</td><td>Airport</td><td style=""background-color:LightPink;"">[^<]*</td><td>[^<]*</td><td style=""background-color:LightPink;"">", grid)
     End Sub

@@ -205,8 +205,9 @@ Namespace ASPNET.StarterKit.Portal
         ''' Rules, applied separately to sales (cell 2) and payroll (cell 4). Non-date text,
         ''' including the blank rendered for a NULL, is pink. A date older than today minus DaysBack
         ''' is pink, and a newer one is green. Example: with DaysBack 1 on the 10th, the 8th is pink
-        ''' and the 10th is green. On the boundary day (the 9th), yellow means the cell's time is
-        ''' later than today's date plus the due time-of-day; otherwise it is green.
+        ''' and the 10th is green. On the boundary day (the 9th), yellow means the time in the
+        ''' Loaded cell beside it (cell 3 or 5) is later than today's date plus the due time-of-day;
+        ''' otherwise it is green.
         ''' </summary>
         Private Sub myDataGrid_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles myDataGrid.ItemDataBound
             ' test for the ListItemType property of the row being bound
@@ -221,7 +222,7 @@ Namespace ASPNET.StarterKit.Portal
                         e.Item.Cells(2).BackColor = Drawing.Color.LightPink
                     Else
                         If System.DateTime.Now.Date.AddDays(-iDSRDaysBack) = DateTime.Parse(e.Item.Cells(2).Text).Date Then
-                            If DateTime.Parse(e.Item.Cells(2).Text) > System.DateTime.Now.Date.AddTicks(dtDSRHrDueIn.TimeOfDay.Ticks) Then
+                            If IsDate(e.Item.Cells(3).Text) AndAlso DateTime.Parse(e.Item.Cells(3).Text) > System.DateTime.Now.Date.AddTicks(dtDSRHrDueIn.TimeOfDay.Ticks) Then
                                 e.Item.Cells(2).BackColor = Drawing.Color.Yellow
                             Else
                                 e.Item.Cells(2).BackColor = Drawing.Color.LightGreen
@@ -239,7 +240,7 @@ Namespace ASPNET.StarterKit.Portal
                         e.Item.Cells(4).BackColor = Drawing.Color.LightPink
                     Else
                         If System.DateTime.Now.Date.AddDays(-iPayrollDaysBack) = DateTime.Parse(e.Item.Cells(4).Text).Date Then
-                            If DateTime.Parse(e.Item.Cells(4).Text) > System.DateTime.Now.Date.AddTicks(dtPayrollHrDueIn.TimeOfDay.Ticks) Then
+                            If IsDate(e.Item.Cells(5).Text) AndAlso DateTime.Parse(e.Item.Cells(5).Text) > System.DateTime.Now.Date.AddTicks(dtPayrollHrDueIn.TimeOfDay.Ticks) Then
                                 e.Item.Cells(4).BackColor = Drawing.Color.Yellow
                             Else
                                 e.Item.Cells(4).BackColor = Drawing.Color.LightGreen
