@@ -79,6 +79,17 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub UsersPagesOpenedAtTheSameTimeEachShowThePasswordCategories()
+        Dim admins As Browser() = Enumerable.Range(0, 6).Select(Function(i) Browser.SignIn(_site, "admin", "admin")).ToArray()
+        Parallel.ForEach(admins, Sub(admin)
+                                     For i As Integer = 1 To 10
+                                         admin.Get("Admin/ManageUsers.aspx?username=admin")
+                                         Assert.Contains("cmbPasswordCats", admin.Page)
+                                     Next
+                                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PasswordCategoryIsAddedKeepsCredentialsIsRenamedAndDeleted()
         Dim admin As Browser = Browser.SignIn(_site, "admin", "admin")
         Dim page As String = CreateUser(admin, "clerk@example.com", "pw")

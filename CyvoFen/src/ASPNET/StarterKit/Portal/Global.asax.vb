@@ -14,11 +14,11 @@ Public Class [Global]
     Inherits System.Web.HttpApplication
 
     ''' <summary>
-    ''' Shared for the whole application, so every request uses the same connection in each
-    ''' structure. The connection is created on first use.
+    ''' One for each thread, so requests running at the same time don't share a connection. Each
+    ''' thread's connection is created on its first use.
     ''' </summary>
-    Private Shared m_CyvoFen As ApplicationDatabase
-    Private Shared m_NSPortal As ApplicationDatabase
+    <ThreadStatic()> Private Shared m_CyvoFen As ApplicationDatabase
+    <ThreadStatic()> Private Shared m_NSPortal As ApplicationDatabase
     ''' <summary>
     ''' Minimum versions are stored as strings. The Double properties convert on every get and set.
     ''' </summary>
