@@ -38,7 +38,7 @@ Public Class SqlServerDataTests
         Dim db As New MSSQL2000 With {.ConnectionString = Server.ConnectionString("torreto_mssql2000")}
         Dim ex = Assert.Throws(Of SqlException)(Function() db.ExecuteNonQuery("insert into [Missing] (Name) values ('x')"))
         Assert.Equal(208, ex.Number)
-        Assert.Null(db.GetDataRow("select * from [Missing]"))
+        Assert.Equal(208, Assert.Throws(Of SqlException)(Function() db.GetDataRow("select * from [Missing]")).Number)
         Assert.Throws(Of TorreTo.TorreTo.Exceptions.GenericException)(Function() db.SimpleInsert("Missing", {"a", "b"}, {"x"}))
     End Sub
 End Class

@@ -114,7 +114,7 @@ Namespace Data.Database
                 ds = Nothing
                 Return retval
             Catch ex As Exception
-                Return Nothing
+                Throw
             End Try
         End Function
 
