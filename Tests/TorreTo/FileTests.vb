@@ -21,7 +21,7 @@ Public Class FileTests
     Public Sub IniValuesSurviveSaveAndReload()
         Dim name = Path.Combine(NewDir(), "app.ini")
         Using ini As New TT.File.INI(name)
-            ini.Write("db", "server", "host=1")
+            Assert.True(ini.Write("db", "server", "host=1"))
             ini.Write("db", "key", New String("v"c, 300))
             Assert.True(ini.Save())
         End Using

@@ -92,6 +92,7 @@ Public Class INI
                 CType(m_Sections(Section), Hashtable)(Key) = Value
             End If
         End SyncLock
+        Return True
     End Function
 
     Public Function Save() As Boolean
