@@ -228,6 +228,8 @@ Public Class ModuleConfig
     End Function
 
     Private Sub ApplyButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ApplyButton.Click
+        ' A cache time that is blank or not a whole number stops the whole apply; its validator shows why.
+        If Not Page.IsValid Then Exit Sub
 
         Try
             ApplyChanges()

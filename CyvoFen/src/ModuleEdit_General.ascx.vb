@@ -56,8 +56,7 @@ Public Class ModuleEdit_General
         ' Zoomable is saved by its own call here, before ModuleConfig saves the other fields.
         objPortalSecurity.UpdateModuleSetting(Settings.ModuleId, "Zoomable", chkZoom.Checked)
         Settings.ModuleTitle = moduleTitle.Text
-        ' Cache time must be an integer; blank or non-numeric text throws here, after Zoomable is
-        ' saved and before the remaining fields are set.
+        ' The cache time's validators make sure that it is an integer before Apply calls this.
         Settings.CacheTime = Int32.Parse(cacheTime.Text)
         Settings.ShowMobile = showMobile.Checked
         Settings.IsFrame = chkIsFrame.Checked

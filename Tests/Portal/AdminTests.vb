@@ -170,6 +170,10 @@ Public Class AdminTests
         Dim strip As String = Regex.Match(admin.Page, "__doPostBack\(&#39;([^&]*TabStrip1)&#39;").Groups(1).Value
         admin.PostBack(settings, "", "__EVENTTARGET", strip, "__EVENTARGUMENT", "1", "moduleTitle", "Draft title", "cacheTime", "0")
         Assert.Contains("value=""Draft title""", admin.Page)
+        ' A blank cache time stops the whole apply, Zoomable too, and says why.
+        admin.PostBack(settings, "Apply", "moduleTitle", "Members", "cacheTime", "", "chkZoom", "on")
+        Assert.Contains("'Cache time' must not be left blank.", admin.Page)
+        Assert.NotEqual("True", CStr(_site.Sql("SELECT SettingValue FROM ModuleSettings WHERE ModuleID = 1 AND SettingName = 'Zoomable'")))
         admin.PostBack(settings, "Apply", "moduleTitle", "Members", "cacheTime", "0", "authEditRoles\$0", "All Users")
         Dim anonymous As New Browser(_site)
         anonymous.Get("DesktopDefault.aspx")
