@@ -59,10 +59,8 @@ Namespace Utilities
             ' can rebuild them in an empty DataSet.
             Data.WriteXml(strw, XmlWriteMode.WriteSchema)
 
-            ' Encoding.Default is this machine's ANSI code page, and Decompress decodes the same
-            ' way. Both ends therefore need the same code page, and characters outside it do not
-            ' survive.
-            res = Encoding.Default.GetBytes(strw.ToString)
+            ' UTF-8 keeps every character, and Decompress decodes the same way.
+            res = Encoding.UTF8.GetBytes(strw.ToString)
 
             res = Compression.Compress(res)
 
@@ -111,7 +109,7 @@ Namespace Utilities
 
             ' DataRef must not be Nothing. Errors surface as exceptions, and True is the only
             ' value this returns.
-            DataRef.ReadXml(New StringReader(Encoding.Default.GetString(Data)))
+            DataRef.ReadXml(New StringReader(Encoding.UTF8.GetString(Data)))
 
             Return True
 
