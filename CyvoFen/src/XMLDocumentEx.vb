@@ -841,8 +841,8 @@ L0:     Return Nothing
 
     Public ReadOnly Property GetBytes() As Byte()
         Get
-            Dim encoding As New System.Text.ASCIIEncoding
-            ' ASCIIEncoding writes every character above 127 as "?", so "é" is stored as "?".
+            ' UTF-8, the encoding that LoadEx reads a document without a declaration in.
+            Dim encoding As New System.Text.UTF8Encoding
             Return encoding.GetBytes(xml)
         End Get
     End Property
