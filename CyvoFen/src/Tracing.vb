@@ -114,9 +114,9 @@ Public Module Tracing
 
         For Each myTrace In TraceQueues
             Try
-                ' The Message argument is not passed on. Send receives only the stamped subject
-                ' and TraceIdentifier.
-                myTrace.Send(StampedSubject & Subject, TraceIdentifier)
+                ' The body is the stamped subject with the Message on the next line; the label is
+                ' TraceIdentifier.
+                myTrace.Send(StampedSubject & Subject & vbCrLf & Message, TraceIdentifier)
             Catch Ex As Exception
                 ' if a trace queue goes down, we just skip trace to it, and try again on the next trace
             End Try
