@@ -118,7 +118,7 @@ Public Shared ReadOnly Property OSName() As String
         End Get
     End Property
 
-    Public Shared ReadOnly Property PageFileSize() As Integer
+    Public Shared ReadOnly Property PageFileSize() As Long
         Get
             ' A fresh status is fetched on every read, so the three memory properties can disagree
             ' if read one after another.
@@ -126,27 +126,27 @@ Public Shared ReadOnly Property OSName() As String
 
             GlobalMemoryStatus(Buffer)
 
-            Return Buffer.dwTotalPageFile
+            Return CLng(Buffer.dwTotalPageFile.ToUInt64)
         End Get
     End Property
 
-    Public Shared ReadOnly Property PhysicalMemory() As Integer
+    Public Shared ReadOnly Property PhysicalMemory() As Long
         Get
             Dim Buffer As MemoryStatus
 
             GlobalMemoryStatus(Buffer)
 
-            Return Buffer.dwTotalPhys
+            Return CLng(Buffer.dwTotalPhys.ToUInt64)
         End Get
     End Property
 
-    Public Shared ReadOnly Property AvailableMemory() As Integer
+    Public Shared ReadOnly Property AvailableMemory() As Long
         Get
             Dim Buffer As MemoryStatus
 
             GlobalMemoryStatus(Buffer)
 
-            Return Buffer.dwAvailPhys
+            Return CLng(Buffer.dwAvailPhys.ToUInt64)
         End Get
     End Property
 
@@ -196,16 +196,16 @@ Public Shared ReadOnly Property OSName() As String
     End Property
 
     ''' <summary>
-    ''' Eight 32-bit fields in native order. The byte values land in Integer fields.
+    ''' Two 32-bit fields, then six byte counts that are pointer-sized (SIZE_T), in native order.
     ''' </summary>
     Private Structure MemoryStatus
         Public dwLength As Integer
         Public dwMemoryLoad As Integer
-        Public dwTotalPhys As Integer
-        Public dwAvailPhys As Integer
-        Public dwTotalPageFile As Integer
-        Public dwAvailPageFile As Integer
-        Public dwTotalVirtual As Integer
-        Public dwAvailVirtual As Integer
+        Public dwTotalPhys As UIntPtr
+        Public dwAvailPhys As UIntPtr
+        Public dwTotalPageFile As UIntPtr
+        Public dwAvailPageFile As UIntPtr
+        Public dwTotalVirtual As UIntPtr
+        Public dwAvailVirtual As UIntPtr
     End Structure
 End Class
