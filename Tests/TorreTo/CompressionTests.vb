@@ -49,6 +49,8 @@ Public Class CompressionTests
         Assert.True(Compression.Decompress(back, Compression.Compress(table)))
         Assert.Equal(GetType(Integer), back.Columns("id").DataType)
         Assert.Equal("Stew", back.Rows(1)("name"))
+        ' Compressing it left the table free of any DataSet, so it can be compressed again.
+        Assert.True(Compression.Decompress(back, Compression.Compress(table)))
     End Sub
 
 End Class

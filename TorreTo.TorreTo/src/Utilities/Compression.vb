@@ -77,9 +77,8 @@ Namespace Utilities
 
             Dim dset As New DataSet
 
-            ' Tables.Add throws if the table already belongs to another DataSet. Afterwards the
-            ' table stays attached to dset.
-            dset.Tables.Add(Data)
+            ' A copy is added, as Tables.Add throws for a table that already belongs to a DataSet.
+            dset.Tables.Add(Data.Copy)
 
             Return Compress(dset)
 
