@@ -29,6 +29,7 @@ Public Class FileTests
             Assert.Equal("host=1", ini.Read("db", "server"))
             Assert.Equal(254 - 3, ini.Read("db", "key").Length)
             Assert.Equal("none", ini.Read("db", "port", "none"))
+            Assert.Equal("none", ini.Read("cache", "size", "none"))
         End Using
     End Sub
 

@@ -74,8 +74,8 @@ Public Class INI
     End Sub
 
     Public Function Read(ByVal Section As String, ByVal Key As String, Optional ByVal DefaultValue As String = "") As String
-        ' An unknown section throws NullReferenceException; a missing key gives DefaultValue.
-        Return If(CStr(CType(m_Sections(Section), Hashtable)(Key)), DefaultValue)
+        ' A missing section or key gives DefaultValue.
+        Return If(CStr(CType(m_Sections(Section), Hashtable)?(Key)), DefaultValue)
     End Function
 
     Public Function Write(ByVal Section As String, ByVal Key As String, ByVal Value As String) As Boolean
