@@ -81,6 +81,11 @@ Public Class RecipeDataObjectsTests
         group.RemoveRecipe(soup)
         group.Save()
         Assert.Equal({"Stew"}, New RecipeGroup(group.ID).Recipes.Select(Function(link) link.Recipe.Name))
+
+        ' A saved recipe that joins a saved group is linked once.
+        group.AppendRecipe(loaded.Recipes("Soup"))
+        Assert.True(loaded.Save())
+        Assert.Equal(1, Db.Rows("Recipe.Groups.Recipes", "RecipeId", soup.ID))
     End Sub
 
     ''' <summary>A recipe with a detail in the default language holding every kind of part.</summary>
@@ -149,6 +154,11 @@ Public Class RecipeDataObjectsTests
         Dim loaded As New Recipe(r.ID)
         Dim image As RecipeImage = loaded.Images.Single()
         Assert.Equal(shown.ID, loaded.ShowMediaFirst)
+        ' The recipe read through its system shows the same image first, and saving the system keeps it.
+        Dim system As New RecipeSystem(s.ID)
+        Assert.Equal(shown.ID, system.Recipes("Burger").ShowMediaFirst)
+        Assert.True(system.Save())
+        Assert.Equal(shown.ID, New Recipe(r.ID).ShowMediaFirst)
         Assert.Equal(New Size(4, 3), image.Image.Image.Size)
         Assert.Equal("Burger photo", image.Image.Name)
         Assert.Equal({"Tip: Served hot"}, image.Notes(s.DefaultLanguage).Select(Function(n) n.Title & ": " & n.Text))

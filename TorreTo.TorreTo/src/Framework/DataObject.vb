@@ -106,11 +106,13 @@ Namespace Global.TorreTo.Data
                 End If
             Next
             m_NotLoaded.Clear()
+            ' Stored from the start, so a property set here that reads the object's children loads
+            ' them by the key, which comes first, instead of taking the empty lists of a new object.
+            m_IsStored = True
             For Each dr As DataRow In rows
                 Dim value As Object = row(SchemaRules.ResultName(CStr(dr("Column"))))
                 If value IsNot DBNull.Value Then SetValue(PropertyName(dr), value) Else m_NotLoaded.Add(PropertyName(dr))
             Next
-            m_IsStored = True
             m_IsLoaded = True
         End Sub
 
