@@ -697,6 +697,9 @@ Public Class Recipe
                         ' A group that does not list this recipe keeps the new link's default
                         ' order.
                         RecipeGroupRecipe.DisplayOrder = Recipe.DisplayOrder
+                        ' The group's own unsaved link gives way to this one, which is saved below,
+                        ' so that saving the group doesn't insert a second link.
+                        If Recipe.IsNew Then Group.Recipes(Group.Recipes.IndexOf(Recipe)) = RecipeGroupRecipe
                         Exit For
                     End If
                 Next
