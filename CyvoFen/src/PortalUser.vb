@@ -262,10 +262,11 @@ Partial Public Class PortalUser
 			If Settings.LoadEx(UserSettingsFile, Nothing) Then
 				_userSettings = Settings
 			Else
-				' A missing or unreadable file is replaced with an empty root. SaveUserSettings
-				' then refreshes _userSettings.
+				' A missing or unreadable file is replaced with an empty root, which is saved and
+				' kept; reading the file back here would repeat without end when it can't be written.
 				Settings = New XMLDocumentEx("<UserSettings/>", "")
-				Me.SaveUserSettings(Settings)
+				Settings.SaveEx(UserSettingsFile, Nothing)
+				_userSettings = Settings
 			End If
 			Return _userSettings
 		End Get
