@@ -346,6 +346,7 @@ L0:
         End Get
 
         Set(ByVal Value)
+            Me(GetRootNode, AttributeName) = Value
         End Set
 
     End Property
@@ -419,7 +420,7 @@ L0:
             End Try
         End Get
         Set(ByVal Value As Date)
-
+            SetAttribute(Node, AttributeName, Value)
         End Set
     End Property
 
@@ -668,7 +669,7 @@ L0:     Return ""
         If ID <> "" Then SetAttribute(aNode, "ID", ID)
 
         Try
-            aNode.InnerText = eValue
+            If eValue <> "" Then aNode.InnerText = eValue
         Catch ex As Exception
 
         End Try
