@@ -80,13 +80,18 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UsersPagesOpenedAtTheSameTimeEachShowThePasswordCategories()
-        Dim admins As Browser() = Enumerable.Range(0, 6).Select(Function(i) Browser.SignIn(_site, "admin", "admin")).ToArray()
-        Parallel.ForEach(admins, Sub(admin)
-                                     For i As Integer = 1 To 10
-                                         admin.Get("Admin/ManageUsers.aspx?username=admin")
-                                         Assert.Contains("cmbPasswordCats", admin.Page)
-                                     Next
-                                 End Sub)
+        ' Threads of their own, as pool threads held waiting would hold up the other tests' callbacks.
+        Dim pages As New Concurrent.ConcurrentQueue(Of String)
+        Dim sessions As Threading.Thread() = Enumerable.Range(0, 6).Select(Function(i) Browser.SignIn(_site, "admin", "admin")).Select(
+            Function(admin) New Threading.Thread(Sub()
+                                                     For i As Integer = 1 To 10
+                                                         pages.Enqueue(admin.Get("Admin/ManageUsers.aspx?username=admin"))
+                                                     Next
+                                                 End Sub)).ToArray()
+        Array.ForEach(sessions, Sub(t) t.Start())
+        Array.ForEach(sessions, Sub(t) t.Join())
+        Assert.Equal(60, pages.Count)
+        Assert.All(pages, Sub(page) Assert.Contains("cmbPasswordCats", page))
     End Sub
 
     <Fact>
