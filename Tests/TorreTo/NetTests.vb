@@ -90,6 +90,9 @@ Public Class NetTests
                 If NextOf(server.Got, 100) IsNot Nothing Then Exit For
             Next
         End Using
+        ' A probe that came later than the 100 ms wait must not be taken for the caller's ping.
+        Do While NextOf(server.Got, 300) IsNot Nothing
+        Loop
 
         Dim caller As New UdpCaller(port)
         caller.Send("ping")
